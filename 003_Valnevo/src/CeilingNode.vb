@@ -1,0 +1,17 @@
+Public Class CeilingNode
+   Inherits Node
+   Sub New(ByVal container As NodeContainer)
+       MyBase.New(container)
+
+       Me.Name = "Ceiling"
+       Me.inputFormat = NodePin.ValueType.valDouble
+       Me.outputFormat = NodePin.ValueType.valDouble
+       addInput("Value")
+       addOutput("Result")
+       Me.tooltip = "Returns the ceiling of the given value."
+   End Sub
+
+   Public Overrides Sub process()
+       outputs.Item(0).setValue(Math.Ceiling(inputs.Item(0).getValue), NodePin.ValueType.valInt16, False)
+   End Sub
+End Class

@@ -1,0 +1,23 @@
+Public Class SubtractNode
+    Inherits Valnevo.Node
+
+    Sub New(ByVal container As Valnevo.NodeContainer)
+        MyBase.New(container)
+
+        Name = "Subtract"
+        inputFormat = NodePin.ValueType.valDouble
+        outputFormat = NodePin.ValueType.valDouble
+        addInput("Value A")
+        addInput("Value B")
+        addOutput("Result")
+        tooltip = "Subtract Value B from Value A and output the result."
+    End Sub
+
+    Public Overrides Sub process()
+
+        ' Subtracts Value B from Value A as doubles, and the result is always written in double
+        ' format.
+        outputs(0).setValue(inputs(0).getValue - inputs(1).getValue, NodePin.ValueType.valDouble, False)
+
+    End Sub
+End Class
