@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 Imports System.Windows.Forms 'Control
 
 
-Module Common
+Partial Module Common
     'Version 
     Public versionNum As Double = 0.4
 
