@@ -17,6 +17,12 @@ Public Class ExportPDF
         showManager = sm
     End Sub
 
+    ' PDFsharp 6 needs a font resolver before the first XFont; the one it ships maps every family
+    ' to its own Segoe WP fonts.
+    Shared Sub New()
+        GlobalFontSettings.FontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
+    End Sub
+
     Public Sub ExportChannelList()
         Dim sfd As New SaveFileDialog
         sfd.Filter = "PDF|*.pdf"
@@ -33,11 +39,14 @@ Public Class ExportPDF
             buildChannelList(showManager.groups)
             Try
                 document.Save(sfd.FileName)
-                ' Opens the file with the associated viewer. A failure here also shows the save
-                ' message.
-                Process.Start(sfd.FileName)
             Catch
                 MsgBox("File couldn't be saved, please verify that it is not currently in use.")
+                Return
+            End Try
+            ' Opens the file with the associated viewer, where there is one.
+            Try
+                Process.Start(sfd.FileName)
+            Catch
             End Try
         End If
     End Sub
@@ -49,7 +58,7 @@ Public Class ExportPDF
     ''' </summary>
     Private Sub buildChannelList(ByVal g As Group)
 
-        Dim ChannelGroupFont As New XFont("Arial", 10, XFontStyle.Bold)
+        Dim ChannelGroupFont As New XFont("Arial", 10, XFontStyleEx.Bold)
         Dim ChannelProfileFont As New XFont("Arial", 10)
 
         Dim p As Profile = g.getProfile()

@@ -70,9 +70,9 @@ Public Class MidiShowControlMarker
                     End If
                     ' Only GO and STOP are sent. Other command types are skipped without error.
                     Select Case message.commandType
-                        Case MSC.Command_Types.GO
+                        Case MSC.Command_Types.cmd_Go
                             showManager.msc.showControl_Go(message.deviceID, message.commandFormat, param1, param2, param3)
-                        Case MSC.Command_Types.STOP
+                        Case MSC.Command_Types.cmd_Stop
                             showManager.msc.showControl_Stop(message.deviceID, message.commandFormat, param1, param2, param3)
                     End Select
                 Next

@@ -45,9 +45,9 @@ Public Class RestHelpers
    End Function
    Public Shared Function GetLocalAssets(ByVal type As RestAsset.AssetType) As Collections.ObjectModel.ReadOnlyCollection(Of String)
        If type = RestAsset.AssetType.Effect Then
-           Return My.Computer.FileSystem.GetFiles(App_Data() & "effects", FileIO.SearchOption.SearchAllSubDirectories, "*.effect", "*.xml")
+           Return My.Computer.FileSystem.GetFiles(App_Data() & "effects", Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "*.effect", "*.xml")
        ElseIf type = RestAsset.AssetType.Profile Then
-           Return My.Computer.FileSystem.GetFiles(App_Data() & "profiles", FileIO.SearchOption.SearchAllSubDirectories, "*.prf", "*.xml")
+           Return My.Computer.FileSystem.GetFiles(App_Data() & "profiles", Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "*.prf", "*.xml")
        End If
        Return Nothing
    End Function

@@ -278,7 +278,7 @@ Public Class TransportControls
             showManager.Effects.updateTime(t)
             Dim tc As MidiShowControl.MSC.timecode
             ' Timecode is always sent at 24 fps.
-            tc = secondsToTC(t, MidiShowControl.MSC.timecodeType.FPS_24)
+            tc = secondsToTC(t, MidiShowControl.MSC.timecodeType.TwentyFour)
             showManager.msc.SendTimecode(tc)
             RaiseEvent updatePanelTimes(t)
         End If
@@ -287,13 +287,13 @@ Public Class TransportControls
         Dim tc As MidiShowControl.MSC.timecode
         Dim fr As Double = 24
         Select Case tcType
-            Case MidiShowControl.MSC.timecodeType.FPS_24
+            Case MidiShowControl.MSC.timecodeType.TwentyFour
                 fr = 24
-            Case MidiShowControl.MSC.timecodeType.FPS_25
+            Case MidiShowControl.MSC.timecodeType.TwentyFive
                 fr = 25
-            Case MidiShowControl.MSC.timecodeType.FPS_2997
+            Case MidiShowControl.MSC.timecodeType.SMPTEDropFrame
                 fr = 29.97
-            Case MidiShowControl.MSC.timecodeType.FPS_30
+            Case MidiShowControl.MSC.timecodeType.Thirty
                 fr = 30
         End Select
         ' There are 10,000,000 ticks per second. Hours wrap at 24 and whole days are dropped.

@@ -55,7 +55,7 @@ Public Class effectSelectionDialog
             tvEffects.Nodes.Add(item)
         Next
         ' Each save in the node editor rebuilds the whole tree through postSave.
-        AddHandler My.Forms.effectNodes.saveFinished, AddressOf postSave
+        AddHandler My.Forms.EffectNodesForm.saveFinished, AddressOf postSave
     End Sub
 
     Private Sub buildEffectList(ByVal node As TreeNode, ByVal path As String)
@@ -82,7 +82,7 @@ Public Class effectSelectionDialog
         Next
 
         'pickup effect files at the current level, push to treeview
-        files = My.Computer.FileSystem.GetFiles(path, FileIO.SearchOption.SearchTopLevelOnly, "*.xml", "*.effect")
+        files = My.Computer.FileSystem.GetFiles(path, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml", "*.effect")
         For Each startupfile As String In files
             Dim fileRoot As New TreeNode
             ' The display name stops at the first dot, so "chase.xml" shows as "chase" and
@@ -154,9 +154,9 @@ Public Class effectSelectionDialog
         If neDiag.ShowDialog = Windows.Forms.DialogResult.OK Then
             If neDiag.EffectType = newEffectDialog.EffectTypes.nodes Then
                 'create the new effect, and open the node editor
-                My.Forms.effectNodes.initialize("effects\" + thisPath + neDiag.EffectName + ".xml", showManager)
-                My.Forms.effectNodes.Show()
-                My.Forms.effectNodes.BringToFront()
+                My.Forms.EffectNodesForm.initialize("effects\" + thisPath + neDiag.EffectName + ".xml", showManager)
+                My.Forms.EffectNodesForm.Show()
+                My.Forms.EffectNodesForm.BringToFront()
             ElseIf neDiag.EffectType = newEffectDialog.EffectTypes.steps Then
                 'create new effect, and open the step-based editor
                 Dim ew As New stepEffectDialog("effects\" + thisPath + neDiag.EffectName + ".xml", showManager.groups, showManager, Nothing)
@@ -219,9 +219,9 @@ Public Class effectSelectionDialog
                     Me.Close()
                 Else
                     'open node editor
-                    My.Forms.effectNodes.initialize(path, showManager)
-                    My.Forms.effectNodes.Show()
-                    My.Forms.effectNodes.BringToFront()
+                    My.Forms.EffectNodesForm.initialize(path, showManager)
+                    My.Forms.EffectNodesForm.Show()
+                    My.Forms.EffectNodesForm.BringToFront()
                 End If
             ElseIf path.Contains(".effect") Then
                 'edit python effect
@@ -269,8 +269,8 @@ Public Class effectSelectionDialog
             ' Folder tags name directories, so this test fails for them and only the tree node is
             ' removed.
             If My.Computer.FileSystem.FileExists(localPath) Then
-                ' Files go to the recycle bin rather than being deleted outright.
-                My.Computer.FileSystem.DeleteFile(localPath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                ' The file is deleted outright: Mono's recycle-bin form of DeleteFile fails.
+                My.Computer.FileSystem.DeleteFile(localPath)
             End If
             selectedNode.Remove()
             tvEffects.SelectedNode = nextNode

@@ -11,7 +11,7 @@ Namespace My
             Try
 
             'check for updates
-            If updateAvailable(GetMD5(App_Path() & "Valnevo.exe")) = True Then
+            If AutoUpdater.updateAvailable(AutoUpdater.GetMD5(App_Path() & "Valnevo.exe")) = True Then
                 ' The splash is hidden before the update prompt is shown.
                 SplashScreen.Hide()
                 If MsgBox("Updates are available for Valnevo, would you like to update now?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
@@ -19,10 +19,10 @@ Namespace My
                         ' Leftover files from an earlier update are deleted before the updater is
                         ' started.
                         If My.Computer.FileSystem.FileExists(App_Path() & "Valnevo.exe.PendingOverwrite") = True Then
-                            My.Computer.FileSystem.DeleteFile(App_Path() & "Valnevo.exe.PendingOverwrite", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                            My.Computer.FileSystem.DeleteFile(App_Path() & "Valnevo.exe.PendingOverwrite")
                         End If
                         If My.Computer.FileSystem.FileExists(App_Path() & "Valnevo.exe.tmp") = True Then
-                            My.Computer.FileSystem.DeleteFile(App_Path() & "Valnevo.exe.tmp", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                            My.Computer.FileSystem.DeleteFile(App_Path() & "Valnevo.exe.tmp")
                         End If
                         ' Shell returns at once without waiting for the updater; abortStartup is
                         ' set for MainUIForm to read.
@@ -97,7 +97,7 @@ Namespace My
 
             If My.Computer.Keyboard.CtrlKeyDown = True And My.Computer.Keyboard.AltKeyDown = True Then
                 If MsgBox("Are you sure you want to reset to install settings? This will remove any user data, and reset Valnevo to it's original install settings.", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                    My.Computer.FileSystem.DeleteDirectory(App_Data(), FileIO.DeleteDirectoryOption.DeleteAllContents)
+                    My.Computer.FileSystem.DeleteDirectory(App_Data(), Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
                     My.Computer.FileSystem.CreateDirectory(App_Data())
                     My.Computer.FileSystem.CreateDirectory(App_Data() & "Effects")
                     My.Computer.FileSystem.CreateDirectory(App_Data() & "Profiles")
