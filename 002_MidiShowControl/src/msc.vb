@@ -487,7 +487,7 @@ Public Class MSC
         command.CopyTo(str, 5)
         ' Get MSC command in proper format
         str(str.Length - 1) = endHex
-        Dim sysExMSC(0 To str.Length) As Byte
+        Dim sysExMSC(0 To str.Length - 1) As Byte
         sysExMSC(0) = startHexA
         For u = 0 To str.Length - 1
             sysExMSC(u) = CType(str(u), Byte)
@@ -575,8 +575,8 @@ Public Class MSC
     End Sub
 
     ''' <summary>
-    ''' Only control and value are sent, each followed by 00. Both are narrowed to Short here and to
-    ''' Byte in sendMessage, so only 0 to 255 pass.
+    ''' Only the command, control and value are sent; control and value are each followed by 00.
+    ''' Both are narrowed to Short here and to Byte in sendMessage, so only 0 to 255 pass.
     ''' </summary>
     Public Sub showControl_Set(deviceID As Integer, commandFormat As Command_Formats, control As Integer, value As Integer, Optional time As timecode = Nothing)
         Dim commandOut(0 To 0) As Short
@@ -589,7 +589,7 @@ Public Class MSC
 
         controlBytes.CopyTo(bytes, 1)
         valueBytes.CopyTo(bytes, 3)
-        sendMessage(CType(deviceID, Short), commandFormat, {CType(control, Short), &H0S, CType(value, Short), &H0S})
+        sendMessage(CType(deviceID, Short), commandFormat, {commandOut(0), CType(control, Short), &H0S, CType(value, Short), &H0S})
     End Sub
 
     '--------------------------------------------------------------------------
