@@ -145,7 +145,7 @@ Public Class Profile
             Dim b As Boolean = False
             For q As Integer = 0 To attr.getAttributeCount() - 1
                 If setAttr.getAttributeByIndex(i).type = attr.getAttributeByIndex(q).type Then
-                    If attr.getAttributeByIndex(q).blendingMode = AttributeRegistry.BlendingMode.Add Then
+                    If attr.getAttributeByIndex(q).blendingMode = effectAttributeData.blendMode.add Then
                         ' Add mode adds the modifier to the pre-effect value and clamps the
                         ' result. Example: 60000 + 10000 gives 65535. Any other mode keeps
                         ' whichever value is higher.

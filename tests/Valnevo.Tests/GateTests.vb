@@ -1,0 +1,22 @@
+Public Class GateTests
+    <Fact>
+    Public Sub RaisesAtMostOncePerIntervalWithTheLatestValue()
+        Dim gate As New Gate(Of Integer)(200)
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Dim seen As New Concurrent.ConcurrentQueue(Of Integer)
+        Dim times As New Concurrent.ConcurrentQueue(Of Long)
+        AddHandler gate.ValueChanged, Sub(sender As Object, v As Integer)
+                                          seen.Enqueue(v)
+                                          times.Enqueue(clock.ElapsedMilliseconds)
+                                      End Sub
+
+        gate.Value = 1
+        gate.Value = 2
+        gate.Value = 3
+        Assert.Equal({1}, seen.ToArray())
+
+        Threading.Thread.Sleep(600)
+        Assert.Equal({1, 3}, seen.ToArray())
+        Assert.InRange(times.ToArray()(1) - times.ToArray()(0), 190, 600)
+    End Sub
+End Class
