@@ -91,6 +91,10 @@ Public Class frmUpdater
         update()
     End Sub
     Sub progress(ByVal current As Integer, ByVal total As Integer) Handles updaterInstance.downloadProgress
+        If InvokeRequired Then
+            Invoke(New Action(Of Integer, Integer)(AddressOf progress), current, total)
+            Return
+        End If
         DownloadProgress.Maximum = total
         DownloadProgress.Value = current
     End Sub
