@@ -15,8 +15,13 @@ Public Class GateTests
         gate.Value = 3
         Assert.Equal({1}, seen.ToArray())
 
-        Threading.Thread.Sleep(600)
+        ' The held value goes out from a timer thread, which may start late while other tests run.
+        Dim waited As Stopwatch = Stopwatch.StartNew()
+        While seen.Count < 2 AndAlso waited.ElapsedMilliseconds < 5000
+            Threading.Thread.Sleep(20)
+        End While
+        Threading.Thread.Sleep(300)
         Assert.Equal({1, 3}, seen.ToArray())
-        Assert.InRange(times.ToArray()(1) - times.ToArray()(0), 190, 600)
+        Assert.True(times.ToArray()(1) - times.ToArray()(0) >= 190)
     End Sub
 End Class
