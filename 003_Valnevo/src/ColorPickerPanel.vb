@@ -141,7 +141,7 @@ Public Class ColorPickerPanel
                 ' Hold is enabled when any selected group tracks its red override. Green and blue
                 ' are not checked.
                 For index As Integer = 0 To Me.selectedGroups.Count - 1
-                    Dim attr As Attribute = Me.selectedGroups(index).getOverrideData.getAttribute(
+                    Dim attr As AttributeData = Me.selectedGroups(index).getOverrideData.getAttribute(
                         AttributeRegistry.getIndex("Color Red"))
                     If attr.track = True Then enableHold = True : Exit For
                 Next

@@ -112,13 +112,13 @@ Public Class ColorSwatchesControl
 
     Public Overrides Sub draw(ByVal gr As Drawing.Graphics)
         ' Draw a panel in the bottom.
-        gr.FillRectangle(Me.uiElements.PanelDim, New Rectangle(Me.X, Me.Y + CInt(Me.Height * (1 - Me.faderRegion)) + Me.border, Me.Width, CInt(Me.Height * Me.faderRegion)))
+        gr.FillRectangle(uiElements.PanelDim, New Rectangle(Me.X, Me.Y + CInt(Me.Height * (1 - Me.faderRegion)) + Me.border, Me.Width, CInt(Me.Height * Me.faderRegion)))
         ' Panel first, so the preview swatch is drawn on top of it.
         uiElements.addRoundedRectangle(Me.colorSwatchBounds, gr, New SolidBrush(Me.SelectedColor), Pens.Black, "", Nothing, Nothing)
 
         If Me.Hold Then
             ' Hold outline covers only the upper swatch area.
-            gr.DrawRectangle(New Pen(Me.uiElements.HoldNormal, 1.0), New Rectangle(Me.X, Me.Y, Me.Width - 1, CInt(Me.Height * (1 - Me.faderRegion))))
+            gr.DrawRectangle(New Pen(uiElements.HoldNormal, 1.0), New Rectangle(Me.X, Me.Y, Me.Width - 1, CInt(Me.Height * (1 - Me.faderRegion))))
         End If
 
         ' Base draw runs last so child buttons paint over the panel.

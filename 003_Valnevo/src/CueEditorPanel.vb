@@ -674,7 +674,7 @@ restart:
                             ' cue gives 30 px/s.
                             Dim factor As Double = at.bounds.Width / cueLength
                             at.keys = New List(Of keyframeObject)
-                            For Each val In a.values
+                            For Each val As AttributeData.keyframe In a.values
                                 ' Keys at or after the cue end are counted, not laid out. Keys
                                 ' before cueStart still get bounds left of the track start.
                                 If val.time < cueStart + cueLength Then

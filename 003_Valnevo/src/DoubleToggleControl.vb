@@ -38,7 +38,7 @@ Public Class DoubleToggleControl
             p.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y, radius, radius, 270, 90)
             p.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y + Bounds.Height - radius, radius, radius, 0, 90)
             p.AddArc(Bounds.X, Bounds.Y + Bounds.Height - radius, radius, radius, 90, 90)
-            p.AddLine(Bounds.X, Bounds.Y + Bounds.Height - radius, Bounds.X, Bounds.Y + (radius / 2))
+            p.AddLine(Bounds.X, Bounds.Y + Bounds.Height - radius, Bounds.X, CInt(Bounds.Y + (radius / 2)))
 
             Dim c As SolidBrush
             Dim textColor As SolidBrush

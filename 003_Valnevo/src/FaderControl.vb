@@ -84,7 +84,7 @@ End Sub
         path.AddArc(Bounds.X + Bounds.Width - dia, Bounds.Y, dia, dia, 270, 90)
         path.AddArc(Bounds.X + Bounds.Width - dia, Bounds.Y + Bounds.height - dia, dia, dia, 0, 90)
         path.AddArc(Bounds.X, Bounds.Y + Bounds.height - dia, dia, dia, 90, 90)
-        path.AddLine(Bounds.X, Bounds.Y + Bounds.height - dia, Bounds.X, Bounds.Y + (dia / 2))
+        path.AddLine(Bounds.X, Bounds.Y + Bounds.height - dia, Bounds.X, CInt(Bounds.Y + (dia / 2)))
         path.AddRectangle(Bounds)
 
         ' Rectangle is a structure, so changing fval leaves Bounds alone. For example, a width of
@@ -105,7 +105,7 @@ End Sub
         border.AddArc(Bounds.X + Bounds.Width - dia, Bounds.Y, dia, dia, 270, 90)
         border.AddArc(Bounds.X + Bounds.Width - dia, Bounds.Y + Bounds.height - dia, dia, dia, 0, 90)
         border.AddArc(Bounds.X, Bounds.Y + Bounds.height - dia, dia, dia, 90, 90)
-        border.AddLine(Bounds.X, Bounds.Y + Bounds.height - dia, Bounds.X, Bounds.Y + (dia / 2))
+        border.AddLine(Bounds.X, Bounds.Y + Bounds.height - dia, Bounds.X, CInt(Bounds.Y + (dia / 2)))
 
         Dim selBrush As SolidBrush
         If mouseHover Then

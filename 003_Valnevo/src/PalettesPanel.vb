@@ -76,7 +76,7 @@ Public Class PalettesPanel
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
-        ContainerType = Container.PanelTypes.Palette
+        ContainerType = PanelTypes.Palette
         SetStyle(ControlStyles.ResizeRedraw, True)
         SetStyle(ControlStyles.DoubleBuffer, True)
         SetStyle(ControlStyles.AllPaintingInWmPaint, True)

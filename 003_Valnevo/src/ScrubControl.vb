@@ -62,7 +62,7 @@ Public Class ScrubControl
         p.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y, radius, radius, 270, 90)
         p.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y + Bounds.Height - radius, radius, radius, 0, 90)
         p.AddArc(Bounds.X, Bounds.Y + Bounds.Height - radius, radius, radius, 90, 90)
-        p.AddLine(Bounds.X, Bounds.Y + Bounds.Height - radius, Bounds.X, Bounds.Y + (radius / 2))
+        p.AddLine(Bounds.X, Bounds.Y + Bounds.Height - radius, Bounds.X, CInt(Bounds.Y + (radius / 2)))
 
         ' With the default alternate fill mode, only the corners between the rectangle and the
         ' rounded outline get filled, which masks the background and overlay into a rounded
@@ -90,7 +90,7 @@ Public Class ScrubControl
         hp.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y, radius, radius, 270, 90)
         hp.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y + Bounds.Height - radius, radius, radius, 0, 90)
         hp.AddArc(Bounds.X, Bounds.Y + Bounds.Height - radius, radius, radius, 90, 90)
-        hp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - radius, Bounds.X, Bounds.Y + (radius / 2))
+        hp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - radius, Bounds.X, CInt(Bounds.Y + (radius / 2)))
 
         Dim c As SolidBrush
 

@@ -44,7 +44,7 @@ Public Partial Class SubmastersPanel
 #Region "Constructor / Init"
     Sub New(ByVal sm As ShowData)
         InitializeComponent()
-        ContainerType = Container.PanelTypes.Submasters
+        ContainerType = PanelTypes.Submasters
         ' Resizing triggers a full repaint, and double buffering avoids flicker while the layout
         ' changes.
         SetStyle(ControlStyles.ResizeRedraw, True)

@@ -956,7 +956,7 @@ Partial Public Class groupsPanel
         ' removals from leaving items highlighted.
         Me.groupContainers.clearSelected()
 
-        For Each container In containers
+        For Each container As groupContainer In containers
             If e.Button = Windows.Forms.MouseButtons.Left Then
                 Me.selected.Add(container.Group.getID)
                 ' The last contained container becomes the target for the context menu actions.
