@@ -93,7 +93,7 @@ Public Class CueManagement
                 ElseIf update.Value = UpdateCueDialog.updateTypes.Overwrite Then
                     addCueEffects(selectedCue)
                     overwriteCueData(selectedCue)
-                ElseIf update.Value = UpdateCueDialog.updateTypes.Track Then
+                ElseIf update.Value = UpdateCueDialog.updateTypes.Add Then
                     ' Tracking replaces the cue's keyframes, so it needs confirmation when more
                     ' than one keyframe exists.
                     If selectedCue.isUsingMultipleKeyframes() Then

@@ -932,7 +932,7 @@ Public Class FileIO
                                 listedPalette.Name = objXmlTextReader.Value
                             End If
                         ElseIf Stage = "paletteID" Then
-                            listedPalette.ID() = New Guid(objXmlTextReader.Value)
+                            listedPalette.ID = New Guid(objXmlTextReader.Value)
                         ElseIf Stage = "id" Then
                             tempPaletteItem.ID = New Guid(objXmlTextReader.Value)
                         ElseIf Stage = "groupID" Then

@@ -172,7 +172,7 @@ Public Class NodePin
     ''' <param name="value"></param>
     ''' <param name="format">Consider this the type of data that the pin is supposed to represent.</param>
     ''' <param name="dontProcess"></param>
-    Public Sub setValue(ByVal value As Double, ByVal format As ValueType, Optional ByVal dontProcess As Boolean = False)
+    Public Sub setValue(ByVal value As Double, Optional ByVal format As ValueType = ValueType.valDouble, Optional ByVal dontProcess As Boolean = False)
         ' While debugging, every setValue uses up one step. Without a step available the value is
         ' neither stored nor passed on.
         debuggingPin = False

@@ -196,7 +196,7 @@ Public Class DefaultsNode
 
     Public Sub New(ByVal container As NodeContainer)
         MyBase.New(container)
-        nodes = container.Nodes()
+        nodes = container.Nodes
         Name = "Fixture Defaults"
         addInput("Add Attribute")
         tooltip = "Define what attibutes for this fixture will default to."

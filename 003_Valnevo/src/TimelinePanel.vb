@@ -1540,7 +1540,7 @@ Partial Public Class TimelinePanel
         ' TimeHandler.time.
         If cursorTime > timeOffset Then
             'flash cursor if it's active
-            If TimeHandler.state = TimeHandler.pState.Active Then
+            If TimeHandler.state = TimeHandler.playState.Playing Then
                 ' CInt rounds half to even, so Millisecond / 500 gives 0 for 0 to 250, 1 for 251
                 ' to 749 and 2 for 750 to 999. The bright line shows in the outer parts of each
                 ' second and the dim one in the middle. The flash only changes when the panel

@@ -25,7 +25,7 @@ Partial Class colorDialog
         Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
-        Me.clrPicker = New Valnevo.colorPicker()
+        Me.clrPicker = New Valnevo.ColorPickerPanel()
         Me.TableLayoutPanel1.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -96,6 +96,6 @@ Partial Class colorDialog
     Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
     Friend WithEvents OK_Button As System.Windows.Forms.Button
     Friend WithEvents Cancel_Button As System.Windows.Forms.Button
-    Friend WithEvents clrPicker As Valnevo.colorPicker
+    Friend WithEvents clrPicker As Valnevo.ColorPickerPanel
 
 End Class

@@ -44,7 +44,7 @@ Public Class effectFolderDialog
     End Sub
     Private Sub buildEffectList(ByVal node As TreeNode, ByVal path As String)
         Dim dirs = My.Computer.FileSystem.GetDirectories(path)
-        For Each dir In dirs
+        For Each dir As String In dirs
 
             Dim child As New TreeNode
             child.Text = dir.Split("\")(dir.Split("\").Length - 1)

@@ -101,7 +101,7 @@ Public Class palette
             End If
         Next
         ' Transitions are queued for all groups first and only added once the loop has finished.
-        For Each data In transitionList
+        For Each data As Group.transitionData In transitionList
             ShowManager.transitions.addTransition(data.grp, data.parent, data.attribute, 3.0, data.value, True, data.paletteID)
         Next
     End Sub
