@@ -312,7 +312,7 @@ Public Class FileIO
             zip1.AddDirectory(Common.App_Data() & "backupTEMP")
             ' Now.ToString follows the current culture and may contain ":" and "/", which file
             ' names cannot hold.
-            Dim path As String = Common.App_Data() & "backups\" & Now.ToString().Replace(":", "_").Replace("/", "-") & ".zip"
+            Dim path As String = Common.App_Data() & "Backups\" & Now.ToString().Replace(":", "_").Replace("/", "-") & ".zip"
             zip1.Save(path)
             My.Computer.FileSystem.DeleteDirectory(Common.App_Data() & "backupTEMP", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
         End Using
@@ -348,7 +348,7 @@ Public Class FileIO
                 Dim audioFiles As List(Of String) = showManager.getAllAudioFiles()
                 For Each audio In audioFiles
                     If My.Computer.FileSystem.FileExists(audio) Then
-                        My.Computer.FileSystem.CopyFile(audio, Common.App_Data() + "show\bundle\Audio\" + Path.GetFileName(audio), True)
+                        My.Computer.FileSystem.CopyFile(audio, Common.App_Data() + "show\bundle\audio\" + Path.GetFileName(audio), True)
                     End If
 
                     ' A .wfm file with the same base name beside the audio file is included when
@@ -356,13 +356,13 @@ Public Class FileIO
                     Dim waveFile As String = Path.GetDirectoryName(audio) + "\" + Path.GetFileNameWithoutExtension(audio) + ".wfm"
 
                     If My.Computer.FileSystem.FileExists(waveFile) Then
-                        My.Computer.FileSystem.CopyFile(waveFile, Common.App_Data() + "show\bundle\Audio\" + Path.GetFileName(waveFile), True)
+                        My.Computer.FileSystem.CopyFile(waveFile, Common.App_Data() + "show\bundle\audio\" + Path.GetFileName(waveFile), True)
                     End If
                 Next
 
                 Dim effectFiles As List(Of String) = showManager.getAllEffectFiles()
                 For Each effectFile In effectFiles
-                    My.Computer.FileSystem.CopyFile(Common.App_Data() + "effects\" + effectFile, Common.App_Data() + "show\bundle\Effects\" + effectFile, True)
+                    My.Computer.FileSystem.CopyFile(Common.App_Data() + "effects\" + effectFile, Common.App_Data() + "show\bundle\effects\" + effectFile, True)
                 Next
 
                 Dim profileFiles As List(Of String) = showManager.getAllProfileFiles()
@@ -376,7 +376,7 @@ Public Class FileIO
                 zip1.Save(bundleName)
                 ' Removing the bundle folder returns the show folder to its normal contents for
                 ' later SaveAsZipped calls.
-                My.Computer.FileSystem.DeleteDirectory(Common.App_Data() + "Show\bundle", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+                My.Computer.FileSystem.DeleteDirectory(Common.App_Data() + "show\bundle", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
             End Using
         End If
     End Sub
@@ -454,7 +454,7 @@ Public Class FileIO
 
         ' The bundle folder is removed before loadShow, so its copies are not part of the show
         ' folder.
-        My.Computer.FileSystem.DeleteDirectory(Common.App_Data() + "Show\bundle", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+        My.Computer.FileSystem.DeleteDirectory(Common.App_Data() + "show\bundle", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
 
         showManager.loadShow()
         LoadGroups(ef, dmxOut)

@@ -144,12 +144,12 @@ Public Class ScriptingAPI
         ' Cleared first so reloading does not duplicate add-ons in any list.
         clearAddons()
 
-        If My.Computer.FileSystem.DirectoryExists(Common.App_Data() & "Addons\") = False Then
+        If My.Computer.FileSystem.DirectoryExists(Common.App_Data() & "addons\") = False Then
             ' The first run copies the bundled add-ons into the app data folder.
-            My.Computer.FileSystem.CopyDirectory(Common.App_Path() & "Addons\", Common.App_Data() & "Addons\")
+            My.Computer.FileSystem.CopyDirectory(Common.App_Path() & "Addons\", Common.App_Data() & "addons\")
         End If
         Dim addonFolders As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
-        addonFolders = My.Computer.FileSystem.GetDirectories(Common.App_Data() & "Addons\")
+        addonFolders = My.Computer.FileSystem.GetDirectories(Common.App_Data() & "addons\")
         Dim enabledAddons As List(Of String) = showManager.settings.getEnabledAddons()
         For i = 0 To addonFolders.Count - 1
             ' Only folders containing base.py count as add-ons. One that fails to load is logged

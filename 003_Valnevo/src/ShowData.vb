@@ -222,7 +222,7 @@ Public Class ShowData
     End Function
 
     Public Sub getNewCuelists()
-        Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles((common.App_Data() & "Show\Cues\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
+        Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles((common.App_Data() & "show\cues\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
         SyncLock cueSyncObject
             For f = 0 To files.Count - 1
                 Dim found As Boolean = False
@@ -537,7 +537,7 @@ Public Class ShowData
     End Function
 
     Public Sub importCuelist(path As String)
-        Dim name As String = (common.App_Data & "Show\Cues\" & IO.Path.GetFileName(path))
+        Dim name As String = (common.App_Data & "show\cues\" & IO.Path.GetFileName(path))
 
         ' Repeats until the name is free, so CopyFile with overwrite False never meets an existing
         ' file.
@@ -685,7 +685,7 @@ Public Class ShowData
         bindingContainers.Clear()
 
         For Each s In settings.enabledBindingMaps
-            Dim path As String = "bindings\" & s & ".xml"
+            Dim path As String = "Bindings\" & s & ".xml"
             If My.Computer.FileSystem.FileExists(common.App_Data() & path) Then
                 Dim b As New BindingNodeContainer
                 b.loadNodes(path)

@@ -3,10 +3,10 @@ Public Class cuelistSelectionDialog
     Public Sub New(Text As String)
         InitializeComponent()
         Value = Text
-        For Each file As String In My.Computer.FileSystem.GetFiles(App_Data() & "Show\Cues\")
+        For Each file As String In My.Computer.FileSystem.GetFiles(App_Data() & "show\cues\")
             ' Strips the Cues folder prefix and the last four characters, so a three-letter
             ' extension and its dot are dropped.
-            Dim entryName As String = file.Substring((App_Data() & "Show\Cues\").Length, file.Length - ((App_Data() & "Show\Cues\").Length) - 4)
+            Dim entryName As String = file.Substring((App_Data() & "show\cues\").Length, file.Length - ((App_Data() & "show\cues\").Length) - 4)
             lstCuelists.Items.Add(entryName)
             If entryName = Text Then
                 lstCuelists.SelectedIndex = lstCuelists.Items.Count - 1

@@ -44,38 +44,38 @@ Namespace My
             ' show is unpacked.
             If (Not My.Computer.FileSystem.DirectoryExists(App_Data())) Then
                 My.Computer.FileSystem.CreateDirectory(App_Data())
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Effects")
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Profiles")
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Show")
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Show\Cues")
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "effects")
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "profiles")
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "show")
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "show\cues")
                 My.Computer.FileSystem.CreateDirectory(App_Data() & "Bindings")
-                My.Computer.FileSystem.CopyDirectory(App_Path() & "Effects", App_Data() & "Effects")
-                My.Computer.FileSystem.CopyDirectory(App_Path() & "Profiles", App_Data() & "Profiles")
+                My.Computer.FileSystem.CopyDirectory(App_Path() & "Effects", App_Data() & "effects")
+                My.Computer.FileSystem.CopyDirectory(App_Path() & "Profiles", App_Data() & "profiles")
                 My.Computer.FileSystem.CopyDirectory(App_Path() & "Bindings", App_Data & "Bindings")
                 LoadZipped()
             End If
 
             ' These checks repair a partly missing tree. A missing Show or Cues folder also brings
             ' back the default show.
-            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "Show")) Then
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Show")
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Show\Cues")
+            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "show")) Then
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "show")
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "show\cues")
                 LoadZipped()
             End If
 
-            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "Show\Cues")) Then
-                My.Computer.FileSystem.CreateDirectory(App_Data() & "Show\Cues")
+            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "show\cues")) Then
+                My.Computer.FileSystem.CreateDirectory(App_Data() & "show\cues")
                 LoadZipped()
             End If
 
             ' Defaults are copied only when the whole folder is missing, so existing user files
             ' are never replaced here.
-            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "Effects")) Then
-                My.Computer.FileSystem.CopyDirectory(App_Path() & "Effects", App_Data() & "Effects")
+            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "effects")) Then
+                My.Computer.FileSystem.CopyDirectory(App_Path() & "Effects", App_Data() & "effects")
             End If
 
-            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "Profiles")) Then
-                My.Computer.FileSystem.CopyDirectory(App_Path() & "Profiles", App_Data() & "Profiles")
+            If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "profiles")) Then
+                My.Computer.FileSystem.CopyDirectory(App_Path() & "Profiles", App_Data() & "profiles")
             End If
 
             If (Not My.Computer.FileSystem.DirectoryExists(App_Data() & "Bindings")) Then
@@ -99,12 +99,12 @@ Namespace My
                 If MsgBox("Are you sure you want to reset to install settings? This will remove any user data, and reset Valnevo to it's original install settings.", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     My.Computer.FileSystem.DeleteDirectory(App_Data(), Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
                     My.Computer.FileSystem.CreateDirectory(App_Data())
-                    My.Computer.FileSystem.CreateDirectory(App_Data() & "Effects")
-                    My.Computer.FileSystem.CreateDirectory(App_Data() & "Profiles")
-                    My.Computer.FileSystem.CreateDirectory(App_Data() & "Show")
-                    My.Computer.FileSystem.CreateDirectory(App_Data() & "Show\Cues")
-                    My.Computer.FileSystem.CopyDirectory(App_Path() & "Effects", App_Data() & "Effects")
-                    My.Computer.FileSystem.CopyDirectory(App_Path() & "Profiles", App_Data() & "Profiles")
+                    My.Computer.FileSystem.CreateDirectory(App_Data() & "effects")
+                    My.Computer.FileSystem.CreateDirectory(App_Data() & "profiles")
+                    My.Computer.FileSystem.CreateDirectory(App_Data() & "show")
+                    My.Computer.FileSystem.CreateDirectory(App_Data() & "show\cues")
+                    My.Computer.FileSystem.CopyDirectory(App_Path() & "Effects", App_Data() & "effects")
+                    My.Computer.FileSystem.CopyDirectory(App_Path() & "Profiles", App_Data() & "profiles")
                     LoadZipped()
                 End If
             End If
