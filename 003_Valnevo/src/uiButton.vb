@@ -27,7 +27,7 @@ Public Class uiButton
             path.AddArc(Bounds.X + Bounds.Width - off, Bounds.Y, off, off, 270, 90)
             path.AddArc(Bounds.X + Bounds.Width - off, Bounds.Y + Bounds.Height - off, off, off, 0, 90)
             path.AddArc(Bounds.X, Bounds.Y + Bounds.Height - off, off, off, 90, 90)
-            path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - off, Bounds.X, Bounds.Y + off / 2)
+            path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - off, Bounds.X, CInt(Bounds.Y + off / 2))
             If Not buttonDown Then
                 If mouseHover Then
                     Dim col = uiElements.ContentLight.Color

@@ -34,7 +34,7 @@ Public Class uiDoubleToggle
             path.AddArc(Bounds.X + Bounds.Width - dia, Bounds.Y, dia, dia, 270, 90)
             path.AddArc(Bounds.X + Bounds.Width - dia, Bounds.Y + Bounds.Height - dia, dia, dia, 0, 90)
             path.AddArc(Bounds.X, Bounds.Y + Bounds.Height - dia, dia, dia, 90, 90)
-            path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - dia, Bounds.X, Bounds.Y + dia / 2)
+            path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - dia, Bounds.X, CInt(Bounds.Y + dia / 2))
 
             Dim backBrush As SolidBrush
             Dim fontBrush As SolidBrush

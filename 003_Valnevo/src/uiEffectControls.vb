@@ -57,7 +57,7 @@ Public Class uiEffectControls
                     Select Case obj.type
                         Case EffectUI.uiType.Fader
                             control = New uiFader(Parent)
-                        Case EffectUI.uiType.Toggle
+                        Case EffectUI.uiType.Switch
                             control = New uiDoubleToggle(Parent)
                         Case EffectUI.uiType.Tempo
                             control = New uiTempo(Parent)

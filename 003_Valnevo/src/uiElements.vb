@@ -42,7 +42,7 @@ Public Class uiFader
         p.AddArc(Bounds.X + Bounds.Width - cornerRadius, Bounds.Y, cornerRadius, cornerRadius, 270, 90)
         p.AddArc(Bounds.X + Bounds.Width - cornerRadius, Bounds.Y + Bounds.Height - cornerRadius, cornerRadius, cornerRadius, 0, 90)
         p.AddArc(Bounds.X, Bounds.Y + Bounds.Height - cornerRadius, cornerRadius, cornerRadius, 90, 90)
-        p.AddLine(Bounds.X, Bounds.Y + Bounds.Height - cornerRadius, Bounds.X, Bounds.Y + cornerRadius / 2)
+        p.AddLine(Bounds.X, Bounds.Y + Bounds.Height - cornerRadius, Bounds.X, CInt(Bounds.Y + cornerRadius / 2))
 
         ' A GraphicsPath fills in Alternate mode by default. Where this rectangle overlaps the
         ' rounded outline the two cancel, so FillPath paints only the corners outside the
@@ -64,7 +64,7 @@ Public Class uiFader
         b_roundSquare.AddArc(Bounds.X + Bounds.Width - cornerRadius, Bounds.Y, cornerRadius, cornerRadius, 270, 90)
         b_roundSquare.AddArc(Bounds.X + Bounds.Width - cornerRadius, Bounds.Y + Bounds.Height - cornerRadius, cornerRadius, cornerRadius, 0, 90)
         b_roundSquare.AddArc(Bounds.X, Bounds.Y + Bounds.Height - cornerRadius, cornerRadius, cornerRadius, 90, 90)
-        b_roundSquare.AddLine(Bounds.X, Bounds.Y + Bounds.Height - cornerRadius, Bounds.X, Bounds.Y + cornerRadius / 2)
+        b_roundSquare.AddLine(Bounds.X, Bounds.Y + Bounds.Height - cornerRadius, Bounds.X, CInt(Bounds.Y + cornerRadius / 2))
 
         Dim bg As SolidBrush
         If mouseHover Then

@@ -41,7 +41,7 @@ Partial Public Class uiNumericUpDown
         path.AddArc(Bounds.X + Bounds.Width - roundRad, Bounds.Y, roundRad, roundRad, 270, 90)
         path.AddArc(Bounds.X + Bounds.Width - roundRad, Bounds.Y + Bounds.Height - roundRad, roundRad, roundRad, 0, 90)
         path.AddArc(Bounds.X, Bounds.Y + Bounds.Height - roundRad, roundRad, roundRad, 90, 90)
-        path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - roundRad, Bounds.X, Bounds.Y + roundRad / 2)
+        path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - roundRad, Bounds.X, CInt(Bounds.Y + roundRad / 2))
 
         ' The border is stroked before the fill, so only its outer half stays visible. The focused
         ' width of 3 stands out more than the unfocused 2.

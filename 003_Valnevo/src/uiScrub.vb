@@ -66,7 +66,7 @@ Public Class uiScrub
         gpBorder.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y, radius, radius, 270, 90)
         gpBorder.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y + Bounds.Height - radius, radius, radius, 0, 90)
         gpBorder.AddArc(Bounds.X, Bounds.Y + Bounds.Height - radius, radius, radius, 90, 90)
-        gpBorder.AddLine(Bounds.X, Bounds.Y + (Bounds.Height - radius), Bounds.X, Bounds.Y + (radius / 2))
+        gpBorder.AddLine(Bounds.X, Bounds.Y + (Bounds.Height - radius), Bounds.X, CInt(Bounds.Y + (radius / 2)))
         gpBorder.AddRectangle(Bounds)
         Dim pointValue As Integer = (Bounds.X + Bounds.Width / 2)
         rc = New Rectangle(pointValue, Y, 0, Height)
@@ -84,7 +84,7 @@ Public Class uiScrub
         gpFill.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y, radius, radius, 270, 90)
         gpFill.AddArc(Bounds.X + Bounds.Width - radius, Bounds.Y + Bounds.Height - radius, radius, radius, 0, 90)
         gpFill.AddArc(Bounds.X, Bounds.Y + Bounds.Height - radius, radius, radius, 90, 90)
-        gpFill.AddLine(Bounds.X, Bounds.Y + (Bounds.Height - radius), Bounds.X, Bounds.Y + (radius / 2))
+        gpFill.AddLine(Bounds.X, Bounds.Y + (Bounds.Height - radius), Bounds.X, CInt(Bounds.Y + (radius / 2)))
         If mouseHover Then
             fillBrush = ControlSelect
         Else

@@ -35,7 +35,7 @@ Partial Public Class uiTextBox
         gp.AddArc(Bounds.X + Bounds.Width - CornerSize, Bounds.Y + Bounds.Height - CornerSize, CornerSize, CornerSize, 0, 90)
         gp.AddArc(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, CornerSize, CornerSize, 90, 90)
         ' Closes the outline along the left edge between the bottom-left and top-left arcs.
-        gp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, Bounds.X, Bounds.Y + (CornerSize / 2))
+        gp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, Bounds.X, CInt(Bounds.Y + (CornerSize / 2)))
 
         If Focused Then
             gr.DrawPath(New Pen(uiElements.ControlSelect, 3), gp)

@@ -48,7 +48,7 @@ Public Class uiToggle
             gp.AddArc(Bounds.X + Bounds.Width - CornerSize, Bounds.Y, CornerSize, CornerSize, 270, 90)
             gp.AddArc(Bounds.X + Bounds.Width - CornerSize, Bounds.Y + Bounds.Height - CornerSize, CornerSize, CornerSize, 0, 90)
             gp.AddArc(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, CornerSize, CornerSize, 90, 90)
-            gp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, Bounds.X, Bounds.Y + (CornerSize / 2))
+            gp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, Bounds.X, CInt(Bounds.Y + (CornerSize / 2)))
 
             Dim bgBrush As SolidBrush
             Dim fgBrush As SolidBrush

@@ -111,5 +111,50 @@ Public Class wingSetup
 
     End Sub
 
+    ''' <summary>
+    ''' Lays the wing out inside a margin of drawMargin of the panel's size: the LCD along the top with
+    ''' its 16 slots in two rows, the 12 encoders below it, the 22 buttons in two rows under them, and
+    ''' the big button on the right (the counts of the wing's SerialOutput). The elements keep their
+    ''' commands; only their bounds change.
+    ''' </summary>
+    Private Sub buildUI()
+        Dim area As New Rectangle(CInt(Width * drawMargin), CInt(Height * drawMargin), CInt(Width * (1 - drawMargin * 2)), CInt(Height * (1 - drawMargin * 2)))
+        Dim rowHeight As Integer = area.Height \ 5
+        Dim padsWidth As Integer = area.Width - rowHeight * 2
+
+        LCDBounds.Clear()
+        LCDBounds.Add(New Rectangle(area.X, area.Y, padsWidth, rowHeight * 2))
+        placeElements(LCDSlots, 16, 8, LCDBounds(0), False)
+        placeElements(Encoders, 12, 12, New Rectangle(area.X, area.Y + rowHeight * 2, padsWidth, rowHeight), True)
+        placeElements(Buttons, 22, 11, New Rectangle(area.X, area.Y + rowHeight * 3, padsWidth, rowHeight * 2), False)
+
+        Dim bigSize As Integer = Math.Max(rowHeight * 2 - 8, 0)
+        bigButton.bounds = New Rectangle(area.Right - rowHeight - bigSize \ 2, area.Y + rowHeight * 4 - bigSize \ 2, bigSize, bigSize)
+    End Sub
+
+    ''' <summary>
+    ''' Puts count elements in a grid of the given columns over the area, adding those the list lacks;
+    ''' round elements are centred squares in their cells.
+    ''' </summary>
+    Private Sub placeElements(elements As List(Of wingElement), count As Integer, columns As Integer, area As Rectangle, round As Boolean)
+        Dim rows As Integer = CInt(Math.Ceiling(count / columns))
+        Dim cellWidth As Integer = area.Width \ columns
+        Dim cellHeight As Integer = area.Height \ rows
+        While elements.Count < count
+            elements.Add(New wingElement With {.command = ""})
+        End While
+        For i = 0 To count - 1
+            Dim cell As New Rectangle(area.X + (i Mod columns) * cellWidth, area.Y + (i \ columns) * cellHeight, cellWidth, cellHeight)
+            cell.Inflate(-4, -4)
+            If round Then
+                Dim side As Integer = Math.Min(cell.Width, cell.Height)
+                cell = New Rectangle(cell.X + (cell.Width - side) \ 2, cell.Y + (cell.Height - side) \ 2, side, side)
+            End If
+            Dim element As wingElement = elements(i)
+            element.bounds = cell
+            elements(i) = element
+        Next
+    End Sub
+
     Dim drawMargin As Double = 0.1
 End Class

@@ -1,0 +1,121 @@
+Imports System.Reflection
+
+''' <summary>
+''' The stand-alone audio player, driven as a user drives it: a file dropped on it, its buttons
+''' clicked and its position fader pressed. What it shows (the fader) is read after each paint.
+''' </summary>
+Public Class AudioPlayerTests
+
+    ''' <summary>
+    ''' The player with its input and paint reachable, as the window would deliver them.
+    ''' </summary>
+    Private Class Player
+        Inherits audioPlayer
+
+        Public Sub Drop(file As String, ByRef effect As DragDropEffects)
+            Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, {file}), 0, 10, 10, DragDropEffects.All, DragDropEffects.None)
+            OnDragEnter(e)
+            effect = e.Effect
+            If e.Effect <> DragDropEffects.None Then OnDragDrop(e)
+        End Sub
+
+        ''' <summary>
+        ''' Clicks the middle of the named element (the elements are laid out as the player paints).
+        ''' </summary>
+        Public Sub Click(element As String)
+            Dim b As Rectangle = Part(element).Bounds
+            Dim e As New MouseEventArgs(MouseButtons.Left, 1, b.X + b.Width \ 2, b.Y + b.Height \ 2, 0)
+            OnMouseDown(e)
+            OnMouseUp(e)
+            OnMouseClick(e)
+        End Sub
+
+        ''' <summary>
+        ''' Paints the player and returns where its fader shows the track to be (0 to 1).
+        ''' </summary>
+        Public Function Shown() As Double
+            Using bmp As New Bitmap(Width, Height), gr As Graphics = Graphics.FromImage(bmp)
+                OnPaint(New PaintEventArgs(gr, ClientRectangle))
+            End Using
+            Return DirectCast(Part("progressFader"), uiFader).Value
+        End Function
+
+        ''' <summary>
+        ''' Paints until the fader shows the track past the given point (the sound output moves on a
+        ''' pool thread, which a busy test run may start late); gives up after five seconds.
+        ''' </summary>
+        Public Function ShownPast(point As Double) As Double
+            Dim clock As Stopwatch = Stopwatch.StartNew()
+            Dim at As Double = Shown()
+            While at <= point AndAlso clock.ElapsedMilliseconds < 5000
+                Threading.Thread.Sleep(20)
+                at = Shown()
+            End While
+            Return at
+        End Function
+
+        Public Function Part(name As String) As BaseControl
+            Return DirectCast(GetType(audioPlayer).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Me), BaseControl)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Ten seconds of a 440 Hz tone, 16-bit stereo at 44.1 kHz.
+    ''' </summary>
+    Private Shared Function MakeWav() As String
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".wav")
+        Dim frames As Integer = 441000
+        Using w As New IO.BinaryWriter(IO.File.Create(path))
+            w.Write(Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + frames * 4) : w.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(2)) : w.Write(44100) : w.Write(44100 * 4) : w.Write(CShort(4)) : w.Write(CShort(16))
+            w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(frames * 4)
+            For i As Integer = 0 To frames - 1
+                Dim s As Short = CShort(8000 * Math.Sin(2 * Math.PI * 440 * i / 44100))
+                w.Write(s) : w.Write(s)
+            Next
+        End Using
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub DroppedFilePlaysPausesSeeksAndStops()
+        Dim wav As String = MakeWav()
+        Using player As New Player With {.Size = New Size(400, 60)}
+            Dim effect As DragDropEffects
+            player.Drop(wav, effect)
+            Assert.Equal(DragDropEffects.All, effect)
+            Assert.Equal(0, player.Shown())
+
+            player.Click("playAudioButton")
+            ' A fifth of a second of a ten-second track is 0.02.
+            Assert.True(player.ShownPast(0.02) > 0.02)
+
+            player.Click("playAudioButton")
+            Dim paused As Double = player.Shown()
+            Threading.Thread.Sleep(300)
+            Assert.Equal(paused, player.Shown(), 3)
+
+            player.Click("progressFader")
+            Dim sought As Double = player.Shown()
+            Assert.InRange(sought, 0.45, 0.55)
+
+            player.Click("playAudioButton")
+            Assert.True(player.ShownPast(sought) > sought)
+            player.Click("stopAudioButton")
+            Dim stopped As Double = player.Shown()
+            Threading.Thread.Sleep(300)
+            Assert.Equal(stopped, player.Shown(), 3)
+        End Using
+        IO.File.Delete(wav)
+    End Sub
+
+    <Fact>
+    Public Sub DropOfAnotherKindOfFileIsRefused()
+        Using player As New Player With {.Size = New Size(400, 60)}
+            Dim effect As DragDropEffects
+            player.Drop("/tmp/notes.txt", effect)
+            Assert.Equal(DragDropEffects.None, effect)
+        End Using
+    End Sub
+
+End Class
