@@ -24,7 +24,12 @@ Public Class AttributeList
         Return New AttributeData(type)
     End Function
 
+    ''' <summary>
+    ''' An index past the end gives a new entry that is not stored: Group.setProfile resets the
+    ''' group's lists by the new profile's defaults before it remakes them with the profile's types.
+    ''' </summary>
     Public Function getAttributeByIndex(ByVal index As Integer) As AttributeData
+        If index >= attributes.Count Then Return New AttributeData(-1)
         Return attributes(index)
     End Function
 

@@ -27,6 +27,7 @@ Public Class profileDialog
         ' Slashes are refused so the name cannot add folder levels below the model folder.
         If txtProfile.Text.Contains("\") Or txtProfile.Text.Contains("/") Then
             MsgBox("Invalid Filename")
+            Exit Sub
         Else
             ' Example: "MakerA", "Spot" and "Wash1" give "profiles\MakerA\Spot\Wash1". ".xml" is
             ' appended only for the check.
@@ -35,6 +36,7 @@ Public Class profileDialog
                 ProfileName = p
             Else
                 MsgBox("Invalid Filename")
+                Exit Sub
             End If
         End If
 
@@ -60,15 +62,14 @@ Public Class profileDialog
     Private Sub loadManufacturers()
         cmbManufacturer.Items.Clear()
         For Each dir As String In My.Computer.FileSystem.GetDirectories(common.App_Data & "profiles")
-            ' The last backslash segment is the folder name, e.g. "...\profiles\MakerA" gives
-            ' "MakerA".
-            cmbManufacturer.Items.Add(dir.Split("\")(dir.Split("\").Length - 1))
+            ' The folder name, e.g. "...\profiles\MakerA" gives "MakerA".
+            cmbManufacturer.Items.Add(IO.Path.GetFileName(dir))
         Next
     End Sub
     Private Sub loadModels(path As String)
         cmbModel.Items.Clear()
         For Each dir As String In My.Computer.FileSystem.GetDirectories(path)
-            cmbModel.Items.Add(dir.Split("\")(dir.Split("\").Length - 1))
+            cmbModel.Items.Add(IO.Path.GetFileName(dir))
         Next
     End Sub
     Private Sub cmbManufacturer_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbManufacturer.SelectedIndexChanged
