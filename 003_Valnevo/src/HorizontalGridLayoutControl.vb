@@ -29,7 +29,8 @@ Public Class HorizontalGridLayoutControl
         Dim minWidth As Integer = 60
         ' With 500 left for 3 sharing controls and Margin 5, each one gets CInt(166.67) - 10 = 157
         ' wide.
-        Dim ctSize As New Size(CInt(grWidth / ctNum) - (Margin * 2), (Me.Height - (Margin * 2)))
+        ' With no control left to share the width (an empty grid), nothing is divided by zero.
+        Dim ctSize As New Size(CInt(grWidth / Math.Max(ctNum, 1)) - (Margin * 2), (Me.Height - (Margin * 2)))
         ' The floor can push later controls past the right edge, where they are hidden below.
         If ctSize.Width < minWidth Then ctSize = New Size(minWidth - (Margin * 2), (Me.Height - (Margin * 2)))
 

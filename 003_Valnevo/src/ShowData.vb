@@ -297,10 +297,9 @@ Public Class ShowData
                 For f = 0 To files.Count - 1
                     data.Add(New cueDataContainer(New Cue("Timeline"), New List(Of CommandMarker), New List(Of AudioProvider)))
                     index = f
-                    ' All files come from one folder, so the segment count of the first path picks
-                    ' the file name out of each. Example: "C:\x\show\cues\Main.xml" gives
-                    ' "Main.xml".
-                    Me.files.LoadCues(files(f).Split("\"c)(files(0).Split("\"c).Length - 1), "")
+                    ' Example: "C:\x\show\cues\Main.xml" gives "Main.xml", whichever separator the
+                    ' file system returns.
+                    Me.files.LoadCues(IO.Path.GetFileName(files(f)), "")
                 Next
             Else
                 data.Add(New cueDataContainer(New Cue("Timeline"), New List(Of CommandMarker), New List(Of AudioProvider)))

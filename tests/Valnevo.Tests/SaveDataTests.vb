@@ -1,0 +1,25 @@
+''' <summary>
+''' A panel's saveData saves, through the running show's files, the part of the show it names and
+''' no other.
+''' </summary>
+Public Class SaveDataTests
+
+    <Fact>
+    Public Sub SaveDataSavesThePartItNames()
+        ' The show's background workers run for the program's life: with no synchronization
+        ' context, xunit does not wait for them to end.
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        Dim show As String = Common.App_Data() & "show\"
+        IO.Directory.CreateDirectory(show)
+        Dim files As New FileIO(Nothing)
+        Dim model As New ShowData(files)
+        Container.showFiles = files
+        Using panel As New Container
+            panel.saveData("Palette Updated", FileIO.saveType.palette)
+        End Using
+        Assert.True(IO.File.Exists(show & "palettes.xml"))
+        Assert.False(IO.File.Exists(show & "groups.xml"))
+        Assert.False(IO.File.Exists(show & "interface.xml"))
+    End Sub
+
+End Class
