@@ -657,12 +657,22 @@ Public Class MainUIForm
         cueManager.UpdateCuePaletteData(p)
     End Sub
 
+    ''' <summary>
+    ''' An effect from the library starts disabled; applied from the panel, it runs at once.
+    ''' </summary>
     Private Sub effectView_EffectSelected(path As String, name As String) Handles effectView.EffectSelected
         showManager.Effects.addEffect(New List(Of Group)(selection), path, name)
+        Dim added As List(Of EffectData) = showManager.Effects.getAllEffectData()
+        showManager.Effects.setEffectEnabled(added(added.Count - 1).id, True)
     End Sub
 
+    ''' <summary>
+    ''' An effect handed back by an editor runs on the selection, or where the editor put it when
+    ''' nothing is selected.
+    ''' </summary>
     Private Sub effectView_EffectApplied(ef As Effect) Handles effectView.EffectApplied
         showManager.Effects.addEffect(ef)
+        If selection.Count > 0 Then showManager.Effects.setEffectGroups(ef.id, New List(Of Group)(selection))
     End Sub
 #End Region
 
