@@ -185,7 +185,7 @@ Public Class Addon
         Catch ex As System.Exception
             Dim traces As DynamicStackFrame() = IronPython.Runtime.Operations.PythonOps.GetDynamicStackFrames(ex)
             Console.WriteLine(ex.Message)
-            Console.WriteLine(traces(0))
+            If traces IsNot Nothing AndAlso traces.Length > 0 Then Console.WriteLine(traces(0))
         End Try
     End Sub
 
@@ -198,7 +198,7 @@ Public Class Addon
         Catch ex As System.Exception
             Dim traces As DynamicStackFrame() = IronPython.Runtime.Operations.PythonOps.GetDynamicStackFrames(ex)
             Console.WriteLine(ex.Message)
-            Console.WriteLine(traces(0))
+            If traces IsNot Nothing AndAlso traces.Length > 0 Then Console.WriteLine(traces(0))
         End Try
     End Sub
 

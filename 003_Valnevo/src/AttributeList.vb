@@ -24,7 +24,13 @@ Public Class AttributeList
         Return New AttributeData(type)
     End Function
 
+    ''' <summary>
+    ''' A position past the end gives an entry that is not stored, as getAttribute does for a
+    ''' missing type: Group.setProfile clears its old lists by the new profile's defaults before it
+    ''' makes the new lists.
+    ''' </summary>
     Public Function getAttributeByIndex(ByVal index As Integer) As AttributeData
+        If index >= attributes.Count Then Return New AttributeData(-1)
         Return attributes(index)
     End Function
 

@@ -337,7 +337,6 @@ Public Class Profile
                 End If
             End If
 
-            profileFailed = False
         Catch
             profileFailed = True
         End Try
@@ -396,7 +395,7 @@ Public Class Profile
             Dim frames() As Microsoft.Scripting.Runtime.DynamicStackFrame = IronPython.Runtime.Operations.PythonOps.GetDynamicStackFrames(e)
 
             Console.WriteLine(e.Message)
-            Console.WriteLine(frames(0))
+            If frames IsNot Nothing AndAlso frames.Length > 0 Then Console.WriteLine(frames(0))
             profileFailed = True
         End Try
 
