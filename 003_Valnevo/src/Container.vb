@@ -414,6 +414,26 @@ Public Class Container
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' The elements ask for repaints from timer, worker and MIDI threads (a binding's highlight, a
+    ''' fade, a gated value); the window's thread does the repaint.
+    ''' </summary>
+    Public Overloads Sub Invalidate()
+        If Not InvokeRequired Then
+            MyBase.Invalidate()
+        ElseIf IsHandleCreated Then
+            BeginInvoke(New MethodInvoker(Sub() MyBase.Invalidate()))
+        End If
+    End Sub
+
+    Public Overloads Sub Invalidate(ByVal rc As Rectangle)
+        If Not InvokeRequired Then
+            MyBase.Invalidate(rc)
+        ElseIf IsHandleCreated Then
+            BeginInvoke(New MethodInvoker(Sub() MyBase.Invalidate(rc)))
+        End If
+    End Sub
+
     Private Sub container_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Disposed
         redrawTimer.Dispose()
         toolTipTimer.Dispose()

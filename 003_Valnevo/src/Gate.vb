@@ -1,7 +1,9 @@
 ''' <summary>
 ''' Passes values on at a limited rate: ValueChanged is raised at most once per interval, with the
-''' latest value set. The first value after a quiet interval goes out at once, on the setter's
-''' thread; values set within the interval wait for its end and go out from a timer thread.
+''' latest value set. The first value after a quiet interval goes out at once; values set within the
+''' interval wait for its end. The event is raised on the thread that made the gate, through its
+''' synchronization context (the window's, for a control), since its handlers repaint controls; a
+''' gate made without one raises on the setter's or a timer thread.
 ''' </summary>
 Public Class Gate(Of T)
     Private interval As Integer
@@ -10,6 +12,7 @@ Public Class Gate(Of T)
     Private clock As New Stopwatch
     Private timer As Threading.Timer
     Private syncObject As New Object
+    Private context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
 
     Public Event ValueChanged(sender As Object, value As T)
 
@@ -34,7 +37,7 @@ Public Class Gate(Of T)
                 End If
                 clock.Restart()
             End SyncLock
-            RaiseEvent ValueChanged(Me, v)
+            raise(v)
         End Set
     End Property
 
@@ -45,6 +48,14 @@ Public Class Gate(Of T)
             clock.Restart()
             v = _value
         End SyncLock
-        RaiseEvent ValueChanged(Me, v)
+        raise(v)
+    End Sub
+
+    Private Sub raise(ByVal v As T)
+        If context Is Nothing OrElse context Is Threading.SynchronizationContext.Current Then
+            RaiseEvent ValueChanged(Me, v)
+        Else
+            context.Post(Sub() RaiseEvent ValueChanged(Me, v), Nothing)
+        End If
     End Sub
 End Class

@@ -14,8 +14,8 @@ Public Class MainUIForm
     Public Shared abortStartup As Boolean = False
     Private Shared current As MainUIForm
 
-    Private files As FileIO
-    Private WithEvents showManager As ShowData
+    Friend files As FileIO
+    Friend WithEvents showManager As ShowData
     Private WithEvents cueManager As CueManagement
     Private WithEvents transport As TransportControls
     Private WithEvents groupManager As GroupManagement
@@ -38,7 +38,7 @@ Public Class MainUIForm
     Private WithEvents secondaryAttr As SecondaryAttributesPanel
     Private WithEvents dmxOutView As DMXViewPanel
     Private WithEvents cueButtons As CueControlsPanel
-    Private panels As New List(Of Container)
+    Friend panels As New List(Of Container)
 
     Private Const submasterCount As Integer = 64
 

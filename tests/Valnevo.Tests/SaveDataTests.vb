@@ -6,11 +6,7 @@ Public Class SaveDataTests
 
     <Fact>
     Public Sub SaveDataSavesThePartItNames()
-        ' The show's background workers run for the program's life: with no synchronization
-        ' context, xunit does not wait for them to end.
-        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-        Dim show As String = Common.App_Data() & "show\"
-        IO.Directory.CreateDirectory(show)
+        Dim show As String = NewAppData(False) & "show\"
         Dim files As New FileIO(Nothing)
         Dim model As New ShowData(files)
         Container.showFiles = files

@@ -1,0 +1,87 @@
+''' <summary>
+''' What the console's tests share. The program keeps its state in modules, shared members and the
+''' data folder, so the tests of this assembly run one at a time, each in a fresh App_Data.
+''' </summary>
+Public Module TestConsole
+
+    ''' <summary>
+    ''' Points App_Data at a new folder holding what a first run leaves there: the shipped profiles and,
+    ''' unless told otherwise, the default show.
+    ''' </summary>
+    Public Function NewAppData(Optional ByVal withDefaultShow As Boolean = True) As String
+        ' The show's background workers run for the program's life: with no synchronization
+        ' context, xunit does not wait for them to end.
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        ' Mono reads ApplicationData from XDG_CONFIG_HOME at each call.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()))
+        For Each folder In {"show\cues", "addons", "effects", "Bindings"}
+            My.Computer.FileSystem.CreateDirectory(App_Data() & folder)
+        Next
+        My.Computer.FileSystem.CopyDirectory(IO.Path.Combine(App_Path(), "Profiles"), App_Data() & "profiles")
+        If withDefaultShow Then
+            Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(IO.Path.Combine(App_Path(), "default.show"))
+                zip.ExtractAll(App_Data() & "show", Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
+            End Using
+        End If
+        Return App_Data()
+    End Function
+
+    ''' <summary>
+    ''' Starts the console on App_Data's show as My.Application does: its main window, shown, with the
+    ''' licence prompt skipped.
+    ''' </summary>
+    Public Function StartConsole() As MainUIForm
+        Answer(Of RegistrationDialog)(Sub(d) d.Cancel_Button.PerformClick())
+        Dim console As MainUIForm = Global.Valnevo.My.MyProject.Forms.MainUIForm
+        console.Show()
+        Dim waited As Stopwatch = Stopwatch.StartNew()
+        While Not shown(console) AndAlso waited.ElapsedMilliseconds < 20000
+            Application.DoEvents()
+        End While
+        Return console
+    End Function
+
+    Private Function shown(ByVal console As MainUIForm) As Boolean
+        Return console.Visible AndAlso Application.OpenForms.OfType(Of RegistrationDialog).Count = 0 AndAlso answering = 0
+    End Function
+
+    ''' <summary>
+    ''' Closes the window and ends its show's threads.
+    ''' </summary>
+    Public Sub CloseConsole(ByVal console As MainUIForm)
+        console.Close()
+        Application.DoEvents()
+    End Sub
+
+    Private answering As Integer
+
+    ''' <summary>
+    ''' Answers the next dialog of type T that opens on this thread (a modal dialog runs its own
+    ''' message loop, which keeps the timer going).
+    ''' </summary>
+    Public Sub Answer(Of T As Form)(ByVal act As Action(Of T))
+        answering += 1
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim dialog As T = Application.OpenForms.OfType(Of T).FirstOrDefault()
+                                   If dialog Is Nothing OrElse Not dialog.Visible Then Return
+                                   timer.Stop()
+                                   act(dialog)
+                                   answering -= 1
+                               End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Lets the window's thread work until the condition holds, or fails after the time given.
+    ''' </summary>
+    Public Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal milliseconds As Integer = 5000)
+        Dim waited As Stopwatch = Stopwatch.StartNew()
+        While Not condition()
+            If waited.ElapsedMilliseconds > milliseconds Then Throw New TimeoutException()
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+    End Sub
+
+End Module
