@@ -2141,7 +2141,7 @@ Partial Public Class TimelinePanel
         Dim sFiles() As String = e.Data.GetData("FileDrop", False)
         Dim i As Integer
 
-        Dim startTime As Double = pixelToTime(e.X)
+        Dim startTime As Double = pixelToTime(PointToClient(New Point(e.X, e.Y)).X)
         ' Files are laid end to end: each clip starts where the previous one ends.
         For i = 0 To sFiles.Length - 1
             Dim newTrack As New CSCoreAudioProvider(sFiles(i), showManager, startTime)
