@@ -53,39 +53,15 @@ Public Class MainUIForm
     End Sub
 
     ''' <summary>
-    ''' The start in the order the model needs it: the attribute registry before the first group,
-    ''' the outputs before the groups load their profiles, the submasters before groups.xml refers
-    ''' to them, the show before the panels that read it, and the output loop last.
+    ''' The start: the show, then its panels and their layout, then the output loop.
     ''' </summary>
     Private Sub startShow()
-        AttributeRegistry.initialize()
-        For Each a In AttributeRegistry.DefaultAttributeCategories
-            AttributeRegistry.registerAttribute(a.Attribute, a.Category)
-        Next
-
         files = New FileIO(Nothing)
-        showManager = New ShowData(files)
+        showManager = openShow(files)
         cueManager = showManager.cueManager
         transport = showManager.transport
         groupManager = showManager.groupManager
         selection = showManager.selectedGroups
-        ' Evaluation mode stays on until a key is registered.
-        showManager.EvaluationMode = True
-
-        showManager.outputData = New Output(showManager)
-        showManager.outputData.initDMX(showManager.settings.getUniverseCount())
-
-        For i As Integer = 0 To submasterCount - 1
-            Dim s As New Submaster
-            s.slot = i
-            showManager.addSubmaster(s)
-        Next
-
-        showManager.loadShow()
-        files.LoadGroups(showManager.Effects, showManager.outputData)
-        files.LoadPalettes()
-        showManager.palettes.CleanEmptyGroups()
-        BindingRegistry.RegisterDevices(showManager.settings)
         applySettings()
 
         createPanels()
@@ -101,6 +77,36 @@ Public Class MainUIForm
 
         outputTimer.Start()
     End Sub
+
+    ''' <summary>
+    ''' The show in the order the model needs it: the attribute registry before the first group, the
+    ''' outputs before the groups load their profiles, the submasters before groups.xml refers to
+    ''' them, and the binding devices before the maps that use them. Evaluation mode stays on until a
+    ''' key is registered.
+    ''' </summary>
+    Friend Shared Function openShow(ByVal files As FileIO) As ShowData
+        AttributeRegistry.initialize()
+        For Each a In AttributeRegistry.DefaultAttributeCategories
+            AttributeRegistry.registerAttribute(a.Attribute, a.Category)
+        Next
+
+        Dim show As New ShowData(files)
+        show.EvaluationMode = True
+        show.outputData = New Output(show)
+        show.outputData.initDMX(show.settings.getUniverseCount())
+        For i As Integer = 0 To submasterCount - 1
+            Dim s As New Submaster
+            s.slot = i
+            show.addSubmaster(s)
+        Next
+
+        show.loadShow()
+        files.LoadGroups(show.Effects, show.outputData)
+        files.LoadPalettes()
+        show.palettes.CleanEmptyGroups()
+        BindingRegistry.RegisterDevices(show.settings)
+        Return show
+    End Function
 
     ''' <summary>
     ''' The licence prompt and the scripts' start hooks run once the window is on screen.

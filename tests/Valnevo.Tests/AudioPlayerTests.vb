@@ -59,27 +59,10 @@ Public Class AudioPlayerTests
         End Function
     End Class
 
-    ''' <summary>
-    ''' Ten seconds of a 440 Hz tone, 16-bit stereo at 44.1 kHz.
-    ''' </summary>
-    Private Shared Function MakeWav() As String
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".wav")
-        Dim frames As Integer = 441000
-        Using w As New IO.BinaryWriter(IO.File.Create(path))
-            w.Write(Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + frames * 4) : w.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
-            w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(2)) : w.Write(44100) : w.Write(44100 * 4) : w.Write(CShort(4)) : w.Write(CShort(16))
-            w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(frames * 4)
-            For i As Integer = 0 To frames - 1
-                Dim s As Short = CShort(8000 * Math.Sin(2 * Math.PI * 440 * i / 44100))
-                w.Write(s) : w.Write(s)
-            Next
-        End Using
-        Return path
-    End Function
-
     <Fact>
     Public Sub DroppedFilePlaysPausesSeeksAndStops()
-        Dim wav As String = MakeWav()
+        NewAppData(False)
+        Dim wav As String = WriteWav(10)
         Using player As New Player With {.Size = New Size(400, 60)}
             Dim effect As DragDropEffects
             player.Drop(wav, effect)

@@ -9,17 +9,12 @@ Public Class FixtureAndStepEffectDialogTests
     Private Const dimmer As String = "profiles\Test\Dimmer\Dimmer.prf"
 
     ''' <summary>
-    ''' A show with one cuelist (the groups panel marks its cues after adding fixtures, and effects
-    ''' read its tempo) and the dimmer profile on disk. An add-ons folder in App_Data keeps the show
-    ''' from copying the program's own.
+    ''' A show with its cuelist (the groups panel marks its cues after adding fixtures, and effects
+    ''' read its tempo) and the dimmer profile on disk.
     ''' </summary>
     Private Shared Function newShow() As ShowData
-        ' The show's background workers run for the program's life: with no synchronization
-        ' context, xunit does not wait for them to end.
-        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-        IO.Directory.CreateDirectory(Common.App_Data() & "show")
-        IO.Directory.CreateDirectory(Common.App_Data() & "effects")
-        IO.Directory.CreateDirectory(Common.App_Data() & "addons")
+        NewAppData()
+        Dim show As ShowData = TestConsole.NewShow()
         IO.Directory.CreateDirectory(Common.App_Data() & "profiles\Test\Dimmer")
         IO.File.WriteAllText(Common.App_Data() & dimmer, String.Join(vbLf, {
             "def initialize():",
@@ -27,9 +22,6 @@ Public Class FixtureAndStepEffectDialogTests
             "    attributes.addAttribute(""Intensity"", primaryCategory)",
             "def modifyAttributes():",
             "    channels.setValue(0, attributes.getAttributeByIndex(0).value >> 8)"}))
-        Dim show As New ShowData(New FileIO(Nothing))
-        show.outputData = New Output(show)
-        show.data.Add(New cueDataContainer(New Cue("Timeline"), New List(Of CommandMarker), New List(Of AudioProvider)))
         Return show
     End Function
 
@@ -49,7 +41,7 @@ Public Class FixtureAndStepEffectDialogTests
             dialog.OK_Button.PerformClick()
             dialog.OK_Button.PerformClick()
             Assert.Equal(2, show.groups.getChildCount)
-            Assert.False(IO.File.Exists(Common.App_Data() & "show\groups.xml"))
+            Assert.DoesNotContain(dimmer, IO.File.ReadAllText(Common.App_Data() & "show\groups.xml"))
 
             dialog.Cancel_Button.PerformClick()
         End Using

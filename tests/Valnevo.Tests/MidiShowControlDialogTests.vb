@@ -8,16 +8,10 @@ Public Class MidiShowControlDialogTests
 
     <Fact>
     Public Sub EditedMessageIsSavedInTheCueFileAndLoadedBack()
-        ' The show's background workers run for the program's life: with no synchronization
-        ' context, xunit does not wait for them to end.
-        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-        ' ShowData copies the shipped Addons folder from beside Valnevo.exe.
-        IO.Directory.CreateDirectory(Common.App_Path() & "Addons")
+        NewAppData()
+        Dim show As ShowData = NewShow()
+        Dim files As FileIO = show.files
         Dim cues As String = Common.App_Data() & "show\cues\"
-        IO.Directory.CreateDirectory(cues)
-        Dim files As New FileIO(Nothing)
-        Dim show As New ShowData(files)
-        show.data.Add(New cueDataContainer(New Cue("Timeline"), New List(Of CommandMarker), New List(Of AudioProvider)))
         show.cues.path = "msc.xml"
         Dim marker As New MidiShowControlMarker(2, show)
         show.markers.Add(marker)

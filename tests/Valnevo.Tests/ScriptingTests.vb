@@ -5,22 +5,6 @@
 Public Class ScriptingTests
 
     ''' <summary>
-    ''' A show with its first cuelist loaded and one universe, as the main window starts it.
-    ''' </summary>
-    Private Shared Function NewShow() As ShowData
-        ' The show's background workers run for the program's life: with no synchronization
-        ' context, xunit does not wait for them to end.
-        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-        IO.Directory.CreateDirectory(Common.App_Data() & "addons")
-        IO.Directory.CreateDirectory(Common.App_Data() & "show\cues")
-        Dim sm As New ShowData(New FileIO(Nothing))
-        sm.outputData = New Output(sm)
-        sm.outputData.initDMX(1)
-        sm.loadShow()
-        Return sm
-    End Function
-
-    ''' <summary>
     ''' A one-channel dimmer from a Python profile, patched at the start of universe 0 as the groups
     ''' panel patches a fixture.
     ''' </summary>
@@ -61,6 +45,7 @@ Public Class ScriptingTests
 
     <Fact>
     Public Sub AnEnabledAddonsHooksDriveTheShowThroughApi()
+        NewAppData()
         WriteData("addons\ScriptingTests\base.py",
                   "def onStartup():",
                   "    api.groups.setAttribute('Intensity', 40000, '0')",
@@ -93,6 +78,7 @@ Public Class ScriptingTests
 
     <Fact>
     Public Sub APythonEffectAndAPythonProfileSetTheFixturesChannels()
+        NewAppData()
         Dim sm As ShowData = NewShow()
         Dim dimmer As Group = AddDimmer(sm)
         dimmer.setOverrideValue(AttributeRegistry.getIndex("Intensity"), 25600)
@@ -111,6 +97,7 @@ Public Class ScriptingTests
 
     <Fact>
     Public Sub ScriptsWithASyntaxErrorAreReportedAndTheShowRunsOn()
+        NewAppData()
         WriteData("addons\ScriptingTestsBroken\base.py", "def onExecute(:")
         WriteData("profiles\ScriptingTestsBroken.prf", "def initialize(:")
         WriteData("effects\ScriptingTestsBroken.effect", "def processEffect(:")

@@ -27,6 +27,45 @@ Public Module TestConsole
     End Function
 
     ''' <summary>
+    ''' A show as the main window opens it from App_Data, without the window; its panels would save
+    ''' through its files.
+    ''' </summary>
+    Public Function NewShow() As ShowData
+        Dim files As New FileIO(Nothing)
+        Dim show As ShowData = MainUIForm.openShow(files)
+        Container.showFiles = files
+        Return show
+    End Function
+
+    ''' <summary>
+    ''' Writes a 16-bit stereo 8 kHz WAV of a 440 Hz tone to a new file in App_Data.
+    ''' </summary>
+    Public Function WriteWav(ByVal seconds As Double) As String
+        Dim path As String = App_Data() & Guid.NewGuid.ToString("N") & ".wav"
+        Dim frames As Integer = CInt(8000 * seconds)
+        Using writer As New IO.BinaryWriter(IO.File.Create(path))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + frames * 4)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(2))
+            writer.Write(8000)
+            writer.Write(8000 * 4)
+            writer.Write(CShort(4))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(frames * 4)
+            For i As Integer = 0 To frames - 1
+                Dim sample As Short = CShort(Math.Sin(2 * Math.PI * 440 * i / 8000) * 16000)
+                writer.Write(sample)
+                writer.Write(sample)
+            Next
+        End Using
+        Return path
+    End Function
+
+    ''' <summary>
     ''' Starts the console on App_Data's show as My.Application does: its main window, shown, with the
     ''' licence prompt skipped.
     ''' </summary>
