@@ -81,7 +81,7 @@ Public Class MainUIForm
     ''' <summary>
     ''' The show in the order the model needs it: the attribute registry before the first group, the
     ''' outputs before the groups load their profiles, the submasters before groups.xml refers to
-    ''' them, and the binding devices before the maps that use them. Evaluation mode stays on until a
+    ''' them, the groups before the cues, and the binding devices before the maps that use them. Evaluation mode stays on until a
     ''' key is registered.
     ''' </summary>
     Friend Shared Function openShow(ByVal files As FileIO) As ShowData
@@ -100,8 +100,9 @@ Public Class MainUIForm
             show.addSubmaster(s)
         Next
 
-        show.loadShow()
         files.LoadGroups(show.Effects, show.outputData)
+        ' The cues keep only the attributes that the loaded groups have.
+        show.loadShow()
         files.LoadPalettes()
         show.palettes.CleanEmptyGroups()
         BindingRegistry.RegisterDevices(show.settings)
