@@ -53,7 +53,8 @@ Public Class MainUIForm
     End Sub
 
     ''' <summary>
-    ''' The start: the show, then its panels and their layout, then the output loop.
+    ''' The start: the show, then its panels and their layout, then the settings (the binding maps
+    ''' find the panels' controls by their paths), then the output loop.
     ''' </summary>
     Private Sub startShow()
         files = New FileIO(Nothing)
@@ -62,7 +63,6 @@ Public Class MainUIForm
         transport = showManager.transport
         groupManager = showManager.groupManager
         selection = showManager.selectedGroups
-        applySettings()
 
         createPanels()
         If My.Computer.FileSystem.FileExists(App_Data() & "show\interface.xml") Then
@@ -73,6 +73,7 @@ Public Class MainUIForm
         End If
         ' Panels save their parts through this from now on.
         Valnevo.Container.showFiles = files
+        applySettings()
         showManager.isInitializing = False
 
         outputTimer.Start()
@@ -168,7 +169,10 @@ Public Class MainUIForm
         showManager.msc.stopMTC()
         If settings.midiOutEnabled AndAlso settings.MSCOutputDevice > -1 Then
             showManager.msc.initializeOutput(settings.MSCOutputDevice)
-            If settings.midiTimeCodeOutEnabled Then showManager.msc.startMTC()
+            ' A time code loop stopped just above stays busy until this thread has handled its end.
+            While settings.midiTimeCodeOutEnabled AndAlso showManager.msc.startMTC() = -1
+                Application.DoEvents()
+            End While
         End If
         showManager.LoadBindings()
     End Sub

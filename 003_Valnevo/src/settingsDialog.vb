@@ -66,6 +66,12 @@ Public Class settingsDialog
         ' defaults of 255 and no ValueChanged fires.
         values.artnetIP = settings.artnetIP
         values.espnetIP = settings.espnetIP
+        ' The dialog has no controls for these, and importValues copies every setting.
+        values.networkInterface = settings.networkInterface
+        values.allowCueNesting = settings.allowCueNesting
+        values.midiBindingIn.AddRange(settings.midiBindingIn)
+        values.midiBindingOut.AddRange(settings.midiBindingOut)
+        values.enabledBindingMaps.AddRange(settings.enabledBindingMaps)
 
         Dim ip() As String = settings.artnetIP.Split(".")
         numArtnetIP1.Value = ip(0)
