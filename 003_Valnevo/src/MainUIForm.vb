@@ -434,7 +434,8 @@ Public Class MainUIForm
             Case CueControlsPanel.buttonType.UpdateCue
                 cueManager.updateSelectedCue()
             Case CueControlsPanel.buttonType.Crossfade
-                If showManager.selectedCues.Count > 0 Then transport.startCueCrossfade(showManager.selectedCues(showManager.selectedCues.Count - 1))
+                ' The toggle turns fading on or off for programmer changes and palette recalls.
+                groupManager.crossfadeEnabled = Not groupManager.crossfadeEnabled
             Case CueControlsPanel.buttonType.Delete
                 deleteSelectedCues()
             Case CueControlsPanel.buttonType.AddAudio
@@ -464,7 +465,9 @@ Public Class MainUIForm
         showManager.selectedCues.Clear()
         showManager.selectedAudio.Clear()
         cueEdit.setCue(Nothing)
-        cueManager.updateSnapshots(showManager.cues, True)
+        cueManager.updateSnapshots(showManager.cues, True, True, True, True)
+        ' Saved here, since updateSnapshots saves nothing once the last cue is gone.
+        files.saveCues("Cues Deleted")
     End Sub
 
     Private Sub addAudio()
@@ -514,8 +517,11 @@ Public Class MainUIForm
         cueManager.cueTypeChanged(type)
     End Sub
 
+    ''' <summary>
+    ''' The editor saves the cue itself after raising this.
+    ''' </summary>
     Private Sub cueEdit_updateCue(c As Cue) Handles cueEdit.updateCue
-        cueManager.updateSnapshots(c, True)
+        cueManager.updateSnapshots(c, True, True, True, True)
     End Sub
 
     Private Sub cueEdit_updateOutput() Handles cueEdit.updateOutput
@@ -546,10 +552,15 @@ Public Class MainUIForm
                        End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The show has moved on to the added cuelist.
+    ''' </summary>
     Private Sub showManager_CuelistAdded() Handles showManager.CuelistAdded
         onWindowThread(Sub()
                            cuelistView.RefreshList()
-                           cuelistView.Invalidate()
+                           cueEdit.setCue(Nothing)
+                           timeline.buildMarkers()
+                           invalidatePanels()
                        End Sub)
     End Sub
 #End Region
