@@ -481,6 +481,7 @@ Public Class MainUIForm
         If ofd.ShowDialog(Me) = DialogResult.OK Then
             showManager.api.cues.addAudio(ofd.FileName, TimeHandler.time)
             files.saveCues("Audio Added")
+            timeline.Invalidate()
         End If
     End Sub
 
