@@ -240,7 +240,7 @@ Public Class FileIO
 
                 ' RenameFile takes a new name rather than a path, so only the last path segment is
                 ' used.
-                Dim name As String = projectPath.Split("\")(projectPath.Split("\").Length - 1)
+                Dim name As String = Path.GetFileName(projectPath)
                 My.Computer.FileSystem.RenameFile(projectPath, name & 1)
             End If
 
@@ -331,7 +331,7 @@ Public Class FileIO
                     My.Computer.FileSystem.DeleteFile(projectPath & 1)
                 End If
 
-                Dim name As String = projectPath.Split("\")(projectPath.Split("\").Length - 1)
+                Dim name As String = Path.GetFileName(projectPath)
                 My.Computer.FileSystem.RenameFile(projectPath, name & 1)
             End If
 

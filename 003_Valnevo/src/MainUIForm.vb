@@ -684,12 +684,13 @@ Public Class MainUIForm
 
 #Region "Menu"
     ''' <summary>
-    ''' After a whole show is replaced, the panels rebuild from the model.
+    ''' After a whole show is replaced, the panels rebuild from the model. The palette panel's
+    ''' buttons are part of the layout, so the callers load an opened show's layout or empty the
+    ''' panel for a new show first.
     ''' </summary>
     Private Sub showReloaded()
         selectGroups(New List(Of Group), True)
         groupTree.buildGroups()
-        paletteView.buildGroups()
         cuelistView.RefreshList()
         cueEdit.setCue(Nothing)
         timeline.buildMarkers()
@@ -700,6 +701,7 @@ Public Class MainUIForm
     Private Sub NewShowMenuItem_Click(sender As Object, e As EventArgs) Handles NewShowMenuItem.Click
         If MsgBox("Are you sure you want to start a new show?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             showManager.clearShow()
+            paletteView.clearPalettes()
             showReloaded()
         End If
     End Sub
@@ -709,6 +711,7 @@ Public Class MainUIForm
         If ofd.ShowDialog(Me) = DialogResult.OK Then
             files.SetProjectPath(ofd.FileName)
             files.LoadZipped(showManager.Effects, showManager.outputData)
+            files.loadInterface()
             showReloaded()
         End If
     End Sub
@@ -723,7 +726,11 @@ Public Class MainUIForm
 
     Private Sub BundleShowMenuItem_Click(sender As Object, e As EventArgs) Handles BundleShowMenuItem.Click
         Dim sfd As New SaveFileDialog With {.Filter = "Valnevo Bundle|*.show"}
-        If sfd.ShowDialog(Me) = DialogResult.OK Then files.BundleShow(sfd.FileName)
+        ' The bundle becomes the project path, so an earlier bundle of that name is the copy kept.
+        If sfd.ShowDialog(Me) = DialogResult.OK Then
+            files.SetProjectPath(sfd.FileName)
+            files.BundleShow(sfd.FileName)
+        End If
     End Sub
 
     Private Sub OpenBundleMenuItem_Click(sender As Object, e As EventArgs) Handles OpenBundleMenuItem.Click
@@ -731,6 +738,7 @@ Public Class MainUIForm
         If ofd.ShowDialog(Me) = DialogResult.OK Then
             files.SetProjectPath(ofd.FileName)
             files.LoadBundled(showManager.Effects, showManager.outputData)
+            files.loadInterface()
             showReloaded()
         End If
     End Sub
@@ -774,10 +782,10 @@ Public Class MainUIForm
 
     ''' <summary>
     ''' The interface part is applied by FileIO itself; the other parts need their panels rebuilt.
+    ''' The palette panel reads its palettes from the model as it paints.
     ''' </summary>
     Private Sub undone(ByVal types As List(Of FileIO.saveType))
         If types.Contains(FileIO.saveType.group) Then groupTree.buildGroups()
-        If types.Contains(FileIO.saveType.palette) Then paletteView.buildGroups()
         If types.Contains(FileIO.saveType.cue) Or types.Contains(FileIO.saveType.audio) Then
             cueEdit.setCue(Nothing)
             timeline.buildMarkers()
@@ -875,8 +883,10 @@ Public Class MainUIForm
         If audioPlayerWindow Is Nothing Then
             audioPlayerWindow = New Form With {.Text = "Audio Player", .ClientSize = New Size(500, 70)}
             audioPlayerWindow.Controls.Add(New audioPlayer With {.Dock = DockStyle.Fill})
-            ' Closing hides the window, so the player keeps its track.
+            ' Closed by the user, the window hides, so the player keeps its track; it closes with
+            ' the main window.
             AddHandler audioPlayerWindow.FormClosing, Sub(s As Object, args As FormClosingEventArgs)
+                                                          If args.CloseReason <> CloseReason.UserClosing Then Return
                                                           args.Cancel = True
                                                           audioPlayerWindow.Hide()
                                                       End Sub

@@ -66,6 +66,15 @@ Public Class settingsDialog
         ' defaults of 255 and no ValueChanged fires.
         values.artnetIP = settings.artnetIP
         values.espnetIP = settings.espnetIP
+        ' The same for the two checks whose default is not values' own, and for the settings that
+        ' have no control here, since importValues takes every value back.
+        values.midiTimeCodeOutEnabled = settings.midiTimeCodeOutEnabled
+        values.cueNestConfirm = settings.cueNestConfirm
+        values.allowCueNesting = settings.allowCueNesting
+        values.networkInterface = settings.networkInterface
+        values.midiBindingIn = New List(Of String)(settings.midiBindingIn)
+        values.midiBindingOut = New List(Of String)(settings.midiBindingOut)
+        values.enabledBindingMaps = New List(Of String)(settings.enabledBindingMaps)
 
         Dim ip() As String = settings.artnetIP.Split(".")
         numArtnetIP1.Value = ip(0)

@@ -112,6 +112,37 @@ Public Module TestConsole
     End Sub
 
     ''' <summary>
+    ''' Answers the next file dialog or message box with the given button that opens on this thread.
+    ''' Mono draws these as forms of its own that no test can name: the file name, if one is given,
+    ''' is typed into the dialog's name box, then the button is clicked.
+    ''' </summary>
+    Public Sub AnswerWith(ByVal button As String, Optional ByVal fileName As String = Nothing)
+        answering += 1
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each dialog In Application.OpenForms.OfType(Of Form).Where(Function(f) f.Visible AndAlso f.GetType().Assembly Is GetType(Form).Assembly).ToList()
+                                       Dim controls As New List(Of Control)
+                                       addControls(dialog, controls)
+                                       Dim clicked As Button = controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = button)
+                                       If clicked Is Nothing Then Continue For
+                                       timer.Stop()
+                                       If fileName IsNot Nothing Then controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                                       clicked.PerformClick()
+                                       answering -= 1
+                                       Return
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
+
+    Private Sub addControls(ByVal parent As Control, ByVal controls As List(Of Control))
+        For Each c As Control In parent.Controls
+            controls.Add(c)
+            addControls(c, controls)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Lets the window's thread work until the condition holds, or fails after the time given.
     ''' </summary>
     Public Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal milliseconds As Integer = 5000)
