@@ -265,9 +265,10 @@ Public Class FileIO
             Next
         End Using
 
-        ' CleanEmptyGroups runs only after both groups and palettes are in memory.
-        showManager.loadShow()
+        ' The cues keep only the attributes of the groups already loaded. CleanEmptyGroups runs
+        ' only after both groups and palettes are in memory.
         LoadGroups(ef, dmxOut)
+        showManager.loadShow()
         LoadPalettes()
         showManager.palettes.CleanEmptyGroups()
     End Sub
@@ -456,8 +457,8 @@ Public Class FileIO
         ' folder.
         My.Computer.FileSystem.DeleteDirectory(Common.App_Data() + "show\bundle", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
 
-        showManager.loadShow()
         LoadGroups(ef, dmxOut)
+        showManager.loadShow()
         LoadPalettes()
         showManager.palettes.CleanEmptyGroups()
     End Sub

@@ -60,6 +60,11 @@ Public Class MenuTests
             show.palettes.createPalette("Warm", warm, True, New AttributeList(show.groups.getTypeList))
             palettes.setState(New List(Of Container.nameValuePair) From {New Container.nameValuePair With {.name = "Group", .value = "Palettes"}, New Container.nameValuePair With {.name = "Palette", .value = warm.ToString}})
             console.files.save(False, False, False, True, True, "Palette Created")
+            ' A cue holding the dimmer's level.
+            Dim intensity As Integer = AttributeRegistry.getIndex("Intensity")
+            Dim fixture As Guid = show.groups.getChild(0).getID()
+            show.groups.getChild(0).setOverrideValue(intensity, 30000)
+            show.cueManager.addCue("Cue 1", 0, show.cues)
 
             AnswerWith("Save", project)
             console.SaveProjectAsMenuItem.PerformClick()
@@ -78,6 +83,7 @@ Public Class MenuTests
             AnswerWith("Open", project)
             console.OpenProjectMenuItem.PerformClick()
             Assert.Equal({"Dimmer"}, groupNames(show))
+            Assert.Equal(30000, show.cues.getChild(0).getTrackingData().Single(Function(d) d.groupID = fixture).attributes.getAttribute(intensity).getValueAtTime(0))
             Assert.Equal("Warm", show.palettes.getPaletteName(warm))
             Assert.Contains(palettes.getState(), Function(v) v.value = warm.ToString)
         Finally
