@@ -89,7 +89,7 @@ Public Class OutputTests
         Try
             console.showManager.transport.setPosition(0, True)
             console.showManager.transport.PlayPause()
-            WaitFor(Function() Not console.showManager.transport.isPlaying AndAlso sysEx.Count > 0)
+            WaitFor(Function() Not console.showManager.transport.isPlaying AndAlso sysEx.Count > 0 AndAlso quarterFrames.Count >= 8)
             Assert.Equal({&HF0, &H7F, 127, 2, 1, 1, Asc("5"), 0, Asc("1"), &HF7}, sysEx.Single().Select(Function(b) CInt(b)))
             ' Each frame goes out in eight quarter frames, pieces 0 to 7.
             Assert.Equal(Enumerable.Range(0, 8), quarterFrames.Take(8).Select(Function(b) b >> 4))
