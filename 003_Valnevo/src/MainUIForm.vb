@@ -82,8 +82,8 @@ Public Class MainUIForm
     ''' <summary>
     ''' The show in the order the model needs it: the attribute registry before the first group, the
     ''' outputs before the groups load their profiles, the submasters before groups.xml refers to
-    ''' them, the groups before the cues, and the binding devices before the maps that use them. Evaluation mode stays on until a
-    ''' key is registered.
+    ''' them, the groups before the cues, and the binding devices before the maps that use them.
+    ''' Evaluation mode stays on until a key is registered.
     ''' </summary>
     Friend Shared Function openShow(ByVal files As FileIO) As ShowData
         AttributeRegistry.initialize()
@@ -327,7 +327,8 @@ Public Class MainUIForm
             Case "split"
                 Dim children As New List(Of Control)
                 For Each child As XmlNode In node.ChildNodes
-                    If child.Name = "split" Or child.Name = "panel" Then children.Add(readLayoutNode(child, states))
+                    ' An empty pane is written as <empty/> and read as no control.
+                    If child.Name = "split" Or child.Name = "panel" Or child.Name = "empty" Then children.Add(readLayoutNode(child, states))
                 Next
                 While children.Count < 2
                     children.Add(Nothing)
