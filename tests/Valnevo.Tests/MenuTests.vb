@@ -15,19 +15,6 @@ Public Class MenuTests
         Return IO.Path.Combine(folder, name)
     End Function
 
-    ''' <summary>
-    ''' The shipped dimmer patched at the start of universe 0 and saved, as the groups panel does.
-    ''' </summary>
-    Private Shared Sub addDimmer(ByVal console As MainUIForm)
-        Dim show As ShowData = console.showManager
-        Dim profile As New Profile(show.outputData, dimmer)
-        profile.setAddressList(New List(Of Output.UniverseAddress) From {New Output.UniverseAddress With {.Universe = 0, .Address = 0}})
-        Dim fixture As New Group("Dimmer", show.Effects)
-        fixture.setProfile(profile)
-        show.groups.addChild(fixture)
-        console.files.saveGroups("Fixture Added")
-    End Sub
-
     Private Shared Function groupNames(ByVal show As ShowData) As List(Of String)
         Return Enumerable.Range(0, show.groups.getChildCount()).Select(Function(i) show.groups.getChild(i).getName()).ToList()
     End Function
@@ -53,7 +40,8 @@ Public Class MenuTests
         Dim project As String = pickedFile("Project.show")
         Try
             Dim show As ShowData = console.showManager
-            addDimmer(console)
+            AddDimmer(console.showManager)
+            console.files.saveGroups("Fixture Added")
             ' A palette with its button in the palette panel.
             Dim palettes As PalettesPanel = console.panels.OfType(Of PalettesPanel).Single()
             Dim warm As Guid = Guid.NewGuid()
@@ -98,7 +86,8 @@ Public Class MenuTests
         Dim project As String = pickedFile("Project.show")
         Dim bundle As String = pickedFile("Bundle.show")
         Try
-            addDimmer(console)
+            AddDimmer(console.showManager)
+            console.files.saveGroups("Fixture Added")
             AnswerWith("Save", project)
             console.SaveProjectAsMenuItem.PerformClick()
             AnswerWith("Save", bundle)
@@ -141,7 +130,8 @@ Public Class MenuTests
         Dim console As MainUIForm = StartConsole()
         Dim pdf As String = pickedFile("Channels.pdf")
         Try
-            addDimmer(console)
+            AddDimmer(console.showManager)
+            console.files.saveGroups("Fixture Added")
             ' No viewer opens it here.
             AnswerWith("Save", pdf)
             console.ExportPDFMenuItem.PerformClick()

@@ -40,13 +40,7 @@ Public Class OutputTests
             Dim console As MainUIForm = StartConsole()
             Try
                 Dim show As ShowData = console.showManager
-                Dim profile As New Profile(show.outputData, "profiles\Generic\Dimmer\Dimmer.prf")
-                profile.setAddressList(New List(Of Output.UniverseAddress) From {New Output.UniverseAddress With {.Universe = 0, .Address = 4}})
-                profile.isPatched = True
-                Dim dimmer As New Group("Dimmer", show.Effects)
-                dimmer.setProfile(profile)
-                show.groups.addChild(dimmer)
-                show.groups.updateAttributes()
+                Dim dimmer As Group = AddDimmer(show, 4)
                 dimmer.setOverrideValue(AttributeRegistry.getIndex("Intensity"), 40000)
 
                 Dim frame As Byte() = LitPacket(artNet, 18)

@@ -4,30 +4,6 @@
 ''' </summary>
 Public Class ScriptingTests
 
-    ''' <summary>
-    ''' A one-channel dimmer from a Python profile, patched at the start of universe 0 as the groups
-    ''' panel patches a fixture.
-    ''' </summary>
-    Private Shared Function AddDimmer(sm As ShowData) As Group
-        WriteData("profiles\ScriptingTests.prf",
-                  "def initialize():",
-                  "    attributes.addAttribute('Intensity', primaryCategory)",
-                  "    channels.add('Dimmer')",
-                  "    Profile.channelCount = 1",
-                  "def modifyAttributes():",
-                  "    channels.setValue(0, attributes.getAttributeByIndex(0).value // 256)")
-        Return Patch(sm, "Dimmer", New Profile(sm.outputData, "profiles\ScriptingTests.prf"))
-    End Function
-
-    Private Shared Function Patch(sm As ShowData, name As String, profile As Profile) As Group
-        profile.setAddressList(New List(Of Output.UniverseAddress) From {New Output.UniverseAddress With {.Universe = 0, .Address = 0}})
-        Dim fixture As New Group(name, sm.Effects)
-        fixture.setProfile(profile)
-        sm.groups.addChild(fixture)
-        sm.groups.updateAttributes()
-        Return fixture
-    End Function
-
     Private Shared Sub WriteData(path As String, ParamArray lines As String())
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Common.App_Data() & path))
         IO.File.WriteAllText(Common.App_Data() & path, String.Join(vbLf, lines) & vbLf)
@@ -110,7 +86,7 @@ Public Class ScriptingTests
 
             Dim broken As New Profile(sm.outputData, "profiles\ScriptingTestsBroken.prf")
             Assert.True(broken.profileFailed)
-            Dim fixture As Group = Patch(sm, "Broken", broken)
+            Dim fixture As Group = AddDimmer(sm)
 
             Dim logged As Long = If(IO.File.Exists(Common.App_Data() & "log.txt"), New IO.FileInfo(Common.App_Data() & "log.txt").Length, 0)
             sm.Effects.addEffect(New List(Of Group) From {fixture}, "effects\ScriptingTestsBroken.effect", "ScriptingTestsBroken")

@@ -9,12 +9,7 @@ Public Class ShowFilesTests
         Dim show As ShowData = NewShow()
         Dim intensity As Integer = AttributeRegistry.getIndex("Intensity")
         ' A dimmer patched at channel 5, as the groups panel patches one, set to 30000.
-        Dim dimmer As New Group("Dimmer 1", show.Effects)
-        Dim profile As New Profile(show.outputData, "profiles\Generic\Dimmer\Dimmer.prf")
-        profile.setAddressList(New List(Of Output.UniverseAddress) From {New Output.UniverseAddress With {.Universe = 0, .Address = 4}})
-        dimmer.setProfile(profile)
-        show.groups.addChild(dimmer)
-        show.groups.updateAttributes()
+        Dim dimmer As Group = AddDimmer(show, 4, "Dimmer 1")
         dimmer.setOverrideValue(intensity, 30000)
         ' A palette of the intensity, then a cue recorded (which clears the programmer).
         Dim only As New AttributeList(New List(Of Integer) From {intensity})

@@ -38,6 +38,20 @@ Public Module TestConsole
     End Function
 
     ''' <summary>
+    ''' The shipped one-channel dimmer (App_Data profiles\Generic\Dimmer) patched into the whole rig
+    ''' at the given channel of universe 0, as the groups panel patches a fixture.
+    ''' </summary>
+    Public Function AddDimmer(ByVal show As ShowData, Optional ByVal address As Integer = 0, Optional ByVal name As String = "Dimmer") As Group
+        Dim profile As New Profile(show.outputData, "profiles\Generic\Dimmer\Dimmer.prf")
+        profile.setAddressList(New List(Of Output.UniverseAddress) From {New Output.UniverseAddress With {.Universe = 0, .Address = address}})
+        Dim fixture As New Group(name, show.Effects)
+        fixture.setProfile(profile)
+        show.groups.addChild(fixture)
+        show.groups.updateAttributes()
+        Return fixture
+    End Function
+
+    ''' <summary>
     ''' Writes a 16-bit stereo 8 kHz WAV of a 440 Hz tone to a new file in App_Data.
     ''' </summary>
     Public Function WriteWav(ByVal seconds As Double) As String
