@@ -47,7 +47,7 @@ Public Class effectFolderDialog
         For Each dir As String In dirs
 
             Dim child As New TreeNode
-            child.Text = dir.Split("\")(dir.Split("\").Length - 1)
+            child.Text = IO.Path.GetFileName(dir)
             ' Tag holds the path relative to the effects folder, e.g. "...\effects\a\b" becomes
             ' "a\b", which is what effectPath returns.
             child.tag = dir.Remove(0, (App_Data() & "effects\").Length)

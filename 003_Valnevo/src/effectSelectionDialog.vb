@@ -67,7 +67,7 @@ Public Class effectSelectionDialog
         ' before the next.
         For Each startupdir As String In dirs
             Dim dirRoot As New TreeNode
-            dirRoot.Text = startupdir.Split("\"c)(startupdir.Split("\"c).Length - 1)
+            dirRoot.Text = IO.Path.GetFileName(startupdir)
             ' Tags hold the path relative to App_Data() + "effects\", so
             ' "...\effects\lights\chase.xml" becomes "lights\chase.xml"; folder tags carry no
             ' trailing backslash.
@@ -87,7 +87,7 @@ Public Class effectSelectionDialog
             Dim fileRoot As New TreeNode
             ' The display name stops at the first dot, so "chase.xml" shows as "chase" and
             ' "a.b.xml" as "a".
-            fileRoot.Text = startupfile.Split("\"c)(startupfile.Split("\"c).Length - 1).Split("."c)(0)
+            fileRoot.Text = IO.Path.GetFileName(startupfile).Split("."c)(0)
             fileRoot.Tag = startupfile.Remove(0, (App_Data() + "effects\").Length)
             fileRoot.ContextMenuStrip = effectContext
             Dim file As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo(startupfile)
