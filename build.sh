@@ -7,7 +7,10 @@ runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tool
 export MONO_IOMAP=all
 XDG_CONFIG_HOME="$(mktemp -d)"
 export XDG_CONFIG_HOME
+# Mono keeps the file dialogs' last folder under the home folder: each run starts with none.
+HOME="$(mktemp -d)"
+export HOME
 shopt -s nullglob
 for t in tests/*/bin/Release/net48/*.Tests.dll; do
-  xvfb-run -a mono "$runner" "$t" -noshadow
+  timeout 1200 xvfb-run -a mono "$runner" "$t" -noshadow
 done
