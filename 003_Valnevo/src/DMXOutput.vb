@@ -1,10 +1,21 @@
 ''' <summary>
-''' The USB DMX interfaces, each a DMXDevice serving one universe. They are hardware that isn't
-''' here, found through a driver that can't be had, so on this machine the devices list stays empty
-''' and frames go out through Art-Net and ESP-Net only.
+''' The USB DMX interfaces that the FTDI D2XX driver finds, each a DMXDevice serving one universe:
+''' every interface is a DMXUSBPro2 followed by its second port.
 ''' </summary>
 Public Class DMXOutput
     Public devices As New List(Of DMXDevice)
+
+    Public Sub New()
+        Dim count As UInteger
+        Dim driver As New FTD2XX_NET.FTDI
+        driver.GetNumberOfDevices(count)
+        For i As Integer = 0 To CInt(count) - 1
+            Dim pro As New DMXUSBPro2 With {.deviceIndex = i, .child = New DMXUSBPro2_Universe2}
+            pro.child.initializeChild(pro)
+            devices.Add(pro)
+            devices.Add(pro.child)
+        Next
+    End Sub
 
     ''' <summary>
     ''' Binds device deviceIndex to universe index universe and opens it. The third argument is -1
