@@ -18,7 +18,9 @@ Public Class Container
         CueEditor
         DMXView
         EffectPanel
+        EffectSettings
         GroupsPanel
+        Intensity
         Palette
         Positioner
         SecondaryAttributes

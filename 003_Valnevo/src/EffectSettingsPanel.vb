@@ -20,6 +20,7 @@ Public Class EffectSettingsPanel
 
     Public Sub New(ByVal sm As ShowData, ByVal ec As effectContainer)
         InitializeComponent()
+        ContainerType = PanelTypes.EffectSettings
         model = sm
         effects = ec
 

@@ -205,8 +205,10 @@ Public Class Group
     End Function
 
     Private Sub setDataReference(ByRef attr As AttributeData, ByRef trk As AttributeData, ByRef shdw As AttributeData, value As Integer, original As Boolean, shadow As Boolean, Optional p As Guid = Nothing)
-        ' Tracking is recorded only at the group where the value was set (original True). The
-        ' counter is bumped when an entry becomes tracked, or whenever it is still zero.
+        ' The value itself is what the leaves pass on to their profiles. Tracking is recorded only
+        ' at the group where the value was set (original True). The counter is bumped when an entry
+        ' becomes tracked, or whenever it is still zero.
+        If Not shadow Then attr.setValue(value)
         If original And Not shadow Then
             trk.setValue(value)
             If Not trk.track = True Or trackedAttributes = 0 Then

@@ -1,7 +1,8 @@
 ''' <summary>
 ''' One fader for the selected groups' Intensity. Moving it raises intensityChanged with the value
 ''' from 0 to 65535; the fader shows the hold frame while the last selected group has Intensity
-''' under tracked override, and R releases the attribute.
+''' under tracked override, and R releases the attribute. The panel is redrawn with the others, so
+''' the fader follows a crossfade to the level it started.
 ''' </summary>
 Public Class IntensityPanel
     Inherits Container
@@ -20,13 +21,13 @@ Public Class IntensityPanel
 
     Sub New(ByVal selected As List(Of Group))
         InitializeComponent()
+        ContainerType = PanelTypes.Intensity
         selectedGroups = selected
 
         fader.Name = "Intensity"
         fader.tooltip = "Intensity of the selected fixtures."
         uiControls.Add(fader)
 
-        ignoreAutoRedraw = True
         SetStyle(ControlStyles.ResizeRedraw, True)
         SetStyle(ControlStyles.DoubleBuffer, True)
         SetStyle(ControlStyles.AllPaintingInWmPaint, True)

@@ -36,6 +36,8 @@ Public Class MainUIForm
     Private WithEvents positionView As PositionerPanel
     Private WithEvents colorPick As ColorPickerPanel
     Private WithEvents secondaryAttr As SecondaryAttributesPanel
+    Private WithEvents intensityView As IntensityPanel
+    Private effectSettingsView As EffectSettingsPanel
     Private WithEvents dmxOutView As DMXViewPanel
     Private WithEvents cueButtons As CueControlsPanel
     Friend panels As New List(Of Container)
@@ -132,7 +134,8 @@ Public Class MainUIForm
 
     ''' <summary>
     ''' The output loop: effects and transitions move on, the groups compute their channels and
-    ''' the frame goes out. The panels repaint themselves on their own timer.
+    ''' the frame goes out. The panels repaint themselves on their own timer; the effect settings
+    ''' panel follows the running effects from here, as the effect editor's does from its own.
     ''' </summary>
     Private Sub outputTimer_Tick(sender As Object, e As EventArgs) Handles outputTimer.Tick
         Try
@@ -141,6 +144,8 @@ Public Class MainUIForm
             showManager.groups.preOutput()
             showManager.groups.outputDMX()
             showManager.outputData.OutputDMX()
+            effectSettingsView.UpdateEffects()
+            effectSettingsView.invokeInvalidate()
         Catch ex As Exception
             Log.logError(ex.Message, ex.StackTrace)
         End Try
@@ -226,9 +231,11 @@ Public Class MainUIForm
         positionView = New PositionerPanel(selection)
         colorPick = New ColorPickerPanel(selection)
         secondaryAttr = New SecondaryAttributesPanel(selection)
+        intensityView = New IntensityPanel(selection)
+        effectSettingsView = New EffectSettingsPanel(showManager, showManager.Effects)
         dmxOutView = New DMXViewPanel(showManager.outputData, showManager, selection)
         cueButtons = New CueControlsPanel()
-        panels.AddRange({timeline, cueEdit, groupTree, paletteView, effectView, submasterView, cuelistView, positionView, colorPick, secondaryAttr, dmxOutView, cueButtons})
+        panels.AddRange({timeline, cueEdit, groupTree, paletteView, effectView, submasterView, cuelistView, positionView, colorPick, secondaryAttr, intensityView, effectSettingsView, dmxOutView, cueButtons})
         For Each p In panels
             p.Dock = DockStyle.Fill
         Next
@@ -260,10 +267,10 @@ Public Class MainUIForm
         Return split(Orientation.Horizontal, 430,
             split(Orientation.Vertical, 440, groupTree,
                 split(Orientation.Vertical, 400,
-                    split(Orientation.Horizontal, 215, paletteView, effectView),
+                    split(Orientation.Horizontal, 215, paletteView, split(Orientation.Vertical, 180, effectView, effectSettingsView)),
                     split(Orientation.Horizontal, 215,
                         split(Orientation.Vertical, 200, colorPick, positionView),
-                        split(Orientation.Vertical, 200, secondaryAttr, submasterView)))),
+                        split(Orientation.Vertical, 200, split(Orientation.Horizontal, 40, intensityView, secondaryAttr), submasterView)))),
             split(Orientation.Vertical, 980,
                 split(Orientation.Horizontal, 48, cueButtons,
                     split(Orientation.Horizontal, 170, timeline, cueEdit)),
@@ -673,7 +680,11 @@ Public Class MainUIForm
         groupManager.addTransition(Nothing, AttrType, 0, value)
     End Sub
 
-    Private Sub releaseAttribute(attr As Integer) Handles colorPick.releaseAttribute, positionView.releaseAttribute, secondaryAttr.releaseAttribute
+    Private Sub intensityView_intensityChanged(value As Integer, override As Boolean) Handles intensityView.intensityChanged
+        groupManager.addTransition(Nothing, AttributeRegistry.getIndex("Intensity"), 0, value)
+    End Sub
+
+    Private Sub releaseAttribute(attr As Integer) Handles colorPick.releaseAttribute, positionView.releaseAttribute, secondaryAttr.releaseAttribute, intensityView.releaseAttribute
         groupManager.releaseGroupAttribute(attr)
     End Sub
 

@@ -17,7 +17,7 @@ Public Class StartTests
             Assert.Equal(1, show.outputData.getUniverseCount())
             Assert.Equal(64, show.getSubmasterCount())
             ' Every panel sits in the window's splitters, one of each type.
-            Assert.Equal(12, console.panels.Select(Function(p) p.ContainerType).Distinct().Count())
+            Assert.Equal(14, console.panels.Select(Function(p) p.ContainerType).Distinct().Count())
             Assert.All(console.panels, Sub(p) Assert.True(TypeOf p.Parent Is SplitterPanel AndAlso p.FindForm() Is console))
             Assert.True(console.outputTimer.Enabled)
             Assert.True(show.EvaluationMode)
