@@ -253,6 +253,7 @@ Public Class MainUIForm
         If first IsNot Nothing Then s.Panel1.Controls.Add(first)
         If second IsNot Nothing Then s.Panel2.Controls.Add(second)
         s.Tag = distance
+        AddHandler s.SplitterMoved, AddressOf splitterMoved
         Return s
     End Function
 
@@ -364,6 +365,14 @@ Public Class MainUIForm
                 If TypeOf c Is SplitContainer Then setDistances(DirectCast(c, SplitContainer))
             Next
         Next
+    End Sub
+
+    ''' <summary>
+    ''' A splitter that has moved saves the layout, as a panel's state change does. Setting the
+    ''' distances while the layout loads saves nothing: the panels' files are put away then.
+    ''' </summary>
+    Private Sub splitterMoved(ByVal sender As Object, ByVal e As SplitterEventArgs)
+        If Valnevo.Container.showFiles IsNot Nothing Then Valnevo.Container.showFiles.save(False, False, False, False, True, "Layout Changed")
     End Sub
 
     ''' <summary>
