@@ -711,6 +711,14 @@ Public Class MainUIForm
 
 #Region "Menu"
     ''' <summary>
+    ''' The menu takes its letters with Alt only, as on Windows. Mono hands it plain letters as
+    ''' well, and those then never reach the panel that has focus.
+    ''' </summary>
+    Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
+        Return (ModifierKeys And Keys.Alt) = Keys.Alt AndAlso MyBase.ProcessMnemonic(charCode)
+    End Function
+
+    ''' <summary>
     ''' After a whole show is replaced, the panels rebuild from the model. The palette panel's
     ''' buttons are part of the layout, so the callers load an opened show's layout or empty the
     ''' panel for a new show first.
