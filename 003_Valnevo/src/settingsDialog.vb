@@ -263,6 +263,9 @@ Public Class settingsDialog
         Dim d As New systemSettings.UniverseData
         d.UniverseType = systemSettings.OutputType.None
         d.useArtnet = False
+        ' Universe numbers are one-based: the new universe is universe 1, as its controls show.
+        d.universeNum = 1
+        d.ESPNetUniverse = 1
 
         Dim ds As List(Of systemSettings.UniverseData) = values.getUniverses()
         ds.Add(d)

@@ -1,0 +1,37 @@
+''' <summary>
+''' The settings dialog's universes, edited as a user edits them from the Settings menu.
+''' </summary>
+Public Class SettingsDialogTests
+
+    ''' <summary>
+    ''' A universe added with Add is universe 1, as its controls show, so ticking Use Artnet alone
+    ''' sends it to Art-Net port address 0 rather than 32767; the file keeps it zero-based.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAddedUniverseIsUniverseOne()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Answer(Of settingsDialog)(Sub(d)
+                                          d.btnAdd.PerformClick()
+                                          ' A click on the new row selects it while the list has focus.
+                                          d.lvUniverses.Focus()
+                                          d.lvUniverses.SelectedItems.Clear()
+                                          d.lvUniverses.Items(1).Selected = True
+                                          d.chkArtnet.Focus()
+                                          d.chkArtnet.Checked = True
+                                          d.OK_Button.PerformClick()
+                                      End Sub)
+            console.SettingsMenu.PerformClick()
+            Dim added As SystemSettings.UniverseData = console.showManager.settings.getUniverses()(1)
+            Assert.True(added.useArtnet)
+            Assert.Equal(1, added.universeNum)
+            Assert.Equal(1, added.ESPNetUniverse)
+            Dim saved As String = IO.File.ReadAllText(App_Data() & "show\settings.xml")
+            Assert.DoesNotContain("<universeNum>" & Environment.NewLine & "-1", saved)
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
+End Class
