@@ -260,6 +260,7 @@ Public Class MainUIForm
         If first IsNot Nothing Then s.Panel1.Controls.Add(first)
         If second IsNot Nothing Then s.Panel2.Controls.Add(second)
         s.Tag = distance
+        AddHandler s.SplitterMoved, AddressOf splitterMoved
         Return s
     End Function
 
@@ -371,6 +372,14 @@ Public Class MainUIForm
                 If TypeOf c Is SplitContainer Then setDistances(DirectCast(c, SplitContainer))
             Next
         Next
+    End Sub
+
+    ''' <summary>
+    ''' A splitter that has moved saves the layout, as a panel's state change does. Setting the
+    ''' distances while the layout loads saves nothing: the panels' files are put away then.
+    ''' </summary>
+    Private Sub splitterMoved(ByVal sender As Object, ByVal e As SplitterEventArgs)
+        If Valnevo.Container.showFiles IsNot Nothing Then Valnevo.Container.showFiles.save(False, False, False, False, True, "Layout Changed")
     End Sub
 
     ''' <summary>
@@ -712,6 +721,14 @@ Public Class MainUIForm
 #End Region
 
 #Region "Menu"
+    ''' <summary>
+    ''' The menu takes its letters with Alt only, as on Windows. Mono hands it plain letters as
+    ''' well, and those then never reach the panel that has focus.
+    ''' </summary>
+    Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
+        Return (ModifierKeys And Keys.Alt) = Keys.Alt AndAlso MyBase.ProcessMnemonic(charCode)
+    End Function
+
     ''' <summary>
     ''' After a whole show is replaced, the panels rebuild from the model. The palette panel's
     ''' buttons are part of the layout, so the callers load an opened show's layout or empty the
