@@ -39,7 +39,7 @@ Public Class RestHelpers
 
    Public Shared Function isAssetLocal(ByVal AssetPath As String, ByVal LocalAssets As System.Collections.ObjectModel.ReadOnlyCollection(Of String)) As Boolean
        For Each asset In LocalAssets
-           If asset.ToLower = AssetPath.ToLower Then Return True
+           If IO.Path.GetFullPath(asset).ToLower = IO.Path.GetFullPath(AssetPath).ToLower Then Return True
        Next
        Return False
    End Function
@@ -75,7 +75,7 @@ Public Class RestHelpers
        retVal.Modified = IO.File.GetLastWriteTime(path)
        retVal.Checksum = Rest.GetMD5(path)
 
-       Dim Splits = path.Split("\"c)
+       Dim Splits = path.Split(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
        retVal.SubGroup = Splits(Splits.Count - 2)
        retVal.Group = Splits(Splits.Count - 3)
 

@@ -21,6 +21,7 @@ Public Class RestTests
         server.Stop()
         Directory.Delete(library, True)
         If Directory.Exists(App_Data() & "profiles\Library") Then Directory.Delete(App_Data() & "profiles\Library", True)
+        If Directory.Exists(App_Data() & "effects\Library") Then Directory.Delete(App_Data() & "effects\Library", True)
     End Sub
 
     <Fact>
@@ -35,11 +36,14 @@ Public Class RestTests
     End Sub
 
     <Fact>
-    Public Sub LocalProfileIsComparedWithTheLibrary()
+    Public Sub LocalProfileAndEffectAreComparedWithTheLibrary()
         Dim asset As RestAsset = Rest.PutAsset(New RestAsset With {.AssetTypeId = RestAsset.AssetType.Profile, .AssetFormatId = 2, .Name = "Dimmer", .AssetGroup = "Library", .AssetSubGroup = "Test"})
-        Dim local As String = RestHelpers.PathFromAsset(asset)
-        Directory.CreateDirectory(Path.GetDirectoryName(local))
-        File.WriteAllText(local, "dimmer 1")
+        Directory.CreateDirectory(Path.GetDirectoryName(RestHelpers.PathFromAsset(asset)))
+        File.WriteAllText(RestHelpers.PathFromAsset(asset), "dimmer 1")
+        ' The file as this machine lists it, and the path that the library builds for it.
+        Dim listed As ObjectModel.ReadOnlyCollection(Of String) = RestHelpers.GetLocalAssets(RestAsset.AssetType.Profile)
+        Assert.True(RestHelpers.isAssetLocal(RestHelpers.PathFromAsset(asset), listed))
+        Dim local As String = listed.Single(Function(f) f.Contains("Library"))
         Rest.PutAssetObject(RestHelpers.PopulateAssetObject(asset))
         Assert.Equal(RestHelpers.MatchType.CurrentMatch, RestHelpers.CompareAsset(Rest.GetAssetList(RestAsset.AssetType.Profile), local).Match)
 
@@ -48,6 +52,12 @@ Public Class RestTests
         Rest.PutAssetObject(RestHelpers.PopulateAssetObject(asset))
         File.WriteAllText(local, "dimmer 1")
         Assert.Equal(RestHelpers.MatchType.OutdatedMatch, RestHelpers.CompareAsset(Rest.GetAssetList(RestAsset.AssetType.Profile), local).Match)
+
+        Directory.CreateDirectory(App_Data() & "effects\Library")
+        File.WriteAllText(App_Data() & "effects\Library\Chase.effect", "")
+        Dim effect As RestHelpers.FileMetaData = RestHelpers.CompareAsset(Rest.GetAssetList(RestAsset.AssetType.Effect), RestHelpers.GetLocalAssets(RestAsset.AssetType.Effect).Single(Function(f) f.Contains("Library")))
+        Assert.Equal(RestHelpers.MatchType.NotInLibrary, effect.Match)
+        Assert.Equal(RestAsset.AssetType.Effect, CType(effect.AssetTypeId, RestAsset.AssetType))
     End Sub
 
     <Fact>
