@@ -4,8 +4,8 @@ Namespace My
     Partial Friend Class MyApplication
 
         ''' <summary>
-        ''' Any exception in these steps ends the rest of startup without a message, so an earlier
-        ''' failure skips every later folder check and key combination.
+        ''' An update check that fails (no network, no server) counts as no update: the folder
+        ''' checks and key combinations after it always run.
         ''' </summary>
         Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
             Try
@@ -33,6 +33,9 @@ Namespace My
                     End If
                 End If
             End If
+            Catch
+
+            End Try
 
             ' Old data is copied only when the new location has no show folder and the old one
             ' does. Both checks always run because And does not short-circuit.
@@ -108,9 +111,6 @@ Namespace My
                     LoadZipped()
                 End If
             End If
-            Catch
-
-            End Try
 
         End Sub
 
