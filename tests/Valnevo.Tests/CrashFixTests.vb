@@ -1,0 +1,39 @@
+''' <summary>
+''' Four things a user does that once ended the console under Mono: each is done as the console does
+''' it, and the job gets done.
+''' </summary>
+Public Class CrashFixTests
+
+    ''' <summary>
+    ''' Clicks the middle of the panel's button of that name with the given mouse button.
+    ''' </summary>
+    Private Shared Sub click(ByVal panel As Container, ByVal name As String, ByVal button As MouseButtons)
+        Dim control As ButtonControl = panel.uiControls.OfType(Of ButtonControl).Single(Function(b) b.Name = name)
+        Dim e As New MouseEventArgs(button, 1, control.Bounds.X + control.Bounds.Width \ 2, control.Bounds.Y + control.Bounds.Height \ 2, 0)
+        control.Control_MouseDown(panel, e)
+        control.Control_MouseUp(panel, e)
+        control.Control_MouseClick(panel, e)
+    End Sub
+
+    <Fact>
+    Public Sub AnEffectChosenInTheEffectsMenuIsApplied()
+        NewAppData()
+        My.Computer.FileSystem.CreateDirectory(App_Data() & "effects\Chases")
+        My.Computer.FileSystem.WriteAllText(App_Data() & "effects\Chases\Pulse.effect", "effect.stepSize = 0.1", False)
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim keys As New List(Of String)
+            Answer(Of effectSelectionDialog)(Sub(d)
+                                                 keys.AddRange(d.icons.Images.Keys.Cast(Of String))
+                                                 d.tvEffects.SelectedNode = d.tvEffects.Nodes(0).Nodes(0)
+                                                 d.OK_Button.PerformClick()
+                                             End Sub)
+            click(console.panels.OfType(Of EffectsPanel).Single(), "Effects Menu", MouseButtons.Left)
+            Assert.Equal({"unlocked.png", "locked.png", "folder.png", "nodes.png", "python.png"}, keys)
+            Assert.Equal("Pulse", IO.Path.GetFileNameWithoutExtension(console.showManager.Effects.getAllEffectData().Single().name))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
+End Class
