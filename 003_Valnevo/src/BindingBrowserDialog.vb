@@ -55,6 +55,16 @@ Public Class BindingBrowserDialog
     End Sub
 
     ''' <summary>
+    ''' Mono destroys a dialog's handle when it closes, and a TreeView without a handle reports only
+    ''' the node set while it had none. The chosen node is set again, so the callers still read it.
+    ''' </summary>
+    Protected Overrides Sub DestroyHandle()
+        Dim chosen As TreeNode = tvBindables.SelectedNode
+        MyBase.DestroyHandle()
+        tvBindables.SelectedNode = chosen
+    End Sub
+
+    ''' <summary>
     ''' OK is enabled only on a node that holds a Bindable, since the callers load the Tag.
     ''' </summary>
     Private Sub tvBindables_AfterSelect(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles tvBindables.AfterSelect

@@ -36,4 +36,24 @@ Public Class CrashFixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ANoteChosenForAMidiInNodeIsTheOneItHears()
+        Environment.SetEnvironmentVariable("MIDI_LOOPBACK_PORTS", "1")
+        Dim source As New MIDIBindingSource(BindingSource.SourceTypes.Input, "Loopback 1", 0)
+        BindingRegistry.bindingSources.Add(source)
+        Try
+            Dim node As New MidiInNode(New BindingNodeContainer)
+            Answer(Of BindingBrowserDialog)(Sub(d)
+                                                d.tvBindables.SelectedNode = d.tvBindables.Nodes("Loopback 1").Nodes("Input").Nodes("Channel 0").Nodes("Note 60")
+                                                d.OK_Button.PerformClick()
+                                            End Sub)
+            node.modify(PointF.Empty)
+            Assert.Equal("Loopback 1\Input\Channel 0\Note 60", node.SubTitle)
+        Finally
+            source.Unregister()
+            BindingRegistry.bindingSources.Remove(source)
+            Environment.SetEnvironmentVariable("MIDI_LOOPBACK_PORTS", Nothing)
+        End Try
+    End Sub
+
 End Class
