@@ -961,7 +961,8 @@ Public Class PalettesPanel
 
     ''' <summary>
     ''' Wired to MouseClick. A left click recalls the palette onto the selected fixture groups only
-    ''' if the button was not dragged. Every button's drag flags are reset on any click.
+    ''' if the button was not dragged. Every button's drag flags are reset on a left click; a right
+    ''' click resets those of its own button, the only one its press set, before the menu opens.
     ''' </summary>
     Private Sub paletteButton_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         For Each group As paletteGroup In groupList
@@ -974,9 +975,12 @@ Public Class PalettesPanel
 
 
                         ElseIf e.Button = Windows.Forms.MouseButtons.Right Then
-                            Me.ContextMenu = Me.context
-                            ContextMenu.Show(Me, e.Location)
+                            ' Mono runs the chosen item inside Show, and Delete changes these
+                            ' lists: the palette is set first and the loops end after the menu.
                             contextPalette = paletteButton.pPalette
+                            paletteButton.startDrag = False
+                            context.Show(Me, e.Location)
+                            Exit Sub
                         End If
                     End If
                 End If

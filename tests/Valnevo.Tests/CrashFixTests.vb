@@ -56,4 +56,39 @@ Public Class CrashFixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DeleteFromAPalettesMenuDeletesThatPalette()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim show As ShowData = console.showManager
+            Dim palettes As PalettesPanel = console.panels.OfType(Of PalettesPanel).Single()
+            Dim warm As Guid = Guid.NewGuid(), cool As Guid = Guid.NewGuid()
+            show.palettes.createPalette("Warm", warm, True, New AttributeList(show.groups.getTypeList))
+            show.palettes.createPalette("Cool", cool, True, New AttributeList(show.groups.getTypeList))
+            palettes.setState({"Palettes", warm.ToString, cool.ToString}.Select(Function(v, i) New Container.nameValuePair With {.name = If(i = 0, "Group", "Palette"), .value = v}).ToList())
+            Dim menu As ContextMenu = CType(GetType(PalettesPanel).GetField("context", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(palettes), ContextMenu)
+            ' Mono's menu runs a message loop of its own until it hides, and the item is clicked in
+            ' that loop; the right-click comes from the window's loop, as a user's does.
+            Dim choose As New Timer With {.Interval = 50}, rightClick As New Timer With {.Interval = 50}
+            AddHandler choose.Tick, Sub()
+                                        choose.Stop()
+                                        GetType(ContextMenu).GetMethod("Hide", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(menu, Nothing)
+                                        menu.MenuItems(0).PerformClick()
+                                    End Sub
+            AddHandler rightClick.Tick, Sub()
+                                            rightClick.Stop()
+                                            choose.Start()
+                                            click(palettes, "Cool", MouseButtons.Right)
+                                        End Sub
+            AnswerWith("Yes")
+            rightClick.Start()
+            WaitFor(Function() show.palettes.findPaletteByID(cool) Is Nothing)
+            Assert.Equal("Warm", show.palettes.getPaletteName(warm))
+            Assert.Equal({"Warm"}, palettes.uiControls.OfType(Of ButtonControl).Select(Function(b) b.Name).Except({"Add Palette", "Add Group"}))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
 End Class
