@@ -388,10 +388,10 @@ Public Class FileIO
     ''' into App_Data, asking before any overwrite.
     ''' </summary>
     Public Sub LoadBundled(ByVal ef As effectContainer, ByVal dmxOut As Output)
-        ' Cuelists are deleted and undo is cleared before extraction, so only the bundle's
-        ' cuelists remain.
-        clearCuelists()
         Using zip1 As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(projectPath)
+            ' Cuelists are deleted and undo is cleared once the bundle is read, before extraction,
+            ' so only the bundle's cuelists remain, and a file that is no zip leaves them.
+            clearCuelists()
             Dim e As Ionic.Zip.ZipEntry
             For Each e In zip1
                 If EntryStaysInFolder(Common.App_Data() & "show\", e.FileName) Then

@@ -727,8 +727,16 @@ Public Class MainUIForm
     Private Sub OpenProjectMenuItem_Click(sender As Object, e As EventArgs) Handles OpenProjectMenuItem.Click
         Dim ofd As New OpenFileDialog With {.Filter = "Valnevo Show|*.show"}
         If ofd.ShowDialog(Me) = DialogResult.OK Then
+            Dim openPath As String = files.GetProjectPath()
             files.SetProjectPath(ofd.FileName)
-            files.LoadZipped(showManager.Effects, showManager.outputData)
+            Try
+                files.LoadZipped(showManager.Effects, showManager.outputData)
+            Catch ex As Exception
+                ' A file that is not a show is logged, and the open show and its path stay.
+                Log.logError(ex.Message, ex.StackTrace)
+                files.SetProjectPath(openPath)
+                Return
+            End Try
             files.loadInterface()
             showReloaded()
         End If
@@ -754,8 +762,16 @@ Public Class MainUIForm
     Private Sub OpenBundleMenuItem_Click(sender As Object, e As EventArgs) Handles OpenBundleMenuItem.Click
         Dim ofd As New OpenFileDialog With {.Filter = "Valnevo Bundle|*.show"}
         If ofd.ShowDialog(Me) = DialogResult.OK Then
+            Dim openPath As String = files.GetProjectPath()
             files.SetProjectPath(ofd.FileName)
-            files.LoadBundled(showManager.Effects, showManager.outputData)
+            Try
+                files.LoadBundled(showManager.Effects, showManager.outputData)
+            Catch ex As Exception
+                ' A file that is not a show is logged, and the open show and its path stay.
+                Log.logError(ex.Message, ex.StackTrace)
+                files.SetProjectPath(openPath)
+                Return
+            End Try
             files.loadInterface()
             showReloaded()
         End If

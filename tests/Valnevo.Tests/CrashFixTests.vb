@@ -91,4 +91,27 @@ Public Class CrashFixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AFileThatIsNoShowLeavesTheOpenShowAndItsPath()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Dim notAShow As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".show")
+        IO.File.WriteAllText(notAShow, "not a zip")
+        Try
+            AddDimmer(console.showManager)
+            console.files.SetProjectPath(App_Data() & "Project.show")
+            For Each item In {console.OpenProjectMenuItem, console.OpenBundleMenuItem}
+                AnswerWith("Open", notAShow)
+                item.PerformClick()
+                Assert.Equal(App_Data() & "Project.show", console.files.GetProjectPath())
+                Assert.Equal(1, console.showManager.groups.getChildCount())
+                Assert.NotEmpty(IO.Directory.GetFiles(App_Data() & "show\cues"))
+            Next
+            Assert.Contains("Cannot read that as a ZipFile", IO.File.ReadAllText(App_Data() & "log.txt"))
+        Finally
+            CloseConsole(console)
+            IO.File.Delete(notAShow)
+        End Try
+    End Sub
+
 End Class
