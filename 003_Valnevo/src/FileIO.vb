@@ -117,6 +117,7 @@ Public Class FileIO
                         ' Non-empty data keeps LoadCues from clearing the undo history. The
                         ' cuelistPath inside the snapshot picks which cuelist slot is replaced.
                         LoadCues(showManager.cues.path, item.data(i))
+                        saveCues("", True)
                         showManager.cueManager.updateSnapshots(showManager.cues, True, True, True, True)
                     Case saveType.audio
                         LoadCues("", item.data(i))
@@ -632,6 +633,7 @@ Public Class FileIO
         buildCueSave(showManager.cues, showManager.audioTracks, CueSave)
         ' The file name is showManager.cues.path, relative to show\cues.
         My.Computer.FileSystem.WriteAllText(Common.App_Data() & "show\cues\" & showManager.cues.path, CueSave.ToString, False)
+        cachedCues = CueSave.ToString
         If Not skipUndo Then
             AddUndo(saveType.cue, CueSave.ToString, description)
         End If
@@ -846,6 +848,7 @@ Public Class FileIO
 
         buildPaletteSave(showManager.palettes, PaletteSave)
         My.Computer.FileSystem.WriteAllText(Common.App_Data() & "show\palettes.xml", PaletteSave.ToString, False)
+        cachedPalettes = PaletteSave.ToString
         If Not skipUndo Then
             AddUndo(saveType.palette, PaletteSave.ToString, description)
         End If
@@ -889,11 +892,12 @@ Public Class FileIO
                     s = My.Computer.FileSystem.ReadAllText(Common.App_Data() & "show\palettes.xml")
                 Else
                     s = data
-                    PaletteSave.Clear()
-                    ' Keeps PaletteSave in step with the applied snapshot, so the next
-                    ' savePalettes records it as the pre-save state.
-                    PaletteSave.Append(data)
                 End If
+                ' Keeps PaletteSave in step with the loaded file or applied snapshot, so the next
+                ' save records it as the pre-save state.
+                PaletteSave.Clear()
+                PaletteSave.Append(s)
+                cachedPalettes = s
 
                 ' This version lookup works the same way as in LoadCues: a missing tag leaves 0
                 ' and triggers conversion.
@@ -988,11 +992,12 @@ Public Class FileIO
                     s = My.Computer.FileSystem.ReadAllText(Common.App_Data() & "show\groups.xml")
                 Else
                     s = data
-                    GroupSave.Clear()
-                    ' Keeps GroupSave in step with the applied snapshot, so the next saveGroups
-                    ' records it as the pre-save state.
-                    GroupSave.Append(data)
                 End If
+                ' Keeps GroupSave in step with the loaded file or applied snapshot, so the next
+                ' save records it as the pre-save state.
+                GroupSave.Clear()
+                GroupSave.Append(s)
+                cachedGroups = s
 
                 Dim objXmlTextReader As XmlTextReader = New XmlTextReader(New StringReader(s))
                 ' Whitespace is dropped so the line breaks the writers put between tags are never
@@ -1187,10 +1192,11 @@ Public Class FileIO
                     s = My.Computer.FileSystem.ReadAllText(Common.App_Data() & "show\cues\" & path)
                 Else
                     s = data
-                    CueSave.Clear()
-                    CueSave.Append(data)
-
                 End If
+                ' As in LoadGroups, the next save records this as the pre-save state.
+                CueSave.Clear()
+                CueSave.Append(s)
+                cachedCues = s
 
                 ' "<version>" is 9 characters, so vStart is the first character of the value and
                 ' vEnd the next "<". Example: "<version>2.5</version>" gives "2.5". Without a
@@ -1637,6 +1643,9 @@ Public Class FileIO
         If data = "" Then
             data = My.Computer.FileSystem.ReadAllText(Common.App_Data() & "show\interface.xml")
         End If
+        InterfaceSave.Clear()
+        InterfaceSave.Append(data)
+        cachedInterface = data
         MainUIForm.LoadInterface(data)
 
         Common.ResumeDrawing(MainUIForm)
@@ -1661,6 +1670,7 @@ Public Class FileIO
 
         MainUIForm.buildInterfaceSave(InterfaceSave)
         My.Computer.FileSystem.WriteAllText(Common.App_Data() & "show\interface.xml", InterfaceSave.ToString, False)
+        cachedInterface = InterfaceSave.ToString
 
         If Not skipUndo Then
             AddUndo(saveType.ui, InterfaceSave.ToString, description)
