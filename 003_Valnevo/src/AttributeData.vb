@@ -55,12 +55,20 @@ Public Class AttributeData
     End Sub
 
     ''' <summary>
-    ''' Sets the key at exactly this time, or adds one there.
+    ''' Sets the key at exactly this time, or adds one there. A time of -1 is a value with no time:
+    ''' every key takes it where it stands (a cue's key stays at the cue's time), so getValueAtTime
+    ''' gives v at any time.
     ''' </summary>
     Public Sub setValue(ByVal v As Integer, ByVal time As Double)
         Dim i As Integer = values.FindIndex(Function(k) k.time = time)
         Dim key As keyframe
-        If i > -1 Then
+        If time = -1 Then
+            For i = 0 To values.Count - 1
+                key = values(i)
+                key.value = v
+                values(i) = key
+            Next
+        ElseIf i > -1 Then
             key = values(i)
             key.value = v
             values(i) = key
