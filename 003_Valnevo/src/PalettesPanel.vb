@@ -974,9 +974,11 @@ Public Class PalettesPanel
 
 
                         ElseIf e.Button = Windows.Forms.MouseButtons.Right Then
+                            ' The menu's items act on contextPalette, and Mono runs the chosen
+                            ' item before Show returns.
+                            contextPalette = paletteButton.pPalette
                             Me.ContextMenu = Me.context
                             ContextMenu.Show(Me, e.Location)
-                            contextPalette = paletteButton.pPalette
                         End If
                     End If
                 End If

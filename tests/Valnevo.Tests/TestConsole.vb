@@ -168,4 +168,22 @@ Public Module TestConsole
         End While
     End Sub
 
+    ''' <summary>
+    ''' Chooses the item with this text the next time the context menu opens, as a click on it does
+    ''' under Mono: the item's Click runs while the menu is up, then the menu closes. The menu's own
+    ''' loop runs what is posted to the window's thread, though not its timers.
+    ''' </summary>
+    Public Sub Choose(ByVal menu As ContextMenu, ByVal item As String)
+        Dim opened As EventHandler = Nothing
+        opened = Sub()
+                     RemoveHandler menu.Popup, opened
+                     menu.SourceControl.BeginInvoke(New MethodInvoker(
+                         Sub()
+                             menu.MenuItems.Cast(Of MenuItem).Single(Function(i) i.Text = item).PerformClick()
+                             DirectCast(GetType(Menu).GetField("Wnd", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(menu), Control).Hide()
+                         End Sub))
+                 End Sub
+        AddHandler menu.Popup, opened
+    End Sub
+
 End Module

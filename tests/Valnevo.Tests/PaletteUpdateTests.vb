@@ -1,0 +1,40 @@
+Imports System.Reflection
+
+''' <summary>
+''' A palette made and updated from the palette panel of the running console.
+''' </summary>
+Public Class PaletteUpdateTests
+
+    Private Const members As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
+    <Fact>
+    Public Sub UpdatePaletteFromItsButtonsMenuRecordsTheNewLevel()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim show As ShowData = console.showManager
+            Dim intensity As Integer = AttributeRegistry.getIndex("Intensity")
+            Dim dimmer As Group = AddDimmer(show)
+            dimmer.setOverrideValue(intensity, 40000)
+            ' Add Palette, named and with the tracked intensity kept.
+            Dim palettes As PalettesPanel = console.panels.OfType(Of PalettesPanel).Single()
+            Answer(Of TextDialog)(Sub(d)
+                                      d.TextBox1.Text = "Warm"
+                                      d.OK_Button.PerformClick()
+                                  End Sub)
+            Answer(Of attributeDialog)(Sub(d) d.OK_Button.PerformClick())
+            GetType(PalettesPanel).GetMethod("addPalette", members).Invoke(palettes, {Nothing, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+
+            ' Update Palette from the menu of the palette's button, with the fixture at 10000.
+            dimmer.setOverrideValue(intensity, 10000)
+            Choose(CType(GetType(PalettesPanel).GetField("context", members).GetValue(palettes), ContextMenu), "Update Palette")
+            Answer(Of attributeDialog)(Sub(d) d.OK_Button.PerformClick())
+            Dim warm As paletteButton = CType(GetType(PalettesPanel).GetField("buttons", members).GetValue(palettes), List(Of paletteButton)).Single()
+            GetType(PalettesPanel).GetMethod("paletteButton_MouseUp", members).Invoke(palettes, {warm.button, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0)})
+            Assert.Contains("<value>10000</value>", IO.File.ReadAllText(App_Data() & "show\palettes.xml"))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
+End Class
