@@ -753,21 +753,7 @@ Public Class MainUIForm
     End Sub
 
     Private Sub OpenProjectMenuItem_Click(sender As Object, e As EventArgs) Handles OpenProjectMenuItem.Click
-        Dim ofd As New OpenFileDialog With {.Filter = "Valnevo Show|*.show"}
-        If ofd.ShowDialog(Me) = DialogResult.OK Then
-            Dim openPath As String = files.GetProjectPath()
-            files.SetProjectPath(ofd.FileName)
-            Try
-                files.LoadZipped(showManager.Effects, showManager.outputData)
-            Catch ex As Exception
-                ' A file that is not a show is logged, and the open show and its path stay.
-                Log.logError(ex.Message, ex.StackTrace)
-                files.SetProjectPath(openPath)
-                Return
-            End Try
-            files.loadInterface()
-            showReloaded()
-        End If
+        openShowFile("Valnevo Show|*.show", Sub() files.LoadZipped(showManager.Effects, showManager.outputData))
     End Sub
 
     Private Sub SaveProjectAsMenuItem_Click(sender As Object, e As EventArgs) Handles SaveProjectAsMenuItem.Click
@@ -788,15 +774,22 @@ Public Class MainUIForm
     End Sub
 
     Private Sub OpenBundleMenuItem_Click(sender As Object, e As EventArgs) Handles OpenBundleMenuItem.Click
-        Dim ofd As New OpenFileDialog With {.Filter = "Valnevo Bundle|*.show"}
+        openShowFile("Valnevo Bundle|*.show", Sub() files.LoadBundled(showManager.Effects, showManager.outputData))
+    End Sub
+
+    ''' <summary>
+    ''' Opens the project or bundle chosen with the load given. A file that is not one is reported
+    ''' as an invalid audio file is, and the open show and its path stay.
+    ''' </summary>
+    Private Sub openShowFile(ByVal filter As String, ByVal load As Action)
+        Dim ofd As New OpenFileDialog With {.Filter = filter}
         If ofd.ShowDialog(Me) = DialogResult.OK Then
             Dim openPath As String = files.GetProjectPath()
             files.SetProjectPath(ofd.FileName)
             Try
-                files.LoadBundled(showManager.Effects, showManager.outputData)
+                load()
             Catch ex As Exception
-                ' A file that is not a show is logged, and the open show and its path stay.
-                Log.logError(ex.Message, ex.StackTrace)
+                MsgBox("Invalid show file", MsgBoxStyle.Critical)
                 files.SetProjectPath(openPath)
                 Return
             End Try

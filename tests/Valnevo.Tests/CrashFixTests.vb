@@ -67,22 +67,9 @@ Public Class CrashFixTests
             show.palettes.createPalette("Warm", warm, True, New AttributeList(show.groups.getTypeList))
             show.palettes.createPalette("Cool", cool, True, New AttributeList(show.groups.getTypeList))
             palettes.setState({"Palettes", warm.ToString, cool.ToString}.Select(Function(v, i) New Container.nameValuePair With {.name = If(i = 0, "Group", "Palette"), .value = v}).ToList())
-            Dim menu As ContextMenu = CType(GetType(PalettesPanel).GetField("context", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(palettes), ContextMenu)
-            ' Mono's menu runs a message loop of its own until it hides, and the item is clicked in
-            ' that loop; the right-click comes from the window's loop, as a user's does.
-            Dim choose As New Timer With {.Interval = 50}, rightClick As New Timer With {.Interval = 50}
-            AddHandler choose.Tick, Sub()
-                                        choose.Stop()
-                                        GetType(ContextMenu).GetMethod("Hide", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(menu, Nothing)
-                                        menu.MenuItems(0).PerformClick()
-                                    End Sub
-            AddHandler rightClick.Tick, Sub()
-                                            rightClick.Stop()
-                                            choose.Start()
-                                            click(palettes, "Cool", MouseButtons.Right)
-                                        End Sub
+            Choose(CType(GetType(PalettesPanel).GetField("context", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(palettes), ContextMenu), "Delete Palette")
             AnswerWith("Yes")
-            rightClick.Start()
+            click(palettes, "Cool", MouseButtons.Right)
             WaitFor(Function() show.palettes.findPaletteByID(cool) Is Nothing)
             Assert.Equal("Warm", show.palettes.getPaletteName(warm))
             Assert.Equal({"Warm"}, palettes.uiControls.OfType(Of ButtonControl).Select(Function(b) b.Name).Except({"Add Palette", "Add Group"}))
@@ -102,12 +89,12 @@ Public Class CrashFixTests
             console.files.SetProjectPath(App_Data() & "Project.show")
             For Each item In {console.OpenProjectMenuItem, console.OpenBundleMenuItem}
                 AnswerWith("Open", notAShow)
+                AnswerWith("OK")
                 item.PerformClick()
                 Assert.Equal(App_Data() & "Project.show", console.files.GetProjectPath())
                 Assert.Equal(1, console.showManager.groups.getChildCount())
                 Assert.NotEmpty(IO.Directory.GetFiles(App_Data() & "show\cues"))
             Next
-            Assert.Contains("Cannot read that as a ZipFile", IO.File.ReadAllText(App_Data() & "log.txt"))
         Finally
             CloseConsole(console)
             IO.File.Delete(notAShow)
