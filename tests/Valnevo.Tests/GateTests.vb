@@ -1,6 +1,9 @@
 Public Class GateTests
     <Fact>
     Public Sub RaisesAtMostOncePerIntervalWithTheLatestValue()
+        ' Made without a synchronization context (an earlier test's window may have left the
+        ' thread one that nothing pumps here), the gate raises on the setter's or a timer thread.
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
         Dim gate As New Gate(Of Integer)(200)
         Dim clock As Stopwatch = Stopwatch.StartNew()
         Dim seen As New Concurrent.ConcurrentQueue(Of Integer)
