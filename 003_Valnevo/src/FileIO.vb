@@ -390,8 +390,13 @@ Public Class FileIO
     ''' </summary>
     Public Sub LoadBundled(ByVal ef As effectContainer, ByVal dmxOut As Output)
         Using zip1 As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(projectPath)
+            ' A zip without the bundle's three folders is no bundle: it is refused here, before
+            ' anything is cleared or extracted.
+            For Each folder In {"bundle/profiles/", "bundle/effects/", "bundle/audio/"}
+                If Not zip1.ContainsEntry(folder) Then Throw New Ionic.Zip.BadReadException(folder & " is missing")
+            Next
             ' Cuelists are deleted and undo is cleared once the bundle is read, before extraction,
-            ' so only the bundle's cuelists remain, and a file that is no zip leaves them.
+            ' so only the bundle's cuelists remain, and a file that is no bundle leaves them.
             clearCuelists()
             Dim e As Ionic.Zip.ZipEntry
             For Each e In zip1

@@ -84,13 +84,19 @@ Public Class CrashFixTests
         Dim console As MainUIForm = StartConsole()
         Dim notAShow As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".show")
         IO.File.WriteAllText(notAShow, "not a zip")
+        ' A zip that holds no bundle, for Open Bundle.
+        Dim notABundle As String = IO.Path.ChangeExtension(notAShow, ".zip.show")
+        Using zip As New Ionic.Zip.ZipFile
+            zip.AddEntry("notes.txt", "not a bundle")
+            zip.Save(notABundle)
+        End Using
         Try
             AddDimmer(console.showManager)
             console.files.SetProjectPath(App_Data() & "Project.show")
-            For Each item In {console.OpenProjectMenuItem, console.OpenBundleMenuItem}
-                AnswerWith("Open", notAShow)
+            For Each pick In {(console.OpenProjectMenuItem, notAShow), (console.OpenBundleMenuItem, notAShow), (console.OpenBundleMenuItem, notABundle)}
+                AnswerWith("Open", pick.Item2)
                 AnswerWith("OK")
-                item.PerformClick()
+                pick.Item1.PerformClick()
                 Assert.Equal(App_Data() & "Project.show", console.files.GetProjectPath())
                 Assert.Equal(1, console.showManager.groups.getChildCount())
                 Assert.NotEmpty(IO.Directory.GetFiles(App_Data() & "show\cues"))
@@ -98,6 +104,7 @@ Public Class CrashFixTests
         Finally
             CloseConsole(console)
             IO.File.Delete(notAShow)
+            IO.File.Delete(notABundle)
         End Try
     End Sub
 
