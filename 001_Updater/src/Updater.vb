@@ -25,11 +25,12 @@ Public Class Updater
         request.ContentLength = postData.Length
         Dim response As HttpWebResponse = Nothing
         Try
-            Dim stream As Stream = request.GetRequestStream
-            Dim xmlWriter As XmlTextWriter = New XmlTextWriter(stream, Encoding.UTF8)
-            Dim data() As Byte = Encoding.ASCII.GetBytes(postData)
-            stream.Write(data, 0, data.Length)
-            stream.Close()
+            Using stream As Stream = request.GetRequestStream
+                Dim xmlWriter As XmlTextWriter = New XmlTextWriter(stream, Encoding.UTF8)
+                Dim data() As Byte = Encoding.ASCII.GetBytes(postData)
+                stream.Write(data, 0, data.Length)
+                stream.Close()
+            End Using
             response = request.GetResponse
             Dim reader As StreamReader = New StreamReader(response.GetResponseStream)
             Dim result As String = reader.ReadToEnd
@@ -59,15 +60,27 @@ Public Class Updater
         request.ContentLength = postData.Length
         Dim response As HttpWebResponse = Nothing
         Try
-            Dim stream As Stream = request.GetRequestStream
-            Dim xmlWriter As XmlTextWriter = New XmlTextWriter(stream, Encoding.UTF8)
-            Dim data() As Byte = Encoding.ASCII.GetBytes(postData)
-            stream.Write(data, 0, data.Length)
-            stream.Close()
+            Using stream As Stream = request.GetRequestStream
+                Dim xmlWriter As XmlTextWriter = New XmlTextWriter(stream, Encoding.UTF8)
+                Dim data() As Byte = Encoding.ASCII.GetBytes(postData)
+                stream.Write(data, 0, data.Length)
+                stream.Close()
+            End Using
 
             response = request.GetResponse
 
             Dim iStream As System.IO.Stream = response.GetResponseStream()
+            If response.ContentLength < 0 Then
+                Dim ms As New MemoryStream()
+                Dim chunk(8191) As Byte
+                Dim c As Integer = iStream.Read(chunk, 0, chunk.Length)
+                Do While c > 0
+                    ms.Write(chunk, 0, c)
+                    c = iStream.Read(chunk, 0, chunk.Length)
+                Loop
+                iStream.Close()
+                Return ms.ToArray()
+            End If
             Dim inBuf() As Byte = New Byte(response.ContentLength - 1) {}
             Dim bytesToRead As Integer = CInt(response.ContentLength)
             Dim bytesRead As Integer = 0
@@ -79,7 +92,7 @@ Public Class Updater
                     n = iStream.Read(inBuf, bytesRead, bytesToRead)
                 End If
                 If n = 0 Then
-                    Exit Do
+                    Throw New IOException("Connection closed before the full download was received.")
                 End If
 
                 bytesRead += n
@@ -167,7 +180,7 @@ Public Class Updater
     End Function
 
     Private Shared Function ErrorCheck(ByVal ReturnVal As String) As Boolean
-        If ReturnVal.Substring(0, 6) = "ERROR:" Or ReturnVal.Substring(0, 1) <> "<" Then
+        If ReturnVal.StartsWith("ERROR:", StringComparison.Ordinal) Or Not ReturnVal.StartsWith("<", StringComparison.Ordinal) Then
             Return True
         End If
         Return False
