@@ -26,6 +26,7 @@ Public Class SerialOutput
     Dim pyRuntime As ScriptRuntime = Nothing
     Dim pyScope As ScriptScope = Nothing
     Dim compiled As CompiledCode
+    Private ReadOnly syncRoot As New Object
 
 #Region "Full Serial Commands"
     Sub New(strCode As String, grps As Group, sel As List(Of Group))
@@ -60,16 +61,23 @@ Public Class SerialOutput
             pyScope.SetVariable("tools", Tools)
             ' Runs the whole script once to define its functions in pyScope. Later calls compile
             ' small snippets against the same scope.
-            CompileSourceAndExecute(code)
+            Try
+                CompileSourceAndExecute(code)
+            Catch
+                endSerial()
+                Throw
+            End Try
         End If
     End Sub
 
     Private Sub CompileSourceAndExecute(code As String)
-        If Not IsNothing(pyEngine) Then
-            Dim source As ScriptSource = pyEngine.CreateScriptSourceFromString(code, SourceCodeKind.AutoDetect)
-            compiled = source.Compile()
-            compiled.Execute(pyScope)
-        End If
+        SyncLock syncRoot
+            If Not IsNothing(pyEngine) Then
+                Dim source As ScriptSource = pyEngine.CreateScriptSourceFromString(code, SourceCodeKind.AutoDetect)
+                compiled = source.Compile()
+                compiled.Execute(pyScope)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub setCode(strCode As String)
@@ -92,31 +100,41 @@ Public Class SerialOutput
     ''' Runs on the serial port's event thread. The last character of the line carries the value.
     ''' </summary>
     Private Sub Receiver(sender As Object, e As System.IO.Ports.SerialDataReceivedEventArgs) Handles COMPort.DataReceived
-        Dim str As String = COMPort.ReadLine()
-        Dim val As Integer
+        Try
+            Dim str As String = COMPort.ReadLine()
+            Dim val As Integer
 
-        For v As Integer = 0 To Encoders.getCount() - 1
-            If str.Contains("e" & v) Then
-                ' Encoder values are the last character plus "1", so a line ending in "-" gives
-                ' -1.
-                val = (str.Substring(str.Length - 1, 1) + "1")
-                Encoders.setValue(v, val)
-            End If
-        Next
+            SyncLock syncRoot
+                Try
+                    For v As Integer = Encoders.getCount() - 1 To 0 Step -1
+                        If str.Contains("e" & v) Then
+                            ' Encoder values are the last character plus "1", so a line ending in "-" gives
+                            ' -1.
+                            val = (str.Substring(str.Length - 1, 1) + "1")
+                            Encoders.setValue(v, val)
+                            Exit For
+                        End If
+                    Next
 
-        For v As Integer = 0 To Buttons.getCount() - 1
-            If str.Contains("b" & v & "_") Then
-                val = (str.Substring(str.Length - 1, 1))
-                Buttons.setValue(v, val)
-            End If
-        Next
+                    For v As Integer = 0 To Buttons.getCount() - 1
+                        If str.Contains("b" & v & "_") Then
+                            val = (str.Substring(str.Length - 1, 1))
+                            Buttons.setValue(v, val)
+                        End If
+                    Next
 
-        ' input() runs only after every encoder and button from this line is stored.
-        CompileSourceAndExecute("input()")
-
-        For v As Integer = 0 To Encoders.getCount() - 1
-            Encoders.setValue(v, 0)
-        Next
+                    ' input() runs only after every encoder and button from this line is stored.
+                    CompileSourceAndExecute("input()")
+                Finally
+                    For v As Integer = 0 To Encoders.getCount() - 1
+                        Encoders.getValue(v)
+                    Next
+                End Try
+            End SyncLock
+        Catch ex As TimeoutException
+        Catch ex As Exception
+            Log.logError(ex.Message, ex.StackTrace)
+        End Try
     End Sub
 
     ''' <summary>
@@ -125,6 +143,7 @@ Public Class SerialOutput
     ''' </summary>
     Public Sub outputSerial()
         If COMPort.IsOpen Then
+            SyncLock syncRoot
             CompileSourceAndExecute("output()")
 
             'Write LCD
@@ -162,6 +181,7 @@ Public Class SerialOutput
             str.Append(LCDSlots.getLabel(15))
             str.Append(LCDSlots.getValue(15))
             COMPort.Write(str.ToString())
+            End SyncLock
 
         End If
     End Sub
