@@ -50,6 +50,7 @@ Public Class AttributeNode
                             MsgBox("An attribute can only be used once in a profile, please select a different attribute.", vbExclamation)
                             ' Show the dialog again until a unique attribute is picked or the
                             ' dialog is cancelled.
+                            ns.Dispose()
                             Me.connected(p)
                             Exit Sub
                         End If
@@ -81,6 +82,7 @@ Public Class AttributeNode
                     p.ConnectedPins(i).Disconnect(p, False)
                 Next
             End If
+            ns.Dispose()
 
         End If
     End Sub
@@ -184,7 +186,7 @@ Public Class AttributeNode
     Private Sub fixCategories()
         categories.Clear()
 
-        For i As Integer = 0 To outputs.Count - 1
+        For i As Integer = 0 To outputs.Count - 2
 
             Dim found As Boolean = False
 
