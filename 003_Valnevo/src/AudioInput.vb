@@ -74,6 +74,23 @@ Public Class AudioInput
         If Not IsNothing(mc) Then
             mc.Stop()
         End If
+        If Not IsNothing(audioSource) Then
+            If System.Runtime.InteropServices.Marshal.IsComObject(audioSource) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(audioSource)
+            audioSource = Nothing
+        End If
+        If Not IsNothing(sampleGrab) Then
+            If System.Runtime.InteropServices.Marshal.IsComObject(sampleGrab) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(sampleGrab)
+            sampleGrab = Nothing
+        End If
+        If Not IsNothing(nullRender) Then
+            If System.Runtime.InteropServices.Marshal.IsComObject(nullRender) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(nullRender)
+            nullRender = Nothing
+        End If
+        If Not IsNothing(pGraph) Then
+            If System.Runtime.InteropServices.Marshal.IsComObject(pGraph) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pGraph)
+        End If
+        iSampleGrab = Nothing
+        mediaEvent = Nothing
         pGraph = Nothing
         mc = Nothing
         sampleGrabCB.AudioPeak = 0
@@ -142,12 +159,14 @@ Public Class AudioInput
             ' FilterState.Stopped is 0, so this polls in 100 ms waits until the graph reports
             ' Paused or Running.
             While fs = Nothing
-                mc.GetState(100, fs)
+                If mc.GetState(100, fs) <> DsResults.S_StateIntermediate Then Exit While
             End While
 
             ' The grabber keeps no copy of samples; data arrives only through the callback.
             hr = iSampleGrab.SetBufferSamples(False)
-        Catch
+        Catch ex As Exception
+            Log.logError(ex.Message, ex.StackTrace)
+            Dispose()
         End Try
     End Sub
 
@@ -191,6 +210,7 @@ Public Class AudioInput
             End If
         Catch ex As Exception
             Log.logError(ex.Message, ex.StackTrace)
+            hr = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
         Finally
             ' Releases the format block returned by GetFormat, even after an exception.
             DsUtils.FreeAMMediaType(AMMT)

@@ -21,6 +21,10 @@ Namespace DirectShowLib
         Complete = 1
     End Enum
 
+    Public NotInheritable Class DsResults
+        Public Const S_StateIntermediate As Integer = &H40237
+    End Class
+
     <Flags()>
     Public Enum AMSeekingSeekingFlags
         NoPositioning = 0
