@@ -48,9 +48,8 @@ Public MustInherit Class AudioProvider
             SetTimeValues(path, startTime)
             scrubTimer.Interval = 150
             Dim arrSplit As String() = path.Split(".")
-            ' Replace substitutes every occurrence of the extension text in the path, not only the
-            ' suffix.
-            Dim waveformPath As String = path.Replace(arrSplit(arrSplit.Count - 1), "wfm")
+            ' Only the extension text at the end of the path is substituted.
+            Dim waveformPath As String = path.Substring(0, path.Length - arrSplit(arrSplit.Count - 1).Length) & "wfm"
 
             If My.Computer.FileSystem.FileExists(waveformPath) Then
                 waveformBytes = My.Computer.FileSystem.ReadAllBytes(waveformPath)
@@ -67,9 +66,8 @@ Public MustInherit Class AudioProvider
     End Sub
 
     Public Function getWaveform(ByVal width As Integer, ByVal height As Integer, ByVal startPoint As Double, ByVal stopPoint As Double) As Bitmap
-        ' The cached bitmap is keyed on range, in point and BPM only; width and height are not
-        ' part of the key.
-        If lastWaveStart = startPoint And lastWaveEnd = stopPoint And lastInPoint = inPoint And bpm = model.cues.BPM Then
+        ' The cached bitmap is keyed on range, in point, BPM, width and height.
+        If waveform IsNot Nothing AndAlso (lastWaveStart = startPoint And lastWaveEnd = stopPoint And lastInPoint = inPoint And bpm = model.cues.BPM And waveform.Width = width And waveform.Height = height) Then
             Return waveform
         Else
             bpm = model.cues.BPM
@@ -81,8 +79,9 @@ Public MustInherit Class AudioProvider
                 Return Nothing
             End If
 
+            If waveform IsNot Nothing Then waveform.Dispose()
             waveform = New Bitmap(width, height)
-            Dim wfm As Graphics = Graphics.FromImage(waveform)
+            Using wfm As Graphics = Graphics.FromImage(waveform)
 
             'Logistics
             If isInvalid Then
@@ -135,6 +134,7 @@ Public MustInherit Class AudioProvider
                     Log.logError(ex.Message, ex.StackTrace)
                 End Try
             Next
+            End Using
 
             Return waveform
         End If
