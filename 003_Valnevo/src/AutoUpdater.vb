@@ -29,12 +29,13 @@ Public Class AutoUpdater
             loader.ContentLength = postData.Length
             loader.Timeout = 10000
 
-            Dim post As Stream = loader.GetRequestStream()
-            Dim writer As XmlTextWriter = New XmlTextWriter(post, Encoding.UTF8)
-            Dim postBuffer As Byte() = System.Text.Encoding.ASCII.GetBytes(postData)
+            Using post As Stream = loader.GetRequestStream()
+                Dim writer As XmlTextWriter = New XmlTextWriter(post, Encoding.UTF8)
+                Dim postBuffer As Byte() = System.Text.Encoding.ASCII.GetBytes(postData)
 
-            post.Write(postBuffer, 0, postBuffer.Length)
-            post.Close()
+                post.Write(postBuffer, 0, postBuffer.Length)
+                post.Close()
+            End Using
 
             Response = loader.GetResponse()
 
@@ -107,7 +108,7 @@ Public Class AutoUpdater
     ''' </summary>
     Public Shared Function GetMD5(ByVal filePath As String) As String
         Dim Crypto As New MD5CryptoServiceProvider
-        Dim localFile As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
+        Dim localFile As FileStream
         localFile = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
 
         Crypto.ComputeHash(localFile)
