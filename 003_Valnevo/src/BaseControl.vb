@@ -374,7 +374,9 @@ Public MustInherit Class BaseControl
     Protected Overridable Sub DrawHighlight(ByVal gr As System.Drawing.Graphics)
         ' Alpha is 255 times BindingHighlightValue, so a value of 0.5 gives 128. A value above 1
         ' takes alpha past 255, which Color.FromArgb rejects.
-        gr.DrawRectangle(New Pen(New SolidBrush(Color.FromArgb(CInt(255 * BindingHighlightValue), uiElements.ControlHighlight.Color)), 3), Bounds)
+        Using br As New SolidBrush(Color.FromArgb(CInt(255 * BindingHighlightValue), uiElements.ControlHighlight.Color)), p As New Pen(br, 3)
+            gr.DrawRectangle(p, Bounds)
+        End Using
     End Sub
 
     Public Sub resetDrawn()
