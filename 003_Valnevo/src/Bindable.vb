@@ -68,6 +68,7 @@ Public Class Bindable
   Public Property UseHighlighting As Boolean
   Public BindingHighlightValue As Double = 0
   Private highlightTimer As System.Timers.Timer
+  Private ReadOnly highlightLock As New Object
 
   ''' <summary>
   ''' The value jumps to 1. The first tick comes after 100 ms, then every 33 ms takes 0.1 off, so
@@ -75,6 +76,7 @@ Public Class Bindable
   ''' and the 100 ms delay.
   ''' </summary>
   Public Sub HighlightBinding()
+    SyncLock highlightLock
     If highlightTimer Is Nothing Then
       highlightTimer = New System.Timers.Timer
       highlightTimer.Enabled = True
@@ -84,6 +86,7 @@ Public Class Bindable
       highlightTimer.Interval = 100
     End If
     BindingHighlightValue = 1
+    End SyncLock
   End Sub
 
   ''' <summary>
@@ -91,6 +94,8 @@ Public Class Bindable
   ''' touch controls must marshal to the UI thread.
   ''' </summary>
   Private Sub highlightTimer_Tick(sender As Object, e As System.EventArgs)
+    Dim highlightValue As Double
+    SyncLock highlightLock
     If Not highlightTimer Is Nothing Then
       highlightTimer.Interval = 33
     End If
@@ -108,7 +113,9 @@ Public Class Bindable
         highlightTimer = Nothing
       End If
     End If
-    RaiseEvent HighlightChanged(Me, BindingHighlightValue)
+    highlightValue = BindingHighlightValue
+    End SyncLock
+    RaiseEvent HighlightChanged(Me, highlightValue)
   End Sub
 #End Region
 End Class
