@@ -17,12 +17,13 @@ Public Class BindableControlNode
     ''' <remarks></remarks>
     Public Overrides Sub modify(loc As PointF)
         MyBase.modify(loc)
-        Dim ui As New BindingBrowserDialog(False)
+        Using ui As New BindingBrowserDialog(False)
         If ui.ShowDialog = DialogResult.OK Then
             ' The selected tree node's Tag is taken as the Bindable; existing pins are cleared and
             ' rebuilt for it.
             LoadBindable(ui.tvBindables.SelectedNode.Tag, True)
         End If
+        End Using
     End Sub
 
     Public Overrides Function getState() As System.Collections.Generic.List(Of Container.nameValuePair)
