@@ -81,11 +81,11 @@ Public Class BindingPath
   ''' <remarks></remarks>
   Public Overrides Function ToString() As String
     Dim sb = New StringBuilder
-    For Each s In Path
+    For i = 0 To Path.Count - 1
       ' The separator goes only between parts, so {"Dev", "Input", "Channel 1"} formats as
       ' "Dev\Input\Channel 1".
-      If sb.Length > 0 Then sb.Append("\")
-      sb.Append(s)
+      If i > 0 Then sb.Append("\")
+      sb.Append(Path(i))
     Next
     Return sb.ToString
   End Function
