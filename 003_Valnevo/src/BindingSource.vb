@@ -50,6 +50,7 @@ Public MustInherit Class BindingSource
 #Region "Constructors"
     Public Sub New(sourceType As SourceTypes, name As String)
         Me.SourceType = sourceType
+        Me.Name = name
     End Sub
 #End Region
 
