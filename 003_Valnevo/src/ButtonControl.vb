@@ -102,9 +102,13 @@ Public Class ButtonControl : Inherits BaseControl
 
             ' The 2 px dark outline is drawn before the fill, so the fill covers its inner half.
             ' The shadow stroke goes on top.
-            gr.DrawPath(New Pen(uiElements.ContentDark, 2), path)
+            Using outlinePen As New Pen(uiElements.ContentDark, 2)
+                gr.DrawPath(outlinePen, path)
+            End Using
             gr.FillPath(buttonBrush, path)
+            If buttonBrush IsNot uiElements.ControlSelect Then buttonBrush.Dispose()
             gr.DrawPath(uiElements.Shadow, path)
+            path.Dispose()
 
             If buttonUpResource <> "" Then
                 ' With no down image, the up image is reused, and this is stored in the field.
@@ -140,13 +144,19 @@ Public Class ButtonControl : Inherits BaseControl
 
         ' Alpha scales with BindingHighlightValue (0.5 gives 128). Color.FromArgb rejects alpha
         ' outside 0-255, so the value must stay within 0-1.
-        gr.DrawPath(New Pen(New SolidBrush(Color.FromArgb(CInt(255 * BindingHighlightValue), uiElements.ControlHighlight.Color)), 2), path)
+        Using highlightBrush As New SolidBrush(Color.FromArgb(CInt(255 * BindingHighlightValue), uiElements.ControlHighlight.Color)), highlightPen As New Pen(highlightBrush, 2)
+            gr.DrawPath(highlightPen, path)
+        End Using
+        path.Dispose()
     End Sub
 
     'AutoSize
     Public Sub AutoSize()
         Dim padding As Integer = 10
-        Dim textBounds As SizeF = Parent.CreateGraphics.MeasureString(Name, New Font("Arial", 8))
+        Dim textBounds As SizeF
+        Using measureGraphics As Graphics = Parent.CreateGraphics, measureFont As New Font("Arial", 8)
+            textBounds = measureGraphics.MeasureString(Name, measureFont)
+        End Using
         ' Adds 10 px to each measured dimension, so 40x13 text gives a 50x23 button.
         Bounds = New Rectangle(Bounds.X, Bounds.Y, CInt(textBounds.Width) + padding, CInt(textBounds.Height) + padding)
     End Sub
@@ -192,6 +202,8 @@ Public Class ButtonControl : Inherits BaseControl
             Case Else
                 gr.DrawImage(buttonImage, bounds)
         End Select
+        buttonImage.Dispose()
+        buttonStream.Dispose()
     End Sub
 
     Public Overrides Sub ControlLayout()
