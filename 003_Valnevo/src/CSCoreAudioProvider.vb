@@ -46,7 +46,7 @@ Public Class CSCoreAudioProvider
         Dim s() As String = path.Split(".")
         ' Only the last extension is replaced: "song.mp3" becomes "song.wfm".
         Dim wfmPath = path.Substring(0, path.Length - s(s.Count - 1).Length) & "wfm"
-        Dim wfm As New IO.FileStream(wfmPath, IO.FileMode.Create)
+        Using wfm As New IO.FileStream(wfmPath, IO.FileMode.Create)
         ' This reads through the same source used for playback, up to its end.
         While audio.Read(data, 0, sampleLength) > 0
             Dim left As Int16 = BitConverter.ToInt16(data, 0)
@@ -57,7 +57,7 @@ Public Class CSCoreAudioProvider
                 wfm.WriteByte(Int16toByte(right))
             End If
         End While
-        wfm.Close()
+        End Using
 
         'read and set waveform
         Dim wPath = System.IO.Path.GetDirectoryName(path) & "\" & System.IO.Path.GetFileNameWithoutExtension(path) + ".wfm"
