@@ -20,22 +20,22 @@ Public Class CellControl
                 Case DockStyle.Fill
                     control.Bounds = Me.Bounds
                 Case DockStyle.Top
-                    control.X = 0
-                    control.Y = 0
+                    control.X = Me.X
+                    control.Y = Me.Y
                     control.Width = Me.Width
                 Case DockStyle.Bottom
-                    control.X = 0
+                    control.X = Me.X
                     ' For example, a cell height of 100 with a child height of 20 puts the child
-                    ' at Y = 80.
-                    control.Y = Me.Height - control.Height
+                    ' 80 below the cell's top.
+                    control.Y = Me.Y + Me.Height - control.Height
                     control.Width = Me.Width
                 Case DockStyle.Left
-                    control.X = 0
-                    control.Y = 0
+                    control.X = Me.X
+                    control.Y = Me.Y
                     control.Height = Me.Height
                 Case DockStyle.Right
-                    control.X = Me.Width - control.Width
-                    control.Y = 0
+                    control.X = Me.X + Me.Width - control.Width
+                    control.Y = Me.Y
                     control.Height = Me.Height
                 Case DockStyle.None
 
