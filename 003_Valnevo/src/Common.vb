@@ -22,7 +22,7 @@ Partial Module Common
     'check if a file name has invalid characters
     Public Function FilenameIsOK(fileNameAndPath As String) As Boolean
         Dim fileName As String = System.IO.Path.GetFileName(fileNameAndPath)
-        Dim directoryName As String = System.IO.Path.GetDirectoryName(fileNameAndPath)
+        Dim directoryName As String = If(System.IO.Path.GetDirectoryName(fileNameAndPath), "")
 
         'Check to see if filename has any invalid characters in it.
         For Each letter As Char In System.IO.Path.GetInvalidFileNameChars
@@ -49,7 +49,7 @@ Partial Module Common
     Public Function IsAlphaNumeric(ByVal strInputText As String) As Boolean
         Dim blnResult As Boolean = False
         'Set in RegEx format for validity
-        If System.Text.RegularExpressions.Regex.IsMatch(strInputText, "^[a-zA-Z0-9"" ""_,();-^+=#$%@!]+$") Then
+        If System.Text.RegularExpressions.Regex.IsMatch(strInputText, "^[a-zA-Z0-9"" ""_,();\-^+=#$%@!]+$") Then
             blnResult = True
         Else
             blnResult = False
@@ -89,7 +89,7 @@ Partial Module Common
 
     Public Function secondsToHMS(seconds As Double) As String
         Dim t As TimeSpan = New TimeSpan(CLng(10000000 * Math.Floor(seconds)))
-        Return t.Hours.ToString("00") + ":" + t.Minutes.ToString("00") + ":" + t.Seconds.ToString("00")
+        Return CLng(Math.Floor(t.TotalHours)).ToString("00") + ":" + t.Minutes.ToString("00") + ":" + t.Seconds.ToString("00")
     End Function
 
     Public Function RoundUp(ByVal value As Double, ByVal precision As Integer) As Double
