@@ -56,7 +56,9 @@ Public Class ColorWheelControl
             buildColorMap(Math.Min(cHeight, cWidth))
         End If
         gr.FillRectangle(uiElements.PanelDim, New Rectangle(X, Y + CInt(Height * (1 - faderRegion)) + border, Width, CInt(Height * faderRegion)))
-        uiElements.addRoundedRectangle(New Rectangle(brightnessFader.Bounds.Right + border, brightnessFader.Bounds.Y, Width - (brightnessFader.Bounds.Width + border * 3), brightnessFader.Bounds.Height), gr, New SolidBrush(SelectedColor))
+        Using swatchBrush As New SolidBrush(SelectedColor)
+            uiElements.addRoundedRectangle(New Rectangle(brightnessFader.Bounds.Right + border, brightnessFader.Bounds.Y, Width - (brightnessFader.Bounds.Width + border * 3), brightnessFader.Bounds.Height), gr, swatchBrush)
+        End Using
 
         If cHeight > cWidth Then
             maxSize = cWidth
@@ -68,9 +70,13 @@ Public Class ColorWheelControl
 
         gr.DrawImage(colorMap, offset.X, offset.Y, maxSize, maxSize)
         If Hold Then
-            gr.DrawEllipse(New Pen(uiElements.HoldNormal, 5), offset.X, offset.Y, maxSize, maxSize)
+            Using holdPen As New Pen(uiElements.HoldNormal, 5)
+                gr.DrawEllipse(holdPen, offset.X, offset.Y, maxSize, maxSize)
+            End Using
         End If
-        gr.DrawEllipse(New Pen(uiElements.ContentDim, 4), offset.X, offset.Y, maxSize, maxSize)
+        Using rimPen As New Pen(uiElements.ContentDim, 4)
+            gr.DrawEllipse(rimPen, offset.X, offset.Y, maxSize, maxSize)
+        End Using
         gr.DrawEllipse(Pens.Black, offset.X, offset.Y, maxSize, maxSize)
 
         ' A point with X or Y at 0 means nothing is selected, so no marker is drawn.
@@ -87,6 +93,7 @@ Public Class ColorWheelControl
         End If
         Try
             Dim res As Double = diameter / 100
+            If Not IsNothing(colorMap) Then colorMap.Dispose()
             colorMap = New Bitmap(diameter, diameter)
 
             SyncLock colorMap
@@ -199,7 +206,7 @@ Public Class ColorWheelControl
     Private Sub uiColorWheel_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         If Bounds.Contains(e.Location) And Enabled And Visible Then
             Dim clickPoint As PointF = e.Location
-            If clickPoint.Y < Height * (1 - faderRegion) Then
+            If clickPoint.Y < Y + Height * (1 - faderRegion) Then
                 clickPoint.X = clickPoint.X - offset.X
                 clickPoint.Y = clickPoint.Y - offset.Y
                 getColorFromPoint(clickPoint)
@@ -260,14 +267,14 @@ Public Class ColorWheelControl
     End Sub
 
     Private Sub uiColorWheel_Resized(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resized
+        Dim cHeight As Integer = Height * (1 - faderRegion)
+        Dim cWidth As Integer = Width - border * 2
         If Not IsNothing(colorMap) Then
             ' Rescales the marker while colorMap is still the old bitmap, before it is rebuilt
             ' below.
-            lastSelected.X = lastSelected.X * (Width / colorMap.Width)
-            lastSelected.Y = lastSelected.Y * (Width / colorMap.Width)
+            lastSelected.X = lastSelected.X * (Math.Max(1, Math.Min(cHeight, cWidth)) / colorMap.Width)
+            lastSelected.Y = lastSelected.Y * (Math.Max(1, Math.Min(cHeight, cWidth)) / colorMap.Height)
         End If
-        Dim cHeight As Integer = Height * (1 - faderRegion)
-        Dim cWidth As Integer = Width - border * 2
         buildColorMap(Math.Min(cHeight, cWidth))
         Layout()
         Parent.Invalidate(Bounds)
@@ -314,7 +321,7 @@ Public Class ColorWheelControl
             SelectedColor = Color.FromArgb(Common.toInt8(r), Common.toInt8(g), Common.toInt8(b))
         Else
             brightnessFader.setValueSilently(1)
-            lastSelected = getPointFromColor(65535, 65535, 65535)
+            lastSelected = getPointFromColor(255, 255, 255)
             SelectedColor = Color.White
         End If
         Parent.Invalidate(Bounds)
@@ -459,7 +466,9 @@ Public Class TempoControl
         ' The tap button stays highlighted for 2 s after a tap. Stopping the stopwatch
         ' afterwards sends the next tap down the fresh-start path.
         If sw.IsRunning And sw.Elapsed.TotalSeconds < 2 Then
-            uiElements.addRoundedRectangle(tap.Bounds, gr, Brushes.Transparent, New Pen(uiElements.ControlSelect, 1))
+            Using tapPen As New Pen(uiElements.ControlSelect, 1)
+                uiElements.addRoundedRectangle(tap.Bounds, gr, Brushes.Transparent, tapPen)
+            End Using
         ElseIf sw.Elapsed.TotalSeconds >= 2 Then
             sw.Stop()
         End If
@@ -514,7 +523,7 @@ Public Class TempoControl
                 End If
                 tapList.Add(-sw.ElapsedMilliseconds)
             End If
-            If sw.Elapsed.TotalSeconds <= 2 Then
+            If tapList.Count > 0 And sw.Elapsed.TotalSeconds <= 2 Then
                 scrub.Value = getTempo()
                 sw.Restart()
             End If
