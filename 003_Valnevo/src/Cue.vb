@@ -438,6 +438,7 @@ Public Class Cue
             If cues.Count = 0 Then
                 Dim leftCue As New Cue(cueName & " A")
                 leftCue.setLength(cueLength / 2)
+                leftCue.setStartTime(getStartTime())
                 leftCue.setKillEffects(killEffects)
                 leftCue.setCueData(cueData)
                 leftCue.setEffectSnapshot(effectSnapshot)
@@ -454,7 +455,7 @@ Public Class Cue
                 rightCue.setLength(cueLength / 2)
                 rightCue.setFadeIn(fadeInDuration)
                 rightCue.setCueType(cueType)
-                rightCue.setStartTime(1)
+                rightCue.setStartTime(getStartTime() + cueLength / 2)
 
                 addChild(leftCue)
                 addChild(rightCue)
@@ -465,7 +466,8 @@ Public Class Cue
     Public Sub collapse()
         If Not IsNothing(Parent) And cues.Count > 0 Then
             For c As Integer = 0 To cues.Count - 1
-                cues(c).startTime += getStartTime(True)
+                cues(c).startTime = cues(c).getStartTime()
+                cues(c).Parent = Nothing
                 Parent.addChild(cues(c))
             Next
             Parent.removeChildByID(id)
@@ -612,7 +614,8 @@ Public Class Cue
         SyncLock syncObject
             If cueLength < fadeInDuration Then
                 fadeInDuration = cueLength
-            ElseIf cueLength < fadeOutDuration Then
+            End If
+            If cueLength < fadeOutDuration Then
                 fadeOutDuration = cueLength
             End If
         End SyncLock
@@ -683,6 +686,7 @@ Public Class Cue
             newCue.setFadeIn(getFadeIn)
             newCue.setFadeOut(getFadeOut)
             newCue.setTrackingData(getTrackingData)
+            newCue.setCueData(getCueData)
             Dim effectList As List(Of EffectData) = getEffects()
             Dim nEffects As New List(Of EffectData)
             If Not IsNothing(effectList) Then
@@ -1004,7 +1008,7 @@ Public Class Cue
     End Sub
 
     ''' <summary>
-    ''' Linked attributes take the palette's value as a keyframe at this cue's own offset. A
+    ''' Linked attributes take the palette's value as a keyframe at this cue's absolute start. A
     ''' negative result drops the link instead.
     ''' </summary>
     Public Sub updatePaletteValues(pal As palette)
@@ -1014,7 +1018,7 @@ Public Class Cue
                     If td.attributes.getAttributeByIndex(g).paletteID = pal.ID Then
                         Dim v As Integer = pal.findValueByID(td.groupID, td.attributes.getAttributeByIndex(g).type)
                         If v > -1 Then
-                            td.attributes.getAttributeByIndex(g).setValue(v, startTime)
+                            td.attributes.getAttributeByIndex(g).setValue(v, getStartTime())
                             rebuilding = True
                         Else
                             td.attributes.getAttributeByIndex(g).paletteID = Guid.Empty
@@ -1050,7 +1054,9 @@ Public Class Cue
 
     Public Sub insertChild(name As String, index As Integer)
         SyncLock syncObject
-            cues.Insert(index, New Cue(name))
+            Dim c As New Cue(name)
+            c.Parent = Me
+            cues.Insert(index, c)
         End SyncLock
     End Sub
 
