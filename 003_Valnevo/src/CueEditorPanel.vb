@@ -9,6 +9,8 @@ Public Class CueEditorPanel
     Dim trackHeight As Integer = 18
     Dim indent As Integer = 20
     Dim labelWidth As Integer = 100
+    Dim trackFont As New Font("Arial", 9)
+    Dim groupFont As New Font("Arial", 10)
     'Data
     Dim showManager As ShowData
     Dim selectedCue As Cue
@@ -105,7 +107,7 @@ Public Class CueEditorPanel
         ' Each selected key ID is removed from every attribute of every group. The list is then
         ' written back, and it goes to tracking data or cue data to match the source it was read
         ' from.
-        If e.KeyCode = Keys.Delete Then
+        If e.KeyCode = Keys.Delete AndAlso Not IsNothing(selectedCue) Then
             Dim gl As List(Of GroupData)
             If selectedCue.getTracking Then
                 gl = selectedCue.getTrackingData
@@ -226,7 +228,7 @@ Public Class CueEditorPanel
         For Each g In groupViews
             If g.bounds.Contains(clickLoc) Then
                 If Not IsNothing(g.palettes) Then
-                    For p = 0 To g.palettes.Count - 1
+                    For p = g.palettes.Count - 1 To 0 Step -1
                         selectedCue.removePaletteByIndex(g.id, p)
                     Next
                 End If
@@ -424,7 +426,7 @@ Public Class CueEditorPanel
             End If
             If groupViews.Count = 0 And effectViews.Count = 0 Then
                 Dim strFmt As New StringFormat
-                e.Graphics.DrawString("No Cue Data", New Font("Arial", 10, FontStyle.Regular), uiElements.ContentLight, New Point(5, 5), strFmt)
+                e.Graphics.DrawString("No Cue Data", groupFont, uiElements.ContentLight, New Point(5, 5), strFmt)
                 vScrollBar.enabled = False
             End If
             MyBase.container_Paint(sender, e)
@@ -447,7 +449,7 @@ Public Class CueEditorPanel
     End Sub
     Private Sub drawGroup(ByVal g As groupView, ByVal gr As Graphics)
         uiElements.addRoundedRectangle(New Rectangle(g.bounds.X - 8, g.bounds.Y - 4, g.bounds.Width + 10, g.bounds.Height + 8), gr, uiElements.PanelDim, Pens.Transparent, "", Nothing, Nothing)
-        gr.DrawString(g.Name, New Font("Arial", 10), uiElements.LightText, g.bounds.X + 2, g.bounds.Y + 1)
+        gr.DrawString(g.Name, groupFont, uiElements.LightText, g.bounds.X + 2, g.bounds.Y + 1)
         If g.expanded Then
             Dim r As Rectangle = iconRect
             If g.bounds.Height < r.Height + trackHeight + trackHeight / 2 Then
@@ -465,8 +467,10 @@ Public Class CueEditorPanel
                     gr.FillRectangle(uiElements.ContentLight, g.palettes(i).bounds)
                     ' The swatch colour comes from the palette's position in paletteList. That
                     ' list must be rebuilt by buildGroups before drawing.
-                    gr.FillRectangle(New SolidBrush(uiElements.ColorFromInt(getPaletteIndex(g.palettes(i).id), 16, 1)), New Rectangle(g.palettes(i).bounds.X + 2, g.palettes(i).bounds.Y + 2, g.palettes(i).bounds.Height - 4, g.palettes(i).bounds.Height - 4))
-                    gr.DrawString(g.palettes(i).name & " Palette", New Font("Arial", 9), uiElements.LightText, g.palettes(i).bounds, strFmt)
+                    Using swatch As New SolidBrush(uiElements.ColorFromInt(getPaletteIndex(g.palettes(i).id), 16, 1))
+                        gr.FillRectangle(swatch, New Rectangle(g.palettes(i).bounds.X + 2, g.palettes(i).bounds.Y + 2, g.palettes(i).bounds.Height - 4, g.palettes(i).bounds.Height - 4))
+                    End Using
+                    gr.DrawString(g.palettes(i).name & " Palette", trackFont, uiElements.LightText, g.palettes(i).bounds, strFmt)
                     If g.palettes(i).bounds.Contains(mousepos) Then
                         Me.setToolTip(Common.getFilenameFromPath("Palette """ & g.palettes(i).name, False) & """ applied to this group.", mousepos, False)
                     End If
@@ -478,7 +482,9 @@ Public Class CueEditorPanel
                     gr.FillRectangle(uiElements.ContentMid, g.tracks(i).bounds)
                 Else
                     gr.FillRectangle(uiElements.ContentMid, g.tracks(i).bounds)
-                    gr.FillRectangle(New SolidBrush(uiElements.ColorFromInt(getPaletteIndex(g.tracks(i).palette), 16, 0.8)), New Rectangle(g.tracks(i).bounds.X + 2, g.tracks(i).bounds.Y + 2, g.tracks(i).bounds.Height - 4, g.tracks(i).bounds.Height - 4))
+                    Using swatch As New SolidBrush(uiElements.ColorFromInt(getPaletteIndex(g.tracks(i).palette), 16, 0.8))
+                        gr.FillRectangle(swatch, New Rectangle(g.tracks(i).bounds.X + 2, g.tracks(i).bounds.Y + 2, g.tracks(i).bounds.Height - 4, g.tracks(i).bounds.Height - 4))
+                    End Using
                 End If
                 strFmt2.FormatFlags = StringFormatFlags.NoWrap
                 strFmt2.Alignment = StringAlignment.Center
@@ -487,7 +493,7 @@ Public Class CueEditorPanel
                 ' throw, and the paint handler catches and logs it.
                 Dim fl As String = g.tracks(i).name.Substring(0, 1)
                 Dim rest As String = g.tracks(i).name.Substring(1, g.tracks(i).name.Length - 1)
-                gr.DrawString(fl.ToUpper & rest, New Font("Arial", 9), uiElements.LightText, g.tracks(i).labelBounds, strFmt2)
+                gr.DrawString(fl.ToUpper & rest, trackFont, uiElements.LightText, g.tracks(i).labelBounds, strFmt2)
                 If g.tracks(i).bounds.Contains(mousepos) Then
                     If g.tracks(i).palette = Nothing Then
                         Me.setToolTip(fl.ToUpper & rest & " attribute.", mousepos, False)
@@ -529,14 +535,18 @@ Public Class CueEditorPanel
                 ' the same time-to-pixel scale as the keyframes.
                 If TimeHandler.time >= cueStart And TimeHandler.time <= cueStart + cueLength Then
                     Dim lfactor As Double = g.tracks(i).bounds.Width / cueLength
-                    gr.DrawLine(New Pen(uiElements.ControlSelect), New Point(g.tracks(i).bounds.X + CInt((TimeHandler.time - cueStart) * lfactor), g.tracks(i).bounds.Y), New Point(g.tracks(i).bounds.X + CInt((TimeHandler.time - cueStart) * lfactor), g.tracks(i).bounds.Bottom))
+                    Using cursorPen As New Pen(uiElements.ControlSelect)
+                        gr.DrawLine(cursorPen, New Point(g.tracks(i).bounds.X + CInt((TimeHandler.time - cueStart) * lfactor), g.tracks(i).bounds.Y), New Point(g.tracks(i).bounds.X + CInt((TimeHandler.time - cueStart) * lfactor), g.tracks(i).bounds.Bottom))
+                    End Using
                 End If
             Next
             If drawGroupHover Then
                 strFmt.FormatFlags = StringFormatFlags.NoWrap
                 Dim r1 As New Rectangle(PointToClient(Cursor.Position), New Size(80, 20))
-                gr.FillRectangle(New SolidBrush(Color.FromArgb(180, Color.DimGray)), r1)
-                gr.DrawString(groupHover, New Font("Arial", 10), uiElements.LightText, r1, strFmt)
+                Using hoverBrush As New SolidBrush(Color.FromArgb(180, Color.DimGray))
+                    gr.FillRectangle(hoverBrush, r1)
+                End Using
+                gr.DrawString(groupHover, groupFont, uiElements.LightText, r1, strFmt)
             End If
         End If
     End Sub
@@ -545,7 +555,7 @@ Public Class CueEditorPanel
     ''' outline and a brighter fill.
     ''' </summary>
     Private Sub drawKeyframe(ByVal gr As Graphics, ByVal key As keyframeObject, Optional ByVal selected As Boolean = False)
-        Dim p As New GraphicsPath
+        Using p As New GraphicsPath
         Dim points(3) As Point
         Dim b As Rectangle = key.bounds
         If key.bounds.Contains(mousepos) Then
@@ -564,11 +574,14 @@ Public Class CueEditorPanel
         Dim sb As SolidBrush
         If selectedKeys.Contains(key.id) Then
             sb = uiElements.ControlSelect
-            gr.DrawPath(New Pen(Brushes.White, 2), p)
+            Using outlinePen As New Pen(Brushes.White, 2)
+                gr.DrawPath(outlinePen, p)
+            End Using
         Else
             sb = uiElements.ControlSelectDim
         End If
         gr.FillPath(sb, p)
+        End Using
     End Sub
 
     ''' <summary>
@@ -614,6 +627,7 @@ Public Class CueEditorPanel
 ' After a missing group is removed, the list is read again from the start because the removal
 ' changes its indices.
 restart:
+            groupViews.Clear()
             Dim gl As List(Of GroupData)
             If selectedCue.getTracking Then
                 gl = selectedCue.getTrackingData
