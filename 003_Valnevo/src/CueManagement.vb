@@ -82,7 +82,7 @@ Public Class CueManagement
 
     Public Sub updateSelectedCue()
         If showManager.selectedCues.Count > 0 Then
-            Dim update As New UpdateCueDialog
+            Using update As New UpdateCueDialog
             If update.ShowDialog = Windows.Forms.DialogResult.OK Then
                 ' Always acts on the most recently selected cue.
                 Dim selectedCue As Cue = showManager.selectedCues(showManager.selectedCues.Count - 1)
@@ -123,6 +123,7 @@ Public Class CueManagement
                     showManager.files.saveCues("Cue Updated", False)
                 End If
             End If
+            End Using
         End If
     End Sub
 
@@ -209,11 +210,16 @@ Public Class CueManagement
 
             'Rebuild the effects of the whole list from its first cue.
             'This only carries the effects and won't take long at all.
-            BuildSnapshots(children(0), currentList, True)
+            If children.Count > 0 Then
+                BuildSnapshots(children(0), currentList, True)
+            End If
         Next
     End Sub
 
     Private Sub rebuildCues_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles rebuildCues.RunWorkerCompleted
+        If Not IsNothing(e.Error) Then
+            Log.logError(e.Error.Message, e.Error.StackTrace)
+        End If
         ' Restarts a run that was cancelled because a newer rebuild was requested. The flag is
         ' cleared first so the new run is not cancelled at once.
         If cancelRebuild Then
@@ -430,7 +436,7 @@ Public Class CueManagement
                         ' cue at 30 and a fade in of 2 give a length of 22.
                         If (i > 0 AndAlso childCues.Item(i - 1).getFadeOut > 0) Or Not eff.fadeOut Then
                             eff.length = childCues.Item(i).getStartTime(False) - eff.start
-                            eff.fadeOutTime = childCues.Item(i - 1).getFadeOut
+                            If i > 0 Then eff.fadeOutTime = childCues.Item(i - 1).getFadeOut
                             prevEffectData.Remove(prevEffectData.Item(ii))
 
                             For u As Integer = 0 To effectColors.Count - 1
