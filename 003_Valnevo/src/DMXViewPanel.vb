@@ -137,7 +137,7 @@ Public Class DMXViewPanel
             If Not MenuVisible Then
                 If channelBounds(I).Contains(e.Location) Then
                     ' A left press turns the channel check on; MouseUp turns it off for the
-                    ' channel under the pointer at release.
+                    ' pressed channel and for the channel under the pointer at release.
                     If e.Button = Windows.Forms.MouseButtons.Left Then
                         dmx.ChannelCheck(I, selectedUniverse, True)
                         channelCheck = I
@@ -172,6 +172,10 @@ Public Class DMXViewPanel
 
     End Sub
     Private Sub dmxView_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+        If channelCheck >= 0 Then
+            dmx.ChannelCheck(channelCheck, selectedUniverse, False)
+            channelCheck = -1
+        End If
         For I = 0 To channelBounds.Length - 1
             If channelBounds(I).Contains(e.Location) Then
                 dmx.ChannelCheck(I, selectedUniverse, False)
@@ -209,6 +213,7 @@ Public Class DMXViewPanel
             Dim rowCount As Integer = 0
             Dim alignText As New StringFormat
             Dim numeral As New StringFormat
+            Dim labelFont As New Font("Arial", 8I)
             alignText.Alignment = StringAlignment.Center
             numeral.Alignment = StringAlignment.Center
             alignText.LineAlignment = StringAlignment.Near
@@ -230,7 +235,7 @@ Public Class DMXViewPanel
                     ' shifted by the scroll position. Row 2 starts at 2*25 + 35 + 10 + 5 = 110
                     ' minus the scroll.
                     channelBounds(I) = New Rectangle(colCount * buttonSizeX + 5, rowCount * buttonSizeY + headerHeight + padding * rowCount - vScrollBar.scrollPos + 5, buttonSizeX, buttonSizeY)
-                    If Me.Bounds.Contains(channelBounds(I)) Or Me.Bounds.IntersectsWith(channelBounds(I)) Then
+                    If Me.ClientRectangle.Contains(channelBounds(I)) Or Me.ClientRectangle.IntersectsWith(channelBounds(I)) Then
                         Dim main As SolidBrush
                         Dim font As SolidBrush
                         Dim checking As Boolean = dmx.getChannelCheck(I, selectedUniverse)
@@ -261,11 +266,15 @@ Public Class DMXViewPanel
                             If checking Then
                                 buttonText = "CC"
                             End If
-                            e.Graphics.DrawString(I + 1, New Font("Arial", 8I), main, channelBounds(I), alignText)
-                            e.Graphics.DrawString(buttonText, New Font("Arial", 8I), font, channelBounds(I), numeral)
+                            e.Graphics.DrawString(I + 1, labelFont, main, channelBounds(I), alignText)
+                            e.Graphics.DrawString(buttonText, labelFont, font, channelBounds(I), numeral)
                         Else
-                            e.Graphics.DrawString(I + 1, New Font("Arial", 8I), main, channelBounds(I), alignText)
+                            e.Graphics.DrawString(I + 1, labelFont, main, channelBounds(I), alignText)
 
+                        End If
+                        main.Dispose()
+                        If channelSelect(I) Then
+                            font.Dispose()
                         End If
                     End If
 
@@ -280,6 +289,7 @@ Public Class DMXViewPanel
                     vScrollBar.enabled = False
                 End If
             End If
+            labelFont.Dispose()
             MyBase.container_Paint(sender, e)
             stopPaintTimer()
         Catch ex As Exception
