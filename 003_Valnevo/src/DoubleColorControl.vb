@@ -174,6 +174,7 @@ Public Class DoubleColorControl
         End If
 
         gr.FillPath(Color, path)
+        path.Dispose()
 
         MyBase.draw(gr)
     End Sub
