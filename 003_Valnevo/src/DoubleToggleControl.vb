@@ -54,7 +54,11 @@ Public Class DoubleToggleControl
 
             gr.FillPath(c, p)
             gr.DrawPath(uiElements.Shadow, p)
-            gr.DrawString(Me.Name, New System.Drawing.Font("Arial", 8), textColor, Me.Bounds, format)
+            Using f As New System.Drawing.Font("Arial", 8)
+                gr.DrawString(Me.Name, f, textColor, Me.Bounds, format)
+            End Using
+            format.Dispose()
+            p.Dispose()
         Else
             ' Only exactly 1 shows the down image; any other value, fractions included, shows
             ' the up image.
@@ -99,8 +103,11 @@ Public Class DoubleToggleControl
         ' Looked up in the executing assembly as "Valnevo." plus the name. A new Bitmap is
         ' decoded on every draw.
         Str = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Valnevo." & name)
-        Dim Bmp As New Bitmap(Str)
-        gr.DrawImage(Bmp, bounds)
+        Using Str
+            Using Bmp As New Bitmap(Str)
+                gr.DrawImage(Bmp, bounds)
+            End Using
+        End Using
     End Sub
 
 End Class
