@@ -8,6 +8,7 @@ Public Class DoubleValueControl
     Inherits BaseControl
 
     Private _value As Double
+    Private _target As Double
     Private WithEvents gate As New Gate(Of Double)(33)
 
     <BindableInput()>
@@ -25,6 +26,7 @@ Public Class DoubleValueControl
             End If
             ' The stored value changes only when the gate raises ValueChanged, so the getter
             ' can still return the previous value right after a set.
+            _target = val
             gate.Value = val
         End Set
     End Property
@@ -37,7 +39,7 @@ Public Class DoubleValueControl
             Return 0
         End Get
         Set(ByVal addVal As Double)
-            Me.Value = Me.Value + addVal
+            Me.Value = _target + addVal
         End Set
     End Property
 
@@ -47,7 +49,7 @@ Public Class DoubleValueControl
             Return 0
         End Get
         Set(ByVal subVal As Double)
-            Me.Value = Me.Value - subVal
+            Me.Value = _target - subVal
         End Set
     End Property
 
@@ -65,6 +67,7 @@ Public Class DoubleValueControl
 
     Public Sub setValueSilently(val As Double)
         _value = val
+        _target = val
     End Sub
 
     ''' <summary>
@@ -72,6 +75,7 @@ Public Class DoubleValueControl
     ''' ValueChanged.
     ''' </summary>
     Public Sub SetUnGatedValue(val As Double)
+        _target = val
         setValue(val)
     End Sub
 
