@@ -142,7 +142,7 @@ Public Class ESPNet
             Exit For
         Next
 
-        Buffer.BlockCopy(mac.GetAddressBytes, 0, PollReplyMessage, 5, 6) 'MAC address
+        Buffer.BlockCopy(mac.GetAddressBytes, 0, PollReplyMessage, 4, 6) 'MAC address
 
         ' The node class is written low byte first, the opposite order to the length field in data
         ' packets.
@@ -186,9 +186,9 @@ Public Class ESPNet
         Try
             Dim isPollReply As Boolean = True
             Dim isData As Boolean = True
-            'Check if Poll Reply Packet.
-            For i As Integer = 0 To PollReplyHeader.Length - 1
-                If Data(i) <> PollReplyHeader(i) Then
+            'Check if Poll Packet.
+            For i As Integer = 0 To PollHeader.Length - 1
+                If Data(i) <> PollHeader(i) Then
                     isPollReply = False
                 End If
             Next
@@ -270,6 +270,7 @@ Public Class ESPNet
 
 
             RecieveThread = New Thread(New ThreadStart(AddressOf UDP_Recieve))
+            RecieveThread.IsBackground = True
             RecieveThread.Start()
 
         Catch ex As Exception
