@@ -352,7 +352,7 @@ Public MustInherit Class Effect
                 If newTime <= duration And newTime >= 0 Then
                     currentTime += stepSize
                 ElseIf newTime < 0 Then
-                    currentTime = duration - newTime
+                    currentTime = duration + newTime
                 Else
                     currentTime = newTime - duration
                 End If
