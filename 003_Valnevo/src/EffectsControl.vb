@@ -174,7 +174,6 @@ Public Class EffectsControl
                 RaiseEvent ValueChanged(sender, value)
             Else
                 Dim element As EffectUI.uiElement = objectList(i)
-                lastUsedControl = i
                 objectList(i) = element
             End If
         Next
