@@ -118,7 +118,9 @@ Public Class EffectsPanel
         ' The header is filled after the stack is drawn, so buttons scrolled above y=35 are hidden
         ' beneath it.
         e.Graphics.FillRectangle(uiElements.PanelLight, New Rectangle(0, 0, Me.Width, headerHeight))
-        e.Graphics.DrawLine(New Pen(uiElements.ContentDark, 1), New Point(Bounds.X, headerHeight), New Point(Bounds.Right, headerHeight))
+        Using headerPen As New Pen(uiElements.ContentDark, 1)
+            e.Graphics.DrawLine(headerPen, New Point(Bounds.X, headerHeight), New Point(Bounds.Right, headerHeight))
+        End Using
         effectsButton.draw(e.Graphics)
 
         MyBase.container_Paint(sender, e)
@@ -154,7 +156,7 @@ Public Class EffectsPanel
     Dim effects As New List(Of EffectData)
 
     Private Sub effectsButton_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles effectsButton.MouseClick
-        Dim effectBrowser As New EffectSelectionDialog(model)
+        Using effectBrowser As New EffectSelectionDialog(model)
         AddHandler effectBrowser.pinEffect, AddressOf pinEffect
         If effectBrowser.ShowDialog() = Windows.Forms.DialogResult.OK Then
             ' A chosen effect to apply takes precedence. An empty path raises no event.
@@ -164,6 +166,7 @@ Public Class EffectsPanel
                 If effectBrowser.effectPath.Length > 0 Then RaiseEvent EffectSelected("effects\" + effectBrowser.effectPath, effectBrowser.effectName)
             End If
         End If
+        End Using
     End Sub
 #End Region
 End Class
