@@ -122,10 +122,16 @@ End Sub
         ' Corners are painted after the background and the value bar so they cover those square
         ' edges.
         gr.FillPath(BorderBrush, path)
-        gr.DrawPath(New Pen(uiElements.ContentDark, 1), border)
+        Using borderPen As New Pen(uiElements.ContentDark, 1)
+            gr.DrawPath(borderPen, border)
+        End Using
         If Highlight Then
-            gr.DrawPath(New Pen(uiElements.HoldNormal, 2), border)
+            Using highlightPen As New Pen(uiElements.HoldNormal, 2)
+                gr.DrawPath(highlightPen, border)
+            End Using
         End If
+        path.Dispose()
+        border.Dispose()
 
         Dim vmode As uiElements.ValueMode
         ' Value_None means follow the global value mode.
@@ -162,15 +168,22 @@ End Sub
             End If
 
             If Orientation = Windows.Forms.Orientation.Horizontal Then
-                gr.DrawString(Name & " " & valText, New Font("Arial", 8), uiElements.LightText, Bounds, sfmt)
+                Using valueFont As New Font("Arial", 8)
+                    gr.DrawString(Name & " " & valText, valueFont, uiElements.LightText, Bounds, sfmt)
+                End Using
             Else
-                gr.DrawString(valText, New Font("Arial", 8), uiElements.LightText, Bounds, sfmt)
+                Using valueFont As New Font("Arial", 8)
+                    gr.DrawString(valText, valueFont, uiElements.LightText, Bounds, sfmt)
+                End Using
                 ' In vertical mode the value is centred and the name is drawn along the bottom
                 ' edge.
                 sfmt.LineAlignment = StringAlignment.Far
-                gr.DrawString(Name, New Font("Arial", 8, FontStyle.Bold), uiElements.ContentLight, Bounds, sfmt)
+                Using nameFont As New Font("Arial", 8, FontStyle.Bold)
+                    gr.DrawString(Name, nameFont, uiElements.ContentLight, Bounds, sfmt)
+                End Using
             End If
         End If
+        sfmt.Dispose()
 
 
     End Sub
