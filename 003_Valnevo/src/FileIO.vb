@@ -795,7 +795,7 @@ Public Class FileIO
                     s.AppendLine("<keyTime>" + k.keyTime.ToString + "</keyTime>")
                     For Each c2 In k.controls
                         s.AppendLine("<keySettings>")
-                        s.AppendLine("<keySettingName>" + c2.Name + "</keySettingName>")
+                        s.AppendLine("<keySettingName>" + System.Security.SecurityElement.Escape(c2.Name) + "</keySettingName>")
                         s.AppendLine("<keySettingValue>" + c2.Value.ToString + "</keySettingValue>")
                         s.AppendLine("</keySettings>")
                     Next
