@@ -18,7 +18,7 @@ Public Class GroupInputNode
         If p.ConnectedPins.Count < 2 Then
             ' Fewer than two connections means this is the pin's first one; later connections keep
             ' its name and format.
-            Dim dialog As New TextDialog(p.Name)
+            Using dialog As New TextDialog(p.Name)
             'Modify p to meet requirements, or abort connection
             If dialog.ShowDialog() = DialogResult.OK Then
                 p.Name = dialog.Value
@@ -33,6 +33,7 @@ Public Class GroupInputNode
             Else
                 p.DisconnectAll(False)
             End If
+            End Using
         End If
     End Sub
 
