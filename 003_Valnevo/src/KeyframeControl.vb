@@ -84,6 +84,8 @@ Public Class KeyframeControl
         gr.FillPath(b, kgp)
         gr.FillPath(System.Drawing.Brushes.AntiqueWhite, bgp)
         gr.DrawPath(uiElements.Shadow, kgp)
+        bgp.Dispose()
+        kgp.Dispose()
     End Sub
 
     Public Sub setValueSilently(ByVal val As Boolean)
@@ -134,8 +136,11 @@ Public Class KeyframeControl
     ''' for an unknown name, and the Bitmap constructor then throws.
     ''' </summary>
     Public Sub addEmbeddedImage(ByVal name As String, bounds As Rectangle, ByVal gr As Graphics)
-        Dim stream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Valnevo." + name)
-        gr.DrawImage(New Bitmap(stream), bounds)
+        Using stream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Valnevo." + name)
+            Using bmp As New Bitmap(stream)
+                gr.DrawImage(bmp, bounds)
+            End Using
+        End Using
     End Sub
 
     Public Overrides Sub ControlLayout()
