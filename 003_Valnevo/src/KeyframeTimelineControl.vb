@@ -59,7 +59,7 @@ Public Class KeyframeTimelineControl : Inherits BaseControl
         End If
         ' Ids are compared by position, so the same ids in the same order take the in-place path
         ' even if times changed.
-        If isEqual(newKeyframes, KeyframeObjects) = False Then
+        If isEqual(newKeyframes, KeyframeObjects) = False Or Keyframes.Count <> KeyframeObjects.Count Then
             ' Walks backwards so RemoveAt does not shift entries not yet visited.
             For i = KeyframeObjects.Count - 1 To 0 Step -1
                 Dim k As effectKeyframe = KeyframeObjects(i)
@@ -89,6 +89,7 @@ Public Class KeyframeTimelineControl : Inherits BaseControl
                 Next
                 If alreadyExists = False Then
                     selectedID = inKey.id
+                    SelectedKeyframe = inKey
                     KeyframeObjects.Add(inKey.Clone)
                 End If
             Next
@@ -162,6 +163,9 @@ Public Class KeyframeTimelineControl : Inherits BaseControl
                 layoutChanged = True
                 If baseKey.keyTime <> KeyframeObjects(i).keyTime Then
                     KeyframeObjects(i).keyTime = baseKey.keyTime
+                    For Each key As KeyframeControl In Keyframes
+                        If key.keyObject.id = baseKey.id Then key.keyObject.keyTime = baseKey.keyTime
+                    Next
                     KeyframeObjects(i).controls.Clear()
                     For Each ctrl As EffectUI.uiElement In baseKey.controls
                         KeyframeObjects(i).controls.Add(ctrl)
@@ -253,7 +257,7 @@ Public Class KeyframeTimelineControl : Inherits BaseControl
 
         MyBase.draw(gr)
         If Duration > 0 Then
-            Dim linePos As Integer = timeToPixels(Time)
+            Dim linePos As Integer = X + timeToPixels(Time)
             gr.DrawLine(Pens.White, New Point(linePos, Bounds.Y), New Point(linePos, Bounds.Bottom))
         End If
     End Sub
@@ -388,8 +392,9 @@ Public Class KeyframeTimelineControl : Inherits BaseControl
     End Sub
 
     Private Function timeToPixels(t As Double) As Integer
-        ' Result is relative to the strip's left edge. Duration must be above 0: t / 0 is infinite
-        ' or NaN, and CInt of that throws.
+        ' Result is relative to the strip's left edge. Without a duration above 0 the result is 0,
+        ' since t / 0 is infinite or NaN, and CInt of that throws.
+        If Duration <= 0 Then Return 0
         Return CInt(viewScale * Bounds.Width * (t / Duration))
     End Function
 
