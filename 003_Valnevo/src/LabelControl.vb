@@ -16,7 +16,9 @@ Public Class LabelControl
     ''' </summary>
     Public Overrides Sub draw(ByVal gr As System.Drawing.Graphics)
         MyBase.draw(gr)
-        gr.DrawString(Text, Font, New SolidBrush(Color), Bounds, Format)
+        Using brush As New SolidBrush(Color)
+            gr.DrawString(Text, Font, brush, Bounds, Format)
+        End Using
     End Sub
 
     ''' <summary>
