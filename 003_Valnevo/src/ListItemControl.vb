@@ -64,7 +64,11 @@ Public Class ListItemControl : Inherits BaseControl
         gr.FillPath(brush, path)
         gr.DrawPath(uiElements.Shadow, path)
 
-        gr.DrawString(Name, New Font("Arial", 8), fore, Me.Bounds, mt)
+        Using f As New Font("Arial", 8)
+            gr.DrawString(Name, f, fore, Me.Bounds, mt)
+        End Using
+        mt.Dispose()
+        path.Dispose()
 
     End Sub
 
