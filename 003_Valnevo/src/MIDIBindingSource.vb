@@ -33,8 +33,8 @@ Public Class MIDIBindingSource
       midisource = midisource.Append("Output")
     End If
 
-    ' Both bounds are inclusive: 17 channels times 128 notes gives 2176 Bindables.
-    For chan = 0 To 16
+    ' Both bounds are inclusive: 16 channels times 128 notes gives 2048 Bindables.
+    For chan = 0 To 15
       Dim source As BindingPath = midisource.Append("Channel " & chan)
       For note = 0 To 127
         Dim bind As Bindable = New Bindable(source.Append("Note " & note))
