@@ -5,7 +5,7 @@ Public Class MIDIOutput
     Dim inDevice As InputDevice = Nothing
     Dim outDevice As OutputDevice = Nothing
     Dim context As System.Threading.SynchronizationContext
-    Private WithEvents worker As New BackgroundWorker
+    Private WithEvents worker As New BackgroundWorker With {.WorkerSupportsCancellation = True}
 
     ''' <summary>
     ''' Returns 0 on success. Returns -1 when there are no output devices or the device fails to
