@@ -28,8 +28,12 @@ Public Class MidiOutNode
         Dim dialog As BindingBrowserDialog = New BindingBrowserDialog(True)
         If dialog.ShowDialog() = DialogResult.OK Then
             ' The selected tree node's Tag becomes the target.
-            LoadBindable(dialog.tvBindables.SelectedNode.Tag)
+            Dim selectedBindable As Bindable = TryCast(dialog.tvBindables.SelectedNode.Tag, Bindable)
+            If selectedBindable IsNot Nothing Then
+                LoadBindable(selectedBindable)
+            End If
         End If
+        dialog.Dispose()
     End Sub
 
     ''' <summary>
