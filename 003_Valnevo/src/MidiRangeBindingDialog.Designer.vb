@@ -145,7 +145,7 @@ Partial Class MidiRangeBindingDialog
         'numNoteMax
         '
         Me.numNoteMax.Location = New System.Drawing.Point(215, 25)
-        Me.numNoteMax.Maximum = New Decimal(New Integer() {126, 0, 0, 0})
+        Me.numNoteMax.Maximum = New Decimal(New Integer() {127, 0, 0, 0})
         Me.numNoteMax.Name = "numNoteMax"
         Me.numNoteMax.Size = New System.Drawing.Size(120, 20)
         Me.numNoteMax.TabIndex = 3
@@ -162,7 +162,7 @@ Partial Class MidiRangeBindingDialog
         'numNoteMin
         '
         Me.numNoteMin.Location = New System.Drawing.Point(41, 25)
-        Me.numNoteMin.Maximum = New Decimal(New Integer() {126, 0, 0, 0})
+        Me.numNoteMin.Maximum = New Decimal(New Integer() {127, 0, 0, 0})
         Me.numNoteMin.Name = "numNoteMin"
         Me.numNoteMin.Size = New System.Drawing.Size(120, 20)
         Me.numNoteMin.TabIndex = 1
