@@ -43,11 +43,13 @@ Public Class MidiRangeInNode
             ' Handlers leave the current bindables before the new selection is added and
             ' subscribed.
             clearBindables()
+            bindables.Clear()
             For Each bindable As Bindable In ui.Bindables
                 bindables.Add(bindable)
             Next
             initBindables()
         End If
+        ui.Dispose()
     End Sub
 
     ''' <summary>
