@@ -45,6 +45,7 @@ Public Class MidiShowControlMarker
                 Dim param2 As String = ""
                 Dim param3 As String = ""
                 For Each message As MSC.MSC_Message In messages
+                    param1 = "" : param2 = "" : param3 = ""
                     If Not IsNothing(message.parameters) Then
                         If message.parameters.Count > 0 Then
                             If Not IsNothing(message.parameters(0)) Then
@@ -156,6 +157,14 @@ Public Class MidiShowControlMarker
                     End If
                 Case "msc_label" 'user friendly label 
                     userLabel = var.value
+                Case "device_cmd" & (cmd + 1)
+                    If messages.Count > cmd + 1 Then
+                        messages(cmd) = mscMessage
+                        cmd += 1
+                        mscMessage = messages(cmd)
+                        mscMessage.parameters = New List(Of String)
+                        mscMessage.deviceID = var.value
+                    End If
                 Case "device_cmd" & cmd
                     mscMessage.deviceID = var.value
                 Case "format_cmd" & cmd
@@ -166,8 +175,8 @@ Public Class MidiShowControlMarker
                     mscMessage.parameters.Add(var.value)
                 Case "param2_cmd" & cmd
                     mscMessage.parameters.Add(var.value)
-                ' A message is written back into the list, and cmd moves on, only when its param3
-                ' entry is read. Every saved message therefore has to end with a param3 entry.
+                ' A message is written back into the list, and cmd moves on, when its param3 entry
+                ' or the next message's device entry is read. The last one is written after the loop.
                 Case "param3_cmd" & cmd
                     mscMessage.parameters.Add(var.value)
                     messages(cmd) = mscMessage
@@ -178,14 +187,14 @@ Public Class MidiShowControlMarker
                     End If
             End Select
         Next
+        If messages.Count > cmd Then messages(cmd) = mscMessage
         UpdateLabel()
     End Sub
 
     Private Function secondsToHMS(seconds As Double) As String
-        ' The fraction of a second is dropped and only the hours, minutes and seconds fields are
-        ' shown. For example, 3725.9 gives "01:02:05" and 90000 gives "01:00:00", because whole
-        ' days are not shown.
+        ' The fraction of a second is dropped and the hours count on past a day. For example,
+        ' 3725.9 gives "01:02:05" and 90000 gives "25:00:00".
         Dim t As TimeSpan = New TimeSpan(CLng(10000000 * Math.Floor(seconds)))
-        Return t.Hours.ToString("00") + ":" + t.Minutes.ToString("00") + ":" + t.Seconds.ToString("00")
+        Return CLng(Math.Floor(t.TotalHours)).ToString("00") + ":" + t.Minutes.ToString("00") + ":" + t.Seconds.ToString("00")
     End Function
 End Class
