@@ -236,13 +236,15 @@ Public MustInherit Class Node
         Else
             pinCount = outputs.Count
         End If
-        ' This graphics object is used only to measure text. The bitmap size does not affect the
-        ' result.
-        Dim gr = System.Drawing.Graphics.FromImage(New Bitmap(300, 300))
         Dim title = Me.Title
         If SubTitle.Length > 0 Then title += " (" & SubTitle & ")"
         'How long is node name?
-        Dim nsize = gr.MeasureString(title, New Font("Arial", 8, FontStyle.Bold))
+        Dim nsize As SizeF
+        ' This graphics object is used only to measure text. The bitmap size does not affect the
+        ' result.
+        Using bmp As New Bitmap(300, 300), gr As Graphics = System.Drawing.Graphics.FromImage(bmp), titleFont As New Font("Arial", 8, FontStyle.Bold)
+            nsize = gr.MeasureString(title, titleFont)
+        End Using
         ' Adds a header-sized square so the title does not run under the settings button at the
         ' right of the header.
         Dim nameWidth As Single = nsize.Width + margin + headerHeight
@@ -347,16 +349,21 @@ Public MustInherit Class Node
         ' Nodes wholly outside the clip area are skipped.
         If gr.ClipBounds.IntersectsWith(bounds) = False Then Return
         ' Drop shadow offset 3 pixels down and right.
-        gr.FillRectangle(New SolidBrush(Color.FromArgb(60, Color.Black)), New RectangleF(bounds.X + 3, bounds.Y + 3, bounds.Width, bounds.Height))
+        Using shadowBrush As New SolidBrush(Color.FromArgb(60, Color.Black))
+            gr.FillRectangle(shadowBrush, New RectangleF(bounds.X + 3, bounds.Y + 3, bounds.Width, bounds.Height))
+        End Using
         If failed = False Then
             gr.FillRectangle(Brushes.DimGray, bounds)
         Else
             gr.FillRectangle(Brushes.Red, bounds)
         End If
-        Dim sf = New StringFormat
         gr.FillRectangle(Brushes.Gray, New RectangleF(bounds.X, bounds.Y, bounds.Width, headerHeight * zoom))
         ' The orange border is drawn first, and the black one drawn over it leaves an orange rim.
-        If isSelected Then gr.DrawRectangle(New Pen(Brushes.Orange, 2), bounds.X, bounds.Y, bounds.Width, bounds.Height)
+        If isSelected Then
+            Using selPen As New Pen(Brushes.Orange, 2)
+                gr.DrawRectangle(selPen, bounds.X, bounds.Y, bounds.Width, bounds.Height)
+            End Using
+        End If
         gr.DrawRectangle(Pens.Black, bounds.X, bounds.Y, bounds.Width, bounds.Height)
 
         'Do not draw text or contents if this will not be visible in UI
@@ -364,11 +371,13 @@ Public MustInherit Class Node
 
         Dim title = Me.Title
         If SubTitle.Length > 0 Then title += " (" & SubTitle & ")"
-        gr.DrawString(title, New Font("Arial", 8 * zoom, FontStyle.Bold), Brushes.Black, _
+        Using sf As New StringFormat, titleFont As New Font("Arial", 8 * zoom, FontStyle.Bold)
+            gr.DrawString(title, titleFont, Brushes.Black, _
                                                 New RectangleF(bounds.X + margin,
                                                                bounds.Y + margin,
                                                                bounds.Width - ((margin) * 2),
                                                                bounds.Height - ((margin) * 2)), sf)
+        End Using
         gr.DrawLine(Pens.Black, bounds.X, bounds.Y + (headerHeight * zoom), bounds.Right, bounds.Y + (headerHeight * zoom))
         'Draw all pins
         For i As Integer = 0 To outputs.Count - 1
@@ -438,8 +447,8 @@ Public MustInherit Class Node
     Public Sub Save(ByVal str As Text.StringBuilder)
         ' Load reads this layout back. Pins are written inputs first, then outputs.
         str.AppendLine("<node>")
-        str.AppendLine("<nodeType>" & Me.Name & "</nodeType>")
-        str.AppendLine("<nodeTitle>" & Me.Title & "</nodeTitle>")
+        str.AppendLine("<nodeType>" & System.Security.SecurityElement.Escape(Me.Name) & "</nodeType>")
+        str.AppendLine("<nodeTitle>" & System.Security.SecurityElement.Escape(Me.Title) & "</nodeTitle>")
         str.AppendLine("<nodeID>" & Me.Id.ToString & "</nodeID>")
         str.AppendLine("<nodeX>" & Me.location.X & "</nodeX>")
         str.AppendLine("<nodeY>" & Me.location.Y & "</nodeY>")
@@ -493,6 +502,7 @@ Public MustInherit Class Node
                     If .IsStartElement Then
                         'Update current element type
                         currentElementName = .Name
+                        If currentElementName = "nodeVariableValue" Then currentVariable.value = ""
 
                         ' ReadOuterXml consumes the whole pin element and leaves the reader on the
                         ' next node, so consecutive pins are read here. Each pin's direction comes
