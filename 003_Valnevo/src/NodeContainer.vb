@@ -92,6 +92,7 @@ Public MustInherit Class NodeContainer
 
         Catch ex As Exception
             Log.logError(ex.Message, ex.StackTrace)
+            bConverted = False
         End Try
 
         ConnectAllPins()
@@ -228,6 +229,8 @@ Public MustInherit Class NodeContainer
                             AddNodeFromFile(reader.Value, New EncoderSpeedNode(Me))
                         Case "Keyboard Output"
                             AddNodeFromFile(reader.Value, New KeyboardOutputNode(Me))
+                        Case Else
+                            Exit Sub
                     End Select
 
                     ' This relies on the node added by the Select above being the last one in
