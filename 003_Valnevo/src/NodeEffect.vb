@@ -39,11 +39,12 @@ Public Class NodeEffect
             [end] = Me.aggregationValue
         End If
         Dim typeList As New List(Of Integer)
+        Dim stepCount As Integer = [end]
 
         If Not IsNothing(Me.nodes) Then
             If Me.nodes.DebugEngine.isDebugging Then
                 start = Me.nodes.DebugEngine.StepIndex
-                [end] = Me.nodes.DebugEngine.StepIndex
+                [end] = Me.nodes.DebugEngine.StepIndex + 1
             End If
         End If
 
@@ -88,12 +89,12 @@ Public Class NodeEffect
                 Next
 
                 Dim fprop As Double = 0
-                ' Step index as a 0-to-1 proportion of fixtureCount - 1; a single fixture gives 0.
-                If fixtureCount > 1 Then
-                    fprop = currentFixture / (fixtureCount - 1)
+                ' Step index as a 0-to-1 proportion of stepCount - 1; a single step gives 0.
+                If stepCount > 1 Then
+                    fprop = currentFixture / (stepCount - 1)
                 End If
 
-                Me.nodes.effectInputNode.setValues([end], currentFixture, fprop, Me.currentTime / Me.duration, fvals)
+                Me.nodes.effectInputNode.setValues(stepCount, currentFixture, fprop, Me.currentTime / Me.duration, fvals)
             End If
 
             Me.nodes.Execute()
