@@ -138,14 +138,15 @@ Public Class NodePin
             'First measure the actual value in the pin
             Dim tmpBmp As New Bitmap(300, 300)
             Dim g As Graphics = Graphics.FromImage(tmpBmp)
-            Dim nameSize As SizeF = g.MeasureString(Name, New Font("Arial", 8))
+            Dim measureFont As New Font("Arial", 8)
+            Dim nameSize As SizeF = g.MeasureString(Name, measureFont)
             Dim valueSize As SizeF
             'Now check to see if the pin value is color data, in that case we won't measure the value string or the size it would take up, but will instead
             'store a value equal to a small icon in its place
             If pinFormat = ValueType.valColor Then
                 valueSize = New SizeF(32, 32)
             Else
-                valueSize = g.MeasureString(Math.Round(value, 2).ToString, New Font("Arial", 8))
+                valueSize = g.MeasureString(Math.Round(value, 2).ToString, measureFont)
             End If
 
             'Take the size of the measured name or value based on which is larger
@@ -160,6 +161,7 @@ Public Class NodePin
             End If
             tmpBmp.Dispose()
             g.Dispose()
+            measureFont.Dispose()
 
         End If
     End Sub
@@ -223,6 +225,7 @@ Public Class NodePin
                 Dim newVal As Integer = Math.Floor(value / 256)
                 ' Negative inputs are clamped because Color.FromArgb rejects channels below 0.
                 If newVal < 0 Then newVal = 0
+                If newVal > 255 Then newVal = 255
                 Me.value = System.Drawing.Color.FromArgb(newVal, newVal, newVal).ToArgb()
             ElseIf format = ValueType.valColor And pinFormat = ValueType.valInt8 Then
                 Dim newVal As System.Drawing.Color = System.Drawing.Color.FromArgb(value)
@@ -293,7 +296,7 @@ Public Class NodePin
         ' Connections must join an input and an output on two different nodes. Anything else is
         ' ignored.
         If pin IsNot Me And pin.Direction <> Direction And pin.Parent IsNot Parent Then
-            If Direction = NodePin.PinDirection.input Then
+            If Direction = NodePin.PinDirection.input AndAlso Not ConnectedPins.Contains(pin) Then
                 'Disconnect all exisitng pins from this input
                 For n As Integer = ConnectedPins.Count - 1 To 0 Step -1
                     ' Disconnect resets this input to 0 before the new source is attached.
@@ -391,9 +394,13 @@ Public Class NodePin
 
         ' Marks a pin whose last value arrived as a debug step. The mark stays until the next
         ' setValue or resetDebug.
-        If debuggingPin Then nodeBrush = New SolidBrush(Color.LimeGreen)
+        If debuggingPin Then
+            nodeBrush.Dispose()
+            nodeBrush = New SolidBrush(Color.LimeGreen)
+        End If
         gr.DrawEllipse(Pens.Black, Bounds)
         gr.FillEllipse(nodeBrush, Bounds)
+        nodeBrush.Dispose()
 
         'Draw the label or the value
         Dim sf As StringFormat = New StringFormat()
@@ -409,16 +416,25 @@ Public Class NodePin
                 If Direction = PinDirection.input Then
                     ' A colour is shown as a swatch the height of the label, at the near edge for
                     ' inputs and the far edge for outputs.
-                    gr.FillEllipse(New SolidBrush(Color.FromArgb(value)), LabelBounds.X, LabelBounds.Y, LabelBounds.Height, LabelBounds.Height)
+                    Using swatchBrush As New SolidBrush(Color.FromArgb(value))
+                        gr.FillEllipse(swatchBrush, LabelBounds.X, LabelBounds.Y, LabelBounds.Height, LabelBounds.Height)
+                    End Using
                 Else
-                    gr.FillEllipse(New SolidBrush(Color.FromArgb(value)), LabelBounds.Right - LabelBounds.Height, LabelBounds.Y, LabelBounds.Height, LabelBounds.Height)
+                    Using swatchBrush As New SolidBrush(Color.FromArgb(value))
+                        gr.FillEllipse(swatchBrush, LabelBounds.Right - LabelBounds.Height, LabelBounds.Y, LabelBounds.Height, LabelBounds.Height)
+                    End Using
                 End If
             Else
-                gr.DrawString(Math.Round(value, 2).ToString, New Font("Arial", 8.0F * zoom), Brushes.Black, LabelBounds, sf)
+                Using labelFont As New Font("Arial", 8.0F * zoom)
+                    gr.DrawString(Math.Round(value, 2).ToString, labelFont, Brushes.Black, LabelBounds, sf)
+                End Using
             End If
         Else
-            gr.DrawString(Name, New Font("Arial", 8.0F * zoom), Brushes.Black, LabelBounds, sf)
+            Using labelFont As New Font("Arial", 8.0F * zoom)
+                gr.DrawString(Name, labelFont, Brushes.Black, LabelBounds, sf)
+            End Using
         End If
+        sf.Dispose()
     End Sub
 
     Public Sub drawConnections(ByVal gr As Graphics, ByVal offset As PointF, ByVal zoom As Double)
