@@ -39,6 +39,7 @@ Public Class GetVariableNode
                     MsgBox("Variables may only contain letters, numbers, underscores, and spaces.", MsgBoxStyle.Exclamation)
                 End If
             End If
+            newName.Dispose()
         End If
     End Sub
 
@@ -129,6 +130,7 @@ Public Class SetVariableNode
                 End If
                 Var = getVariable(varName)
             End If
+            newName.Dispose()
         End If
     End Sub
 
@@ -192,7 +194,7 @@ Public Class DefaultsNode
     Inherits Node
 
     Dim nodes As List(Of Node)
-    Dim bInit As Boolean = False
+    Dim bInit As Boolean = True
 
     Public Sub New(ByVal container As NodeContainer)
         MyBase.New(container)
@@ -240,6 +242,7 @@ Public Class DefaultsNode
                     addInput("Add Attribute")
                 End If
             End If
+            lstDialog.Dispose()
         Else
             MsgBox("Adding a default attribute requires at least one fixture attribute")
             ' Undoes the most recent link, the one that triggered this call.
@@ -274,10 +277,11 @@ Public Class DefaultsNode
                         inputs.RemoveAt(index)
                     End If
                 Next
+                addInput("Add Attribute")
             End If
             bInit = False
         End If
-        Dim values(inputs.Count() - 1) As NameValue
+        Dim values(inputs.Count() - 2) As NameValue
         ' The last input is the free pin and is not read.
         For index = 0 To inputs.Count - 2
             Dim iv As New NameValue
@@ -605,6 +609,7 @@ Public Class EffectInputNode
                     p.Disconnect(p.ConnectedPins(0), False)
                 End If
             End If
+            ui.Dispose()
         End If
     End Sub
 
@@ -614,7 +619,7 @@ Public Class EffectInputNode
         If p.ConnectedPins.Count = 0 Then
             ' Removing inside For Each works here only because the loop exits right after.
             For Each ec In controls
-                If ec.pin Is p Then
+                If ec.pin Is p AndAlso p Is outputs(outputs.Count - 2) Then
                     controls.Remove(ec)
                     Exit For
                 End If
@@ -625,6 +630,7 @@ Public Class EffectInputNode
         ' the free pin is removed and the freed pin becomes the new "New Control".
         Do Until outputs(outputs.Count - 2).ConnectedPins.Count > 0 Or outputs.Count = 5
             outputs.RemoveAt(outputs.Count - 1)
+            If controls.Count > outputs.Count - 5 Then controls.RemoveAt(controls.Count - 1)
             If outputs.Count = 5 Then Exit Do
         Loop
         outputs(outputs.Count - 1).Name = "New Control"
@@ -674,7 +680,7 @@ Public Class EffectInputNode
         If controls.Count <> controlVals.Count Then
             Dim newControls As New List(Of effectContainer.EffectInput)
             For index = 0 To controlVals.Count - 1
-                If index < controls.Count - 1 Then
+                If index < controls.Count Then
                     newControls.Add(controls(index))
                 Else
                     Dim newCtrl As New effectContainer.EffectInput
@@ -743,9 +749,12 @@ Public Class EffectOutputNode
         attrName = InputBox("Output Attribute Name")
         If IsAlphaNumeric(attrName) And attrName.Length > 0 Then
             p.Name = attrName
-            addInput("Add Attribute")
-            ' New free pins start as valInt16, matching the reset on disconnect.
-            inputs(inputs.Count - 1).pinFormat = NodePin.ValueType.valInt16
+            ' Only a link on the free last pin adds a new free pin.
+            If p Is inputs(inputs.Count - 1) Then
+                addInput("Add Attribute")
+                ' New free pins start as valInt16, matching the reset on disconnect.
+                inputs(inputs.Count - 1).pinFormat = NodePin.ValueType.valInt16
+            End If
         Else
             MsgBox("Attributes may only contain letters, numbers, underscores, and spaces.", MsgBoxStyle.Exclamation)
             p.Disconnect(p.ConnectedPins(0), False)
