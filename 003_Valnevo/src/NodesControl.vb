@@ -244,17 +244,20 @@ Public Class NodesControl
                 Continue For
             End If
             Dim tmp As Node
+            Dim count As Integer = Nodes.Nodes.Count
             Nodes.loadNode(reader(p), True)
+            ' A piece of an unknown node type adds no node and is skipped.
+            If Nodes.Nodes.Count = count Then Continue For
             ' This relies on loadNode appending, so the last item is the node just loaded.
             tmp = Nodes.Nodes.Item(Nodes.Nodes.Count() - 1)
             If Not TypeOf (tmp) Is EffectInputNode And Not TypeOf (tmp) Is EffectOutputNode Then
                 newNodes.Add(tmp)
                 tmp.isSelected = True
             Else
-                ' An effect input or output node is removed again, and the paste ends here without
-                ' the steps below.
+                ' An effect input or output node is removed again and skipped, and the paste goes on
+                ' with the remaining pieces.
                 Nodes.RemoveNode(tmp)
-                Return
+                Continue For
             End If
             tmp.isSelected = True
         Next
@@ -629,13 +632,14 @@ Public Class NodesControl
         If toolTipEnabled = True Then
             Dim size As SizeF = e.Graphics.MeasureString(toolTip, uiElements.standardFont)
             Dim rec As New Rectangle(New Point(toolTipPoint.X + 10, toolTipPoint.Y + 15), New Size(CInt(size.Width + 10), CInt(size.Height + 6)))
-            Dim sf As New StringFormat()
-            sf.Alignment = Drawing.StringAlignment.Near
-            sf.LineAlignment = Drawing.StringAlignment.Center
-            If rec.Right > Me.Bounds.Right - 5 Then rec.X = Me.Bounds.Right - rec.Width - 5
-            If rec.Bottom > Me.Bounds.Bottom - 5 Then rec.Y = Me.Bounds.Bottom - rec.Height - 5
-            uiElements.addRoundedRectangle(rec, e.Graphics, New SolidBrush(Color.FromArgb(128, Color.Black)), uiElements.Shadow, "", Nothing, Nothing)
-            e.Graphics.DrawString(toolTip, uiElements.standardFont, uiElements.LightText, rec, sf)
+            Using sf As New StringFormat(), tipBrush As New SolidBrush(Color.FromArgb(128, Color.Black))
+                sf.Alignment = Drawing.StringAlignment.Near
+                sf.LineAlignment = Drawing.StringAlignment.Center
+                If rec.Right > Me.ClientRectangle.Right - 5 Then rec.X = Me.ClientRectangle.Right - rec.Width - 5
+                If rec.Bottom > Me.ClientRectangle.Bottom - 5 Then rec.Y = Me.ClientRectangle.Bottom - rec.Height - 5
+                uiElements.addRoundedRectangle(rec, e.Graphics, tipBrush, uiElements.Shadow, "", Nothing, Nothing)
+                e.Graphics.DrawString(toolTip, uiElements.standardFont, uiElements.LightText, rec, sf)
+            End Using
         End If
         If Nodes.DebugEngine.isDebugging Then
             e.Graphics.DrawString("DEBUG MODE" & vbCrLf & "Fixture: " & Nodes.DebugEngine.StepIndex & vbCrLf & "Step Index: " & Nodes.DebugEngine.stepHold, uiElements.largeFont, Brushes.White, 0, 0)
