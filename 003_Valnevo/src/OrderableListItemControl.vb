@@ -183,8 +183,11 @@ Public Class OrderableListItemControl
     Public Sub addEmbeddedImage(ByVal name As String, ByVal bounds As Rectangle, ByVal gr As Graphics)
         ' The lookup is prefixed with "Valnevo." and is case sensitive; an unmatched name gives
         ' no stream, and building the bitmap from it throws.
-        Dim resource As IO.Stream = [Assembly].GetExecutingAssembly().GetManifestResourceStream("Valnevo." + name)
-        gr.DrawImage(New System.Drawing.Bitmap(resource), bounds)
+        Using resource As IO.Stream = [Assembly].GetExecutingAssembly().GetManifestResourceStream("Valnevo." + name)
+            Using bmp As New System.Drawing.Bitmap(resource)
+                gr.DrawImage(bmp, bounds)
+            End Using
+        End Using
     End Sub
 
     Private Sub listItem_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles listItem.MouseClick
