@@ -56,7 +56,7 @@ Public Class Output
 
     ''' <summary>
     ''' Text channels and defaultUniverse are 1-based. "cc" turns checks on, and "rel" with no list
-    ''' releases every channel. Returns -1 when any entry fails to parse and 0 otherwise, including
+    ''' releases every channel. Returns -1 when any entry fails to parse or is out of range and 0 otherwise, including
     ''' for unknown commands.
     ''' </summary>
     Public Function ExecuteCommand(cmd As String, Optional defaultUniverse As Integer = 1) As Integer
@@ -71,6 +71,11 @@ Public Class Output
                 If channels Is Nothing Then
                     Return -1 'parsing error
                 End If
+                For Each ua As UniverseAddress In channels
+                    If (ua.Universe < 0 OrElse ua.Universe >= channelCheckUniverses.Count OrElse ua.Address < 0 OrElse ua.Address > 511) Then
+                        Return -1
+                    End If
+                Next
             End If
 
             If (command = "cc") Then
