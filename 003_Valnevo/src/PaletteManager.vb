@@ -174,8 +174,8 @@ Public Class PaletteManager
     Private Sub createPaletteRecursive(ByVal name As String, ByVal g As Group, ByVal trackingOnly As Boolean, ByVal p As palette, ByVal restrictAttributes As AttributeList)
         p.Name = name
         Dim gID As Guid = g.getID()
-        ' With trackingOnly False this level adds no items. Only the descent into child groups
-        ' runs.
+        ' With trackingOnly False every attribute of this level is stored, then the descent into
+        ' child groups runs.
         If trackingOnly Then
             'restrictAttributes is an attributeList that restricts what attributes are palettized
             'pan and tilt follow each other when the other one is allowed
@@ -200,6 +200,11 @@ Public Class PaletteManager
                 If groupAttributes.getAttributeByIndex(i).track And restrictAttributes.getAttribute(groupAttributes.getAttributeByIndex(i).type).track Then
                     p.addItem(gID, name, groupAttributes.getAttributeByIndex(i).value, groupAttributes.getAttributeByIndex(i).type)
                 End If
+            Next
+        Else
+            Dim allAttributes As AttributeList = g.getOverrideData
+            For i As Integer = 0 To allAttributes.getAttributeCount - 1
+                p.addItem(gID, name, allAttributes.getAttributeByIndex(i).value, allAttributes.getAttributeByIndex(i).type)
             Next
         End If
         'and apply to all children!
