@@ -136,6 +136,7 @@ Public Class PalettesPanel
     ''' </summary>
     Public Overrides Sub setState(state As List(Of nameValuePair))
         groupList.Clear()
+        selectedGroup = Nothing
         For Each nv As nameValuePair In state
             If nv.name = "Group" Then
                 Dim newGroup As New paletteGroup(nv.value)
@@ -276,10 +277,10 @@ Public Class PalettesPanel
             Dim ad As AttributeDialog = New AttributeDialog(listOfGroupAttributes)
             If ad.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 showManager.palettes.createPalette(dlg.Value, Guid.NewGuid, True, ad.Attributes)
-                ' Without a selected group, the new button goes into the first group. This relies
-                ' on groupList holding at least one group, as the constructor and clearPalettes
-                ' ensure.
+                ' Without a selected group, the new button goes into the first group, adding one
+                ' first if every group was deleted.
                 If IsNothing(selectedGroup) Then
+                    If groupList.Count = 0 Then groupList.Add(New paletteGroup("Palettes"))
                     selectedGroup = groupList(0)
                 End If
                 Dim newPaletteButton As New paletteButton(selectedGroup)
@@ -510,6 +511,7 @@ Public Class PalettesPanel
                                     If interestingButton.parent.palettes(i) Is interestingButton Then
                                         hitPalette.parent.palettes.Remove(hitPalette)
                                         interestingButton.parent.palettes.Insert(i, hitPalette)
+                                        hitPalette.parent = interestingButton.parent
                                         Exit For
                                     End If
                                 Next
@@ -577,12 +579,16 @@ Public Class PalettesPanel
                 fmt.Alignment = StringAlignment.Center
                 fmt.LineAlignment = StringAlignment.Center
                 If groupViews.Count = 0 Then
-                    e.Graphics.DrawString("No Palette Data", New Font("Arial", 30, FontStyle.Bold), New SolidBrush(Color.FromArgb(70, Color.White)), Me.Bounds, fmt)
+                    Using noDataFont As New Font("Arial", 30, FontStyle.Bold), noDataBrush As New SolidBrush(Color.FromArgb(70, Color.White))
+                        e.Graphics.DrawString("No Palette Data", noDataFont, noDataBrush, Me.Bounds, fmt)
+                    End Using
                 End If
                 ' The header band is painted after the content so that scrolled groups pass under
                 ' it.
                 e.Graphics.FillRectangle(uiElements.PanelLight, -2, -2, Me.Width + 2, buttonHeight + spacing * 2 + 2)
-                e.Graphics.DrawLine(New Pen(uiElements.PanelDim, 2), 0, buttonHeight + spacing * 2 + 1, Me.Width, buttonHeight + spacing * 2 + 1)
+                Using linePen As New Pen(uiElements.PanelDim, 2)
+                    e.Graphics.DrawLine(linePen, 0, buttonHeight + spacing * 2 + 1, Me.Width, buttonHeight + spacing * 2 + 1)
+                End Using
                 fmt.Alignment = StringAlignment.Near
                 e.Graphics.DrawString(showManager.palettes.getPaletteName(contextPalette) + " Palette", uiElements.largeFont, uiElements.LightText, New Rectangle(spacing * 5, spacing, 100, buttonHeight), fmt)
                 closeButton = New Rectangle(Me.Width - (spacing * 3) - 50, spacing, 50, buttonHeight)
@@ -597,7 +603,9 @@ Public Class PalettesPanel
                 ' The header band and add buttons are drawn last, over everything.
                 drawDraggingGroup(e.Graphics)
                 e.Graphics.FillRectangle(uiElements.PanelLight, 0, 0, Me.Width, buttonHeight + spacing * 2)
-                e.Graphics.DrawLine(New Pen(uiElements.PanelDim, 2), 0, buttonHeight + spacing * 2, Me.Width, buttonHeight + spacing * 2)
+                Using linePen As New Pen(uiElements.PanelDim, 2)
+                    e.Graphics.DrawLine(linePen, 0, buttonHeight + spacing * 2, Me.Width, buttonHeight + spacing * 2)
+                End Using
 
                 btnAddPalette.Bounds = New Rectangle(spacing * 4, spacing, buttonWidth, buttonHeight)
                 btnAddGroup.Bounds = New Rectangle(btnAddPalette.Bounds.Right + spacing, spacing, buttonWidth, buttonHeight)
@@ -633,11 +641,15 @@ Public Class PalettesPanel
             End If
             'Draw Selected Group in Red-colored Border
             If group.selected Then
-                uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelLight, New Pen(uiElements.ControlSelect, 3), "", Nothing, Nothing)
+                Using selectPen As New Pen(uiElements.ControlSelect, 3)
+                    uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelLight, selectPen, "", Nothing, Nothing)
+                End Using
             Else
                 uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelLight, Pens.Transparent, "", Nothing, Nothing)
             End If
-            gr.DrawString(group.name, New Font("Arial", 8), uiElements.LightText, group.bounds.Location)
+            Using groupFont As New Font("Arial", 8)
+                gr.DrawString(group.name, groupFont, uiElements.LightText, group.bounds.Location)
+            End Using
             ' Half the leftover width centres the button grid. With a width of 390 and 4 columns,
             ' (390 - 345) * 0.5 = 22.5, which is stored as 22.
             Dim offSet As Integer = group.bounds.Width - (buttonsPerRow * (buttonWidth + spacing) + spacing)
@@ -695,8 +707,10 @@ Public Class PalettesPanel
                     buttonsPerRow = 1
                 End If
                 Dim nbRows As Integer = Math.Ceiling(group.palettes.Count / buttonsPerRow)
-                uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelDim, New Pen(uiElements.ControlSelect, 3), "", Nothing, Nothing)
-                gr.DrawString(group.name, New Font("Arial", 8), uiElements.LightText, group.bounds.Location)
+                Using selectPen As New Pen(uiElements.ControlSelect, 3), groupFont As New Font("Arial", 8)
+                    uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelDim, selectPen, "", Nothing, Nothing)
+                    gr.DrawString(group.name, groupFont, uiElements.LightText, group.bounds.Location)
+                End Using
                 Dim offSet As Integer = group.bounds.Width - (buttonsPerRow * (buttonWidth + spacing) + spacing)
                 offSet = offSet * 0.5
                 For i = 0 To group.palettes.Count - 1
@@ -723,7 +737,9 @@ Public Class PalettesPanel
     Private Sub drawGroup(ByVal g As groupView, ByVal gr As Graphics)
         uiElements.addRoundedRectangle(New Rectangle(g.bounds.X - 4, g.bounds.Y - 4, g.bounds.Width + 8, g.bounds.Height + 8), gr, uiElements.PanelMid, Pens.Transparent, "", Nothing, Nothing)
 
-        gr.DrawString(g.Name, New Font("Arial", 9, FontStyle.Bold), uiElements.LightText, g.bounds.X + 2, g.bounds.Y + 2)
+        Using nameFont As New Font("Arial", 9, FontStyle.Bold)
+            gr.DrawString(g.Name, nameFont, uiElements.LightText, g.bounds.X + 2, g.bounds.Y + 2)
+        End Using
 
         If g.expanded Then
             Dim fmt As StringFormat = New StringFormat
