@@ -13,6 +13,6 @@ Public Class PowerNode
    End Sub
 
    Public Overrides Sub process()
-       outputs.Item(0).setValue(Math.Pow(inputs.Item(0).getValue, inputs.Item(1).getValue), NodePin.ValueType.valInt16, False)
+       outputs.Item(0).setValue(Math.Pow(inputs.Item(0).getValue, inputs.Item(1).getValue), NodePin.ValueType.valDouble, False)
    End Sub
 End Class
