@@ -60,9 +60,14 @@ Public Class PythonEffect
     Public Sub debug_print(ByVal strIn As String)
     End Sub
 
+    Private Shared rngSeeded As Boolean = False
+
     Public Function random() As Single
-        ' Reseeds from the system timer on each call.
-        Randomize()
+        ' Seeds from the system timer on the first call only.
+        If Not rngSeeded Then
+            Randomize()
+            rngSeeded = True
+        End If
         Return Rnd()
     End Function
 
@@ -76,11 +81,14 @@ Public Class PythonEffect
     Protected Overrides Function process() As Double
         For i As Integer = 0 To Me.fixtureCount - 1
             Me.currentFixture = i
-            ' Errors here only go to the console; the other fixtures still run.
+            ' Errors here only go to the console; the fixture gets an empty set and the other
+            ' fixtures still run.
             Try
                 compiled.Execute(pyScope)
             Catch ex As Exception
                 Console.WriteLine("Effect: " & ex.Message)
+                fixtureData.Add(New effectAttributes(New List(Of Integer)))
+                Continue For
             End Try
 
             ' A fixture whose run set no attributes adds no entry; fixtureData then falls short of
