@@ -18,9 +18,9 @@ Public Class SampleGrabberCB
 
     Public Sub setFileName(strFile As String)
         fileName = strFile
-        ' The output name is everything before the first "." plus ".wfm", so "show.mp3" becomes
+        ' The output name is the full path with its extension replaced by ".wfm", so "show.mp3" becomes
         ' "show.wfm". This must be called before BufferCB, because writes need the open stream.
-        byteStream = System.IO.File.OpenWrite(fileName.Split(".")(0) & ".wfm")
+        byteStream = System.IO.File.OpenWrite(System.IO.Path.ChangeExtension(fileName, ".wfm"))
     End Sub
 
     Public Function BufferCB(SampleTime As Double, pBuffer As IntPtr, BufferLen As Integer) As Integer Implements DirectShowLib.ISampleGrabberCB.BufferCB
