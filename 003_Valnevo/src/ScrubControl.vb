@@ -101,10 +101,14 @@ Public Class ScrubControl
         gr.FillRectangle(Me.BackgroundBrush, Bounds)
         If Enabled Then gr.FillRectangle(c, mRect)
         gr.FillPath(Me.BorderBrush, p)
-        gr.DrawPath(New System.Drawing.Pen(uiElements.ContentDark, 1), hp)
+        Using borderPen As New System.Drawing.Pen(uiElements.ContentDark, 1)
+            gr.DrawPath(borderPen, hp)
+        End Using
 
         If Highlight Then
-            gr.DrawPath(New System.Drawing.Pen(uiElements.HoldNormal, 2), hp)
+            Using highlightPen As New System.Drawing.Pen(uiElements.HoldNormal, 2)
+                gr.DrawPath(highlightPen, hp)
+            End Using
         End If
 
         Dim mode As uiElements.ValueMode
@@ -137,12 +141,17 @@ Public Class ScrubControl
                 s = typedNum
             End If
 
-            If Not mouseHover Then
-                gr.DrawString(Me.Name & " " & s, New System.Drawing.Font("Arial", 8), uiElements.LightText, Me.Bounds, format)
-            Else
-                gr.DrawString(Me.Name & " " & s, New System.Drawing.Font("Arial", 8), uiElements.LightText, Me.Bounds, format)
-            End If
+            Using textFont As New System.Drawing.Font("Arial", 8)
+                If Not mouseHover Then
+                    gr.DrawString(Me.Name & " " & s, textFont, uiElements.LightText, Me.Bounds, format)
+                Else
+                    gr.DrawString(Me.Name & " " & s, textFont, uiElements.LightText, Me.Bounds, format)
+                End If
+            End Using
         End If
+        p.Dispose()
+        hp.Dispose()
+        format.Dispose()
     End Sub
 
     Private Sub uiFader_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
@@ -301,6 +310,7 @@ Public Class ScrubControl
     End Sub
 
     Private Sub typedToValue()
+        If typedNum = "-" Then typedNum = ""
         If typedNum <> "" Then
             Dim mode As uiElements.ValueMode
 
