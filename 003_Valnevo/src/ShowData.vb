@@ -11,6 +11,7 @@ Public Class ShowData
     Public EvaluationMode As Boolean = False
     Public OutputShutoff As Boolean = False
     Private cuelistData As New List(Of cueDataContainer)
+    Public Effects As New effectContainer(Me)
     Public groups As New Group("Full Rig", Effects)
     Public settings As New SystemSettings(True)
     Public transitions As New Transition(Me)
@@ -34,7 +35,6 @@ Public Class ShowData
     ''' line runs.
     ''' </summary>
     Public AudioIn As AudioInput = New AudioInput(settings.AudioInputPort, settings.AudioInput)
-    Public Effects As New effectContainer(Me)
     Public haltThreads As Boolean = False
     Public Delegate Sub transportControlsEventHandler(b As CueControlsPanel.buttonType)
     Public Event transportControls As transportControlsEventHandler
@@ -291,7 +291,7 @@ Public Class ShowData
         selectedGroups.Clear()
         selectedCues.Clear()
 
-        Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles((common.App_Data() & "show\cues\"))
+        Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles((common.App_Data() & "show\cues\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
         SyncLock cueSyncObject
             If (files.Count > 0) Then
                 For f = 0 To files.Count - 1
@@ -316,7 +316,9 @@ Public Class ShowData
         If Me.files.ShowUpdated Then
             Me.files.SaveBackup()
             Dim s As String = String.Format("{0}.{1}.{2}.{3}", My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.Revision)
-            MessageBox.Show(New Form With {.TopMost = True}, "This show was out of date and has been updated to work with Valnevo " & s & ". These changes have not yet been saved to the original *.show file.")
+            Using owner As New Form With {.TopMost = True}
+                MessageBox.Show(owner, "This show was out of date and has been updated to work with Valnevo " & s & ". These changes have not yet been saved to the original *.show file.")
+            End Using
             Me.files.ShowUpdated = False
         End If
     End Sub
@@ -481,10 +483,12 @@ Public Class ShowData
 
         ' Keeps the same cuelist selected when an earlier one is removed, and falls back to the
         ' previous one when the selected one is removed. Example: index 3, deleting position 1
-        ' gives index 2; deleting selected position 0 leaves index 0 on the next cuelist.
+        ' gives index 2; deleting selected position 0 sets index 0 again on the next cuelist.
         If index = cuelistIndex Then
             If cuelistIndex > 0 Then
                 index = index - 1
+            Else
+                index = 0
             End If
         Else
             If index > cuelistIndex Then
