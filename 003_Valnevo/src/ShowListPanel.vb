@@ -312,7 +312,10 @@ Public Class ShowListPanel
 
     Private Sub showList_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         Try
-            If listItems.Count = 0 Then Exit Sub
+            If listItems.Count = 0 Then
+                e.Graphics.Clear(uiElements.PanelLight.Color())
+                Exit Try
+            End If
 
             Dim temp As cueList = listItems.Item((listItems.Count - 1))
             ' Scrolling is enabled only when the last row's bottom is past the panel's height.
@@ -368,6 +371,8 @@ Public Class ShowListPanel
             ' Repaints the top 34-pixel strip after the rows so that scrolled rows do not cover
             ' the button area.
             e.Graphics.FillRectangle(uiElements.PanelLight, New Rectangle(0, 0, Width, 34))
+            f.Dispose()
+            sf.Dispose()
         Catch ex As Exception
             Log.logError(ex.Message, ex.StackTrace)
         End Try
