@@ -12,6 +12,6 @@ Public Class SquareRootNode
    End Sub
 
    Public Overrides Sub process()
-       outputs.Item(0).setValue(Math.Sqrt(inputs.Item(0).getValue), NodePin.ValueType.valInt16, False)
+       outputs.Item(0).setValue(Math.Sqrt(inputs.Item(0).getValue), NodePin.ValueType.valDouble, False)
    End Sub
 End Class
