@@ -155,6 +155,12 @@ Public Class StepEffectCore
                             playedOnce = True
                         End If
                     Else
+                        If steps.Count <> masterSteps.Count Then
+                            steps.Clear()
+                            For Each stp In masterSteps
+                                steps.Add(stp)
+                            Next
+                        End If
                         index = steps.Count - 1
                         nextIndex = index
                     End If
@@ -209,6 +215,12 @@ Public Class StepEffectCore
                             time = 0
                         End If
                     Else
+                        If steps.Count <> masterSteps.Count Then
+                            steps.Clear()
+                            For Each stp In masterSteps
+                                steps.Add(stp)
+                            Next
+                        End If
                         index = 0
                         nextIndex = 0
                     End If
@@ -244,6 +256,12 @@ Public Class StepEffectCore
                             time = 0
                         End If
                     Else
+                        If steps.Count <> masterSteps.Count Then
+                            steps.Clear()
+                            For Each stp In masterSteps
+                                steps.Add(stp)
+                            Next
+                        End If
                         index = 0
                         nextIndex = 0
                     End If
