@@ -272,8 +272,12 @@ Public Class StepListControl
                 If vScrollBar.enabled Then
                     b.Y -= vScrollBar.scrollPos
                 End If
-                uiElements.addRoundedRectangle(b, e.Graphics, New SolidBrush(Color.FromArgb(200, 200, 200)), Pens.Black, stepList.Item(dragIndex).name, DarkText)
+                Using dragFill As New SolidBrush(Color.FromArgb(200, 200, 200))
+                    uiElements.addRoundedRectangle(b, e.Graphics, dragFill, Pens.Black, stepList.Item(dragIndex).name, DarkText)
+                End Using
             End If
+            drawFormat.Dispose()
+            drawFont.Dispose()
         Catch Ex As Exception
             Log.logError(Ex.Message, Ex.StackTrace)
         End Try
