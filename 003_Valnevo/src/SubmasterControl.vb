@@ -160,7 +160,9 @@ Public Class SubmasterControl
 
     Public Overrides Sub draw(gr As System.Drawing.Graphics)
         ' The border is drawn first so the children paint over it.
-        gr.DrawRectangle(New Pen(uiElements.ContentDark, 1), Me.Bounds)
+        Using borderPen As New Pen(uiElements.ContentDark, 1)
+            gr.DrawRectangle(borderPen, Me.Bounds)
+        End Using
         MyBase.draw(gr)
     End Sub
 
@@ -179,7 +181,6 @@ Public Class SubmasterControl
             ' During a fade up, startTimer leaves the running worker alone, and the new negative
             ' increment turns the fade round. A press during a fade down stops it instead.
             If Not worker.IsBusy Or fadeIncrement > 0 Then
-                startTimer()
                 'This line sets the ideal amount to change the fader at every time interval.
                 '
                 '"/ (3000 / fadeInterval)" This is because the fader is set based on intervals,
@@ -188,6 +189,7 @@ Public Class SubmasterControl
                 '
                 '"-" used to make the value negative
                 fadeIncrement = -(Fader.Value / (3000 / fadeInterval))
+                startTimer()
             Else : endTimer()
             End If
         End If
@@ -197,13 +199,13 @@ Public Class SubmasterControl
             ' This mirrors the back button: a running fade down is turned round, and a press
             ' during a fade up stops it.
             If Not worker.IsBusy Or fadeIncrement < 0 Then
-                startTimer()
                 'This line sets the ideal amount to increase the fader at every time interval.
                 '
                 '"/ (3000 / fadeInterval)" This is because the fader is set based on intervals,
                 'so the amount to increase the fader value with each interval must be a percentage
                 'of the total amount of time the fade takes.
                 fadeIncrement = (1 - Fader.Value) / (3000 / fadeInterval)
+                startTimer()
             Else : endTimer()
             End If
         End If
