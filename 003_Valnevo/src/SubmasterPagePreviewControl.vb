@@ -51,25 +51,30 @@ Public Class SubmasterPagePreviewControl
 
     Public Overrides Sub draw(ByVal gr As Graphics)
         MyBase.draw(gr)
+        If Submasters.Count = 0 Then Return
         ' Submasters share the inner width equally: Width 162, Margin 1 and 20 submasters give 8
         ' px each and 64 px per page.
         Dim subWidth As Double = (Width - Margin * 2) / Submasters.Count
-        Dim thisRect As Rectangle = New Rectangle(CInt(CurrentPage * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height)
+        Dim thisRect As Rectangle = New Rectangle(X + CInt(CurrentPage * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height)
         ' The last page can hold fewer submasters, so its box is trimmed at the right edge.
         If thisRect.Right > Bounds.Right Then
-            thisRect.Width = Width - thisRect.X
+            thisRect.Width = Bounds.Right - thisRect.X
         End If
-        gr.FillRectangle(New SolidBrush(Color.FromArgb(80, uiElements.ControlSelectDim.Color)), thisRect)
+        Using pageBrush As New SolidBrush(Color.FromArgb(80, uiElements.ControlSelectDim.Color))
+            gr.FillRectangle(pageBrush, thisRect)
+        End Using
 
         Dim counter As Integer = 0
         ' Each page gets one divider on its right side, held inside Bounds.
         For page = 0 To Submasters.Count - 1 Step SubmastersPerPage
-            Dim rect as Rectangle = New Rectangle(CInt(counter * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height - 1)
-            If rect.Right < Bounds.Right Then
-                gr.DrawLine(New Pen(uiElements.ContentDim), New Point(rect.right, rect.top), New Point(rect.right, rect.bottom))
-            Else
-                gr.DrawLine(New Pen(uiElements.ContentDim), New Point(Bounds.right, rect.top), New Point(Bounds.right, rect.bottom))
-            End If
+            Dim rect as Rectangle = New Rectangle(X + CInt(counter * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height - 1)
+            Using dividerPen As New Pen(uiElements.ContentDim)
+                If rect.Right < Bounds.Right Then
+                    gr.DrawLine(dividerPen, New Point(rect.right, rect.top), New Point(rect.right, rect.bottom))
+                Else
+                    gr.DrawLine(dividerPen, New Point(Bounds.right, rect.top), New Point(Bounds.right, rect.bottom))
+                End If
+            End Using
             counter += 1
         Next
 
@@ -87,13 +92,16 @@ Public Class SubmasterPagePreviewControl
 
 
     Protected Overrides Sub DrawHighlight(gr As System.Drawing.Graphics)
+        If Submasters.Count = 0 Then Return
         Dim subWidth As Double = (Width - Margin * 2) / Submasters.Count
-        Dim thisRect As Rectangle = New Rectangle(CInt(CurrentPage * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height - 1)
+        Dim thisRect As Rectangle = New Rectangle(X + CInt(CurrentPage * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height - 1)
         If thisRect.Right > Bounds.Right Then
-            thisRect.Width = Width - thisRect.X
+            thisRect.Width = Bounds.Right - thisRect.X
         End If
         ' The outline is fully opaque at a highlight value of 1.
-        gr.DrawRectangle(New Pen(New SolidBrush(Color.FromArgb(CInt(255 * BindingHighlightValue), uiElements.ControlHighlight.Color)), 2), thisRect)
+        Using highlightBrush As New SolidBrush(Color.FromArgb(CInt(255 * BindingHighlightValue), uiElements.ControlHighlight.Color)), highlightPen As New Pen(highlightBrush, 2)
+            gr.DrawRectangle(highlightPen, thisRect)
+        End Using
     End Sub
 
     Private Sub _submasters_CollectionChanged(sender As Object, e As System.Collections.Specialized.NotifyCollectionChangedEventArgs) Handles _submasters.CollectionChanged
@@ -133,7 +141,7 @@ Public Class SubmasterPagePreviewControl
             Dim counter As Integer = 0
             For page = 0 To Submasters.Count - 1 Step SubmastersPerPage
                 ' These boxes match the page boxes in draw.
-                Dim thisRect As Rectangle = New Rectangle(CInt(counter * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height - 1)
+                Dim thisRect As Rectangle = New Rectangle(X + CInt(counter * (subWidth * SubmastersPerPage)), Y, CInt(subWidth * SubmastersPerPage) + Margin, Height - 1)
                 If thisRect.Contains(e.Location) Then
                     CurrentPage = counter
                 End If
