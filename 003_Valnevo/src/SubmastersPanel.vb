@@ -328,6 +328,7 @@ Public Partial Class SubmastersPanel
     Private Sub SubmastersPanel_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         ' This saves when the panel closes so the last submaster state is kept.
         saveData("Submasters Updated", FileIO.saveType.group)
+        RemoveHandler showManager.submasters.CollectionChanged, AddressOf submasters_CollectionChanged
     End Sub
 #End Region
     ''' <summary>
