@@ -612,17 +612,17 @@ Public Class SystemSettings
             writer.AppendLine("</MSCDeviceID>")
             writer.AppendLine("<MIDIBindingInputs>")
             For Each s In midiBindingIn
-                writer.AppendLine("<MIDIBindingInput>" & s & "</MIDIBindingInput>")
+                writer.AppendLine("<MIDIBindingInput>" & Security.SecurityElement.Escape(s) & "</MIDIBindingInput>")
             Next
             writer.AppendLine("</MIDIBindingInputs>")
             writer.AppendLine("<MIDIBindingOutputs>")
             For Each s In midiBindingOut
-                writer.AppendLine("<MIDIBindingOutput>" & s & "</MIDIBindingOutput>")
+                writer.AppendLine("<MIDIBindingOutput>" & Security.SecurityElement.Escape(s) & "</MIDIBindingOutput>")
             Next
             writer.AppendLine("</MIDIBindingOutputs>")
             writer.AppendLine("<EnabledBindingMaps>")
             For Each s In enabledBindingMaps
-                writer.AppendLine("<EnabledBindingMap>" & s & "</EnabledBindingMap>")
+                writer.AppendLine("<EnabledBindingMap>" & Security.SecurityElement.Escape(s) & "</EnabledBindingMap>")
             Next
             writer.AppendLine("</EnabledBindingMaps>")
             writer.AppendLine("<audioInput>")
@@ -658,6 +658,9 @@ Public Class SystemSettings
             ' Universes are emptied before the file is read, so if reading fails early the
             ' universe list is left empty.
             Universes.Clear()
+            midiBindingIn.Clear()
+            midiBindingOut.Clear()
+            enabledBindingMaps.Clear()
             Try
                 Dim txt = My.Computer.FileSystem.ReadAllText(App_Data() & "show\settings.xml")
                 Dim reader As New System.Xml.XmlTextReader(New IO.StringReader(txt))
@@ -811,7 +814,7 @@ Public Class SystemSettings
             ' and keeps whatever add-ons were read before it.
             If My.Computer.FileSystem.FileExists(App_Data() & "addons\settings.xml") Then
                 Try
-                    Dim reader As New System.Xml.XmlTextReader(App_Data() & "addons\settings.xml")
+                    Using reader As New System.Xml.XmlTextReader(App_Data() & "addons\settings.xml")
                     reader.XmlResolver = Nothing
                     reader.WhitespaceHandling = Xml.WhitespaceHandling.None
 
@@ -827,6 +830,7 @@ Public Class SystemSettings
                             End If
                         End If
                     End While
+                    End Using
                 Catch ex As Exception
                     Log.logError(ex.Message, ex.StackTrace)
                 End Try
