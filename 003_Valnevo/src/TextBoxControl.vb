@@ -40,9 +40,13 @@ Public Class TextBoxControl
         path.AddArc(Bounds.X, Bounds.Y + Bounds.Height - rad, rad, rad, 90, 90)
         path.AddLine(Bounds.X, Bounds.Y + Bounds.Height - rad, Bounds.X, CInt(Bounds.Y + rad / 2))
         If Focused Then
-            gr.DrawPath(New Pen(uiElements.ControlSelect, 3), path)
+            Using p As New Pen(uiElements.ControlSelect, 3)
+                gr.DrawPath(p, path)
+            End Using
         Else
-            gr.DrawPath(New Pen(Brushes.DimGray, 2), path)
+            Using p As New Pen(Brushes.DimGray, 2)
+                gr.DrawPath(p, path)
+            End Using
         End If
         ' The fill after the outline hides the inside half of the pen stroke.
         gr.FillPath(Brushes.Gray, path)
@@ -65,11 +69,12 @@ Public Class TextBoxControl
             End If
         End If
         gr.DrawString(Name, fnt, Brushes.Black, Bounds, sf)
+        path.Dispose()
     End Sub
     Private Function getCharPosition(ByVal pt As Point) As Integer
         'Find the position of the mouse click.
 
-        Dim gr = Graphics.FromImage(New Bitmap(Bounds.Width, Bounds.Height)) 'We don't need an image in a graphics class to measure a string. 
+        Using bmp As New Bitmap(Bounds.Width, Bounds.Height), gr As Graphics = Graphics.FromImage(bmp) 'We don't need an image in a graphics class to measure a string. 
         If Me.Name Is Nothing Then
             Me.Name = ""
         End If
@@ -106,6 +111,7 @@ Public Class TextBoxControl
         ' -1 means no usable position, such as a point above or below the text; callers keep their
         ' current selection when they get it.
         Return -1
+        End Using
     End Function
     Private Function setValue(ByVal txt As String) As Integer
         'Set the text value of the object, only values that pass the validation test are accepted.
@@ -131,7 +137,7 @@ Public Class TextBoxControl
     Private Function getCharLocation(ByVal index As Integer) As RectangleF
         'Find and return location of a character given the index. 
 
-        Dim gr = Graphics.FromImage(New Bitmap(Bounds.Width, Bounds.Height)) 'We don't need an image in a graphics class to measure a string. 
+        Using bmp As New Bitmap(Bounds.Width, Bounds.Height), gr As Graphics = Graphics.FromImage(bmp) 'We don't need an image in a graphics class to measure a string. 
         Dim charRanges(Name.Length - 1) As CharacterRange
 
         For i As Integer = 0 To Name.Length - 1
@@ -149,6 +155,7 @@ Public Class TextBoxControl
             Dim r As RectangleF = stringRegions(stringRegions.Length - 1).GetBounds(gr)
             Return New RectangleF(r.Right, r.Top, r.Width, r.Height)
         End If
+        End Using
 
     End Function
     Private Sub uiTextBox_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
@@ -173,9 +180,11 @@ Public Class TextBoxControl
                 ' centerChar is the anchor from mouse down: positions right of it move the end and
                 ' the rest move the start.
                 If position > centerChar Then
+                    startChar = centerChar
                     endChar = position
                 Else
                     startChar = position
+                    endChar = centerChar
                 End If
                 cursorPos = position
             End If
@@ -186,9 +195,9 @@ Public Class TextBoxControl
         buttonDown = False
         If editing = False Then
             editing = True
-            ' Runs only on the first release: the selection collapses to Name.Length - 1, e.g.
-            ' "abc" gives 2, and empty text gives -1.
-            startChar = Name.Length - 1
+            ' Runs only on the first release: the selection collapses to Name.Length, e.g.
+            ' "abc" gives 3, and empty text gives 0.
+            startChar = Name.Length
             endChar = startChar
             cursorPos = startChar
         End If
@@ -203,10 +212,9 @@ Public Class TextBoxControl
 
             If Asc(e.KeyChar) = CInt(Keys.Back) Then
                 'Backspace
-                If startChar > 0 Then
+                If startChar > 0 Or startChar <> endChar Then
                     If startChar = endChar Then
-                        Me.setValue(Me.Name.Remove(startChar - 1, 1))
-                        startChar -= 1
+                        If Me.setValue(Me.Name.Remove(startChar - 1, 1)) = 1 Then startChar -= 1
                     Else
                         deleteRange()
                     End If
@@ -221,8 +229,7 @@ Public Class TextBoxControl
                 If startChar <> endChar Then
                     Me.deleteRange()
                 End If
-                ' Empty text leaves startChar at -1 after the first mouse release, so insertion is
-                ' clamped to index 0.
+                ' A startChar of -1 is clamped to index 0 before insertion.
                 If startChar = -1 Then
                     startChar = 0
                 End If
@@ -246,7 +253,7 @@ Public Class TextBoxControl
             e.Handled = True
             ControlPressed = e.Control
             If e.KeyCode = Keys.Left Then
-                If startChar > 0 Then
+                If cursorPos > 0 Then
                     If e.Shift = False Then
                         cursorPos -= 1
                         startChar = cursorPos
@@ -265,7 +272,7 @@ Public Class TextBoxControl
                     End If
                 End If
             ElseIf e.KeyCode = Keys.Right Then
-                If startChar < Name.Length Then
+                If cursorPos < Name.Length Then
                     If e.Shift = False Then
                         cursorPos += 1
                         startChar = cursorPos
@@ -293,6 +300,7 @@ Public Class TextBoxControl
                     Else
                         deleteRange()
                     End If
+                    cursorPos = startChar
 
                     RaiseEvent TextChanged(Me, Name)
                 End If
@@ -306,6 +314,7 @@ Public Class TextBoxControl
                     Clipboard.SetText(Me.Name.Substring(startChar, endChar - startChar))
                 End If
                 deleteRange()
+                cursorPos = startChar
                 RaiseEvent TextChanged(Me, Name)
             ElseIf e.KeyCode = Keys.V And e.Modifiers = Keys.Control Then
                 If endChar <> startChar Then
@@ -313,6 +322,9 @@ Public Class TextBoxControl
                 End If
                 ' Advances by the pasted length only if the result passes validation, e.g. pasting
                 ' "12" at 3 moves the caret to 5.
+                If startChar = -1 Then
+                    startChar = 0
+                End If
                 If Me.setValue(Me.Name.Insert(startChar, Clipboard.GetText)) = 1 Then
                     startChar += Clipboard.GetText.Length
                 End If
