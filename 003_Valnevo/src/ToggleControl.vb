@@ -69,7 +69,11 @@ Public Class ToggleControl
 
             gr.FillPath(fill, path)
             gr.DrawPath(uiElements.Shadow, path)
-            gr.DrawString(MyBase.Name, New Font("Arial", 8), textBrush, MyBase.Bounds, sf)
+            Using textFont As New Font("Arial", 8)
+                gr.DrawString(MyBase.Name, textFont, textBrush, MyBase.Bounds, sf)
+            End Using
+            path.Dispose()
+            sf.Dispose()
         Else
             If Value = True Then
                 addEmbeddedImage(buttonDownResource, Bounds, gr)
@@ -109,10 +113,13 @@ Public Class ToggleControl
 
     Public Sub addEmbeddedImage(ByVal name As String, ByVal bounds As Rectangle, ByVal gr As Graphics)
         ' The resource is looked up as Valnevo. plus the name. A name that is not embedded gives
-        ' no stream, and no bitmap can be built from it.
-        Dim stream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Valnevo." + name)
-        Dim image As System.Drawing.Image = New System.Drawing.Bitmap(stream)
-        gr.DrawImage(image, bounds)
+        ' no stream, and then nothing is drawn.
+        Using stream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Valnevo." + name)
+            If stream Is Nothing Then Return
+            Using image As System.Drawing.Image = New System.Drawing.Bitmap(stream)
+                gr.DrawImage(image, bounds)
+            End Using
+        End Using
     End Sub
 
     Public Overrides Sub ControlLayout()
