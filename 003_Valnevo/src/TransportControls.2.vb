@@ -91,8 +91,12 @@ Public Class transportControls
             showManager.cues.getCueAtTime(timeHandler.time, playCues)
         End If
         Dim nextCues As New List(Of cue)
-        ' The last entry counts as the current cue; an empty list throws here.
-        showManager.cues.getNextCue(playCues(playCues.Count - 1).getStartTime(False), nextCues)
+        ' The last entry counts as the current cue; with no current cue the search starts from the current time.
+        If playCues.Count > 0 Then
+            showManager.cues.getNextCue(playCues(playCues.Count - 1).getStartTime(False), nextCues)
+        Else
+            showManager.cues.getNextCue(timeHandler.time, nextCues)
+        End If
         If nextCues.Count > 0 Then
             startCueCrossfade(nextCues(0))
         End If
@@ -137,21 +141,26 @@ Public Class transportControls
                 Try
 
                     SyncLock (showManager.markers)
+                        Dim windowStart As Double = timeHandler.time
                         For Each c As commandMarker In showManager.markers
                             Dim ct As Double = c.getTime
                             ' Markers in the window (current time, t] fire only for forward steps
                             ' under 0.3 s, so seeks and reverse play never fire them.
-                            If ct > timeHandler.time And ct <= t Then
-                                If t - timeHandler.time < 0.3 Then
+                            If ct > windowStart And ct <= t Then
+                                If t - windowStart < 0.3 Then
                                     'make sure this isn't a jump that should be ignored.
                                     timeHandler.time = t
-                                    c.Process()
+                                    Try
+                                        c.Process()
+                                    Catch ex As Exception
+                                        log.logError(ex.Message, ex.StackTrace)
+                                    End Try
                                 End If
                             End If
                         Next
                     End SyncLock
-                Catch
-
+                Catch ex As Exception
+                    log.logError(ex.Message, ex.StackTrace)
                 End Try
 
             End If
@@ -263,10 +272,14 @@ Public Class transportControls
                 Next
                 Try
                     For i = 0 To currentEffects.Count - 1
-                        showManager.Effects.loadEffectData(currentEffects(i))
+                        Try
+                            showManager.Effects.loadEffectData(currentEffects(i))
+                        Catch ex As Exception
+                            log.logError(ex.Message, ex.StackTrace)
+                        End Try
                     Next
-                Catch
-
+                Catch ex As Exception
+                    log.logError(ex.Message, ex.StackTrace)
                 End Try
                 If currentCue(currentCue.Count - 1).getStartTime(False) + currentCue(currentCue.Count - 1).getLength >= t Then
                     showManager.Effects.ClearDeadEffects(currentEffects)
@@ -303,8 +316,8 @@ Public Class transportControls
         rt.hours = sp.Hours
         rt.minutes = sp.Minutes
         rt.seconds = sp.Seconds
-        ' Frames come from milliseconds, e.g. 0.5 s at 24 fps gives 12.
-        rt.frames = sp.Milliseconds * (rate / 1000)
+        ' Frames come from milliseconds, rounded down, e.g. 0.5 s at 24 fps gives 12.
+        rt.frames = Math.Floor(sp.Milliseconds * rate / 1000)
         rt.rate = tcType
         If rt.frames > rate Then
             Debug.Print("error")
@@ -384,8 +397,9 @@ Public Class transportControls
                                 End If
 
                             Else
-                                setPosition(nextTime, False, False, True)
-                                nextTime = -1
+                                Dim pendingTime As Double = nextTime
+                                setPosition(pendingTime, False, False, True)
+                                System.Threading.Interlocked.CompareExchange(nextTime, -1, pendingTime)
                             End If
                             ticks = t.Ticks
                         End If
