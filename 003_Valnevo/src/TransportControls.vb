@@ -82,15 +82,19 @@ Public Class TransportControls
     End Sub
     Public Sub nextCue()
         Dim currCue As New List(Of Cue)
-        ' Looks 1 ms back unless at or before zero. The last cue found is taken as current, so at
-        ' least one must be active here.
+        ' Looks 1 ms back unless at or before zero. The last cue found is taken as current; with
+        ' no current cue the search starts from the current time.
         If TimeHandler.time > 0 Then
             showManager.cues.getCueAtTime(TimeHandler.time - 0.001, currCue)
         Else
             showManager.cues.getCueAtTime(TimeHandler.time, currCue)
         End If
         Dim nextCue As New List(Of Cue)
-        showManager.cues.getNextCue(currCue.Item(currCue.Count - 1).getStartTime, nextCue)
+        If currCue.Count > 0 Then
+            showManager.cues.getNextCue(currCue.Item(currCue.Count - 1).getStartTime, nextCue)
+        Else
+            showManager.cues.getNextCue(TimeHandler.time, nextCue)
+        End If
         If nextCue.Count > 0 Then
             startCueCrossfade(nextCue(0))
         End If
@@ -131,22 +135,27 @@ Public Class TransportControls
             If scrubbing Or isPlaying Then
                 Try
                 SyncLock showManager.markers
+                    Dim windowStart As Double = TimeHandler.time
                     For Each marker In showManager.markers
                         Dim markerTime As Double = marker.getTime
-                        If markerTime > TimeHandler.time And markerTime <= t Then 'marker should be processed
+                        If markerTime > windowStart And markerTime <= t Then 'marker should be processed
                             ' Markers fire only on steps under 0.3 s, so a seek or scrub across a
                             ' marker skips it. A marker must lie above the current time, so none
                             ' fire in reverse.
-                            If t - TimeHandler.time < 0.3 Then
+                            If t - windowStart < 0.3 Then
                                 ' Time is set to t before Process runs.
                                 TimeHandler.time = t
-                                marker.Process()
+                                Try
+                                    marker.Process()
+                                Catch ex As Exception
+                                    Log.logError(ex.Message, ex.StackTrace)
+                                End Try
                             End If
                         End If
                     Next
                 End SyncLock
-                Catch
-
+                Catch ex As Exception
+                    Log.logError(ex.Message, ex.StackTrace)
                 End Try
             End If
 
@@ -261,10 +270,14 @@ Public Class TransportControls
 
                 Try
                     For i = 0 To onEffectData.Count - 1
-                        showManager.Effects.loadEffectData(onEffectData(i))
+                        Try
+                            showManager.Effects.loadEffectData(onEffectData(i))
+                        Catch ex As Exception
+                            Log.logError(ex.Message, ex.StackTrace)
+                        End Try
                     Next
-                Catch
-
+                Catch ex As Exception
+                    Log.logError(ex.Message, ex.StackTrace)
                 End Try
                 If onCues.Item(onCues.Count - 1).getStartTime + onCues.Item(onCues.Count - 1).getLength >= t Then
                     showManager.Effects.ClearDeadEffects(onEffectData)
@@ -302,7 +315,7 @@ Public Class TransportControls
         tc.minutes = t.Minutes
         tc.seconds = t.Seconds
         ' Darn floating point numbers...
-        tc.frames = System.Math.Round(t.Milliseconds * (fr / 1000))
+        tc.frames = System.Math.Floor(t.Milliseconds * fr / 1000)
         tc.rate = tcType
         Dim f As Double = tc.frames
         Return tc
@@ -367,12 +380,14 @@ Public Class TransportControls
                                             End If
                                         Else
 
-                                            setPosition(nextTime, False, False, True)
+                                            Dim pendingTime As Double = nextTime
+                                            setPosition(pendingTime, False, False, True)
 
                                             ' nextTime is cleared only after the jump. During that
                                             ' call it is still set, so a seek or crossfade that
-                                            ' lands on a hold cue does not stop there.
-                                            nextTime = -1
+                                            ' lands on a hold cue does not stop there. A jump
+                                            ' requested during that call is kept for the next tick.
+                                            System.Threading.Interlocked.CompareExchange(nextTime, -1, pendingTime)
                                         End If
                                         lLastTime = time.Ticks
                                     Else
