@@ -179,7 +179,7 @@ Partial Public Class Tree
     Private Sub Tree_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         If dragEnabled Then
             Dim dropGroup As group = hitTest(e.Location, visibleGroups, New Rectangle(0, 0, Width, Height - buttonPanelHeight))
-            If Not IsNothing(dropGroup) AndAlso Not IsNothing(draggedGroup) Then
+            If Not IsNothing(dropGroup) AndAlso Not IsNothing(draggedGroup) AndAlso Not isWithin(dropGroup, draggedGroup) Then
                 Dim p As group = draggedGroup.getParent
                 For i As Integer = 0 To p.getChildCount - 1
                     ' The dragged group is found by reference and detached from its old parent
@@ -193,6 +193,14 @@ Partial Public Class Tree
             End If
         End If
     End Sub
+
+    Private Function isWithin(g As group, ancestor As group) As Boolean
+        Do While Not IsNothing(g)
+            If g Is ancestor Then Return True
+            g = g.getParent
+        Loop
+        Return False
+    End Function
 
     Private Sub tree_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
@@ -264,15 +272,22 @@ Partial Public Class Tree
             End If
             If bActive Then
                 If g.isHold Then
-                    uiElements.addRoundedRectangle(rect, gr, New SolidBrush(Color.MistyRose), linePen)
+                    Using activeBrush As New SolidBrush(Color.MistyRose)
+                        uiElements.addRoundedRectangle(rect, gr, activeBrush, linePen)
+                    End Using
                 Else
-                    uiElements.addRoundedRectangle(rect, gr, New SolidBrush(Color.FromArgb(150, 200, 220)), linePen)
+                    Using activeBrush As New SolidBrush(Color.FromArgb(150, 200, 220))
+                        uiElements.addRoundedRectangle(rect, gr, activeBrush, linePen)
+                    End Using
                 End If
             Else
                 uiElements.addRoundedRectangle(rect, gr, br, linePen)
             End If
+            linePen.Dispose()
 
-            gr.DrawString(g.getName, New Font("Arial", titleHeight, FontStyle.Regular, GraphicsUnit.Pixel), Brushes.Black, rect.Location, strFormat)
+            Using titleFont As New Font("Arial", titleHeight, FontStyle.Regular, GraphicsUnit.Pixel)
+                gr.DrawString(g.getName, titleFont, Brushes.Black, rect.Location, strFormat)
+            End Using
 
             Dim childCount As Integer = g.getChildCount
             If childCount > 0 Then
@@ -354,21 +369,30 @@ Partial Public Class Tree
                                         Exit For
                                     End If
                                 Next
-                                gr.FillEllipse(New SolidBrush(groupColor), outerBeam)
+                                Using ringBrush As New SolidBrush(groupColor)
+                                    gr.FillEllipse(ringBrush, outerBeam)
+                                End Using
                                 gr.FillEllipse(barBrush, New Rectangle(outerBeam.X + 2, outerBeam.Y + 2, outerBeam.Width - 4, outerBeam.Height - 4))
                                 If CGroup.isHold Then
-                                    gr.DrawEllipse(New Pen(Color.Pink, 3), New Rectangle(outerBeam.X - 1, outerBeam.Y - 1, outerBeam.Width + 2, outerBeam.Height + 2))
+                                    Using holdPen As New Pen(Color.Pink, 3)
+                                        gr.DrawEllipse(holdPen, New Rectangle(outerBeam.X - 1, outerBeam.Y - 1, outerBeam.Width + 2, outerBeam.Height + 2))
+                                    End Using
                                 End If
                                 gr.DrawEllipse(Pens.Black, outerBeam)
                                 If Not CGroup.isIgnored Then
                                     Dim ignPen As New Pen(Brushes.Coral, 4)
                                     gr.DrawEllipse(ignPen, New Rectangle(outerBeam.X - 2, outerBeam.Y - 2, outerBeam.Width + 4, outerBeam.Height + 4))
+                                    ignPen.Dispose()
                                 End If
                                 If bActive Then
                                     If CGroup.isHold Then
-                                        gr.DrawEllipse(New Pen(Color.Crimson, 3), New Rectangle(outerBeam.X - 1, outerBeam.Y - 1, outerBeam.Width + 2, outerBeam.Height + 2))
+                                        Using selPen As New Pen(Color.Crimson, 3)
+                                            gr.DrawEllipse(selPen, New Rectangle(outerBeam.X - 1, outerBeam.Y - 1, outerBeam.Width + 2, outerBeam.Height + 2))
+                                        End Using
                                     Else
-                                        gr.DrawEllipse(New Pen(Brushes.LightBlue, 2), New Rectangle(outerBeam.X - 2, outerBeam.Y - 2, outerBeam.Width + 4, outerBeam.Height + 4))
+                                        Using selPen As New Pen(Brushes.LightBlue, 2)
+                                            gr.DrawEllipse(selPen, New Rectangle(outerBeam.X - 2, outerBeam.Y - 2, outerBeam.Width + 4, outerBeam.Height + 4))
+                                        End Using
                                     End If
                                 End If
 
@@ -399,18 +423,24 @@ Partial Public Class Tree
                                 If focusOffset > 0 Then gr.DrawEllipse(dashPen, focusBeam)
                                 gr.FillEllipse(barBrush, beamSize)
                                 gr.DrawEllipse(Pens.Black, beamSize)
+                                dashPen.Dispose()
+                                barBrush.Dispose()
                                 ' strFormat belongs to this call. Nested calls make their own, so
                                 ' this change affects only later leaf labels at this level.
                                 strFormat.Alignment = StringAlignment.Center
                                 strFormat.LineAlignment = StringAlignment.Far
                                 strFormat.FormatFlags = StringFormatFlags.NoWrap
-                                gr.DrawString(CGroup.getName, New Font("Arial", cellMargin, FontStyle.Regular, GraphicsUnit.Pixel), Brushes.Black, subRect, strFormat)
+                                Using labelFont As New Font("Arial", cellMargin, FontStyle.Regular, GraphicsUnit.Pixel)
+                                    gr.DrawString(CGroup.getName, labelFont, Brushes.Black, subRect, strFormat)
+                                End Using
                             End If
                             groupIndex += 1
                         End If
                     Next
                 Next
             End If
+            If g.isHold Then br.Dispose()
+            strFormat.Dispose()
         Catch ex As Exception
             ' An exception ends drawing of this group's remaining cells only. Enclosing calls
             ' carry on with their other children.
@@ -462,7 +492,7 @@ Partial Public Class Tree
                 For iX As Integer = 0 To columns - 1
                     Dim subRect As New Rectangle(cellLoc.X + lastCellSize.Width * iX, cellLoc.Y + lastCellSize.Height * iY, lastCellSize.Width, lastCellSize.Height)
                     If groupIndex < childCount Then
-                        If g.getChild(groupIndex).getChildCount > 0 Then
+                        If g.getChild(groupIndex).getChildCount > 0 Or g.getChild(groupIndex).getProfile Is Nothing Then
                             Dim grp As group = hitTest(hit, g.getChild(groupIndex), subRect)
                             If Not IsNothing(grp) Then
                                 Return grp
