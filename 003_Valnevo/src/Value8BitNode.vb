@@ -21,8 +21,8 @@ Public Class Value8BitNode
             Dim Input As New TextDialog(Value.ToString, "Input value")
             If Input.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 If IsNumeric(Input.Value) Then
-                    ' CInt rounds to the nearest even value on .5, so "2.5" becomes 2.
-                    Me.Value = CInt(Input.Value)
+                    ' Rounds to the nearest even value on .5, so "2.5" becomes 2.
+                    Me.Value = Math.Round(CDbl(Input.Value))
                     ' Clamped to 0–255, so "300" becomes 255 and "-4" becomes 0.
                     If Me.Value < 0 Then Me.Value = 0
                     If Me.Value > 255 Then Me.Value = 255
@@ -31,6 +31,7 @@ Public Class Value8BitNode
                     MsgBox("Invalid Entry")
                 End If
             End If
+            Input.Dispose()
         End If
     End Sub
     'set node state
