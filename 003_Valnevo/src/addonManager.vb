@@ -197,10 +197,10 @@ Public Class addon
         Try
             ' Use Python compiler to compile code
             Dim source = pyEngine.CreateScriptSourceFromString(code, SourceCodeKind.AutoDetect)
-            compiled = source.Compile
+            Dim localCompiled As CompiledCode = source.Compile
 
             ' Execute the compiled code within current scope
-            compiled.Execute(pyScope)
+            localCompiled.Execute(pyScope)
         Catch ex As Exception
 
             Dim stack = IronPython.Runtime.Operations.PythonOps.GetDynamicStackFrames(ex) 'The exception has an IronPython stack trace
@@ -238,8 +238,7 @@ Public Class addon
         Try
             If My.Computer.FileSystem.FileExists(Me.addonDirectory & "\addonInfo.xml") Then
 
-                Dim addonInfoFile As Xml.XmlTextReader
-                addonInfoFile = New Xml.XmlTextReader(Me.addonDirectory & "\addonInfo.xml")
+                Using addonInfoFile As New Xml.XmlTextReader(Me.addonDirectory & "\addonInfo.xml")
                 addonInfoFile.WhitespaceHandling = Xml.WhitespaceHandling.None
                 ' No resolver, so external DTDs and entities are not fetched.
                 addonInfoFile.XmlResolver = Nothing
@@ -270,6 +269,7 @@ Public Class addon
 
                     End If
                 End While
+                End Using
             Else
                 Exit Function
             End If
