@@ -106,6 +106,7 @@ Public Class audioPlayer
     End Sub
     Private Sub stopAudioClick(sender As Object, e As EventArgs)
         output.Stop()
+        If Not IsNothing(audioSource) Then audioSource.SetPosition(TimeSpan.Zero)
         playAudioButton.buttonUpResource = "btnPlay.png"
         playAudioButton.buttonDownResource = "btnPlay_down.png"
     End Sub
@@ -127,9 +128,11 @@ Public Class audioPlayer
     Private Sub loadAudio(ByVal file As String)
         ' The source is opened first, so if opening throws, the current track and output are left
         ' as they were.
-        audioSource = CSCoreAudioProvider.GetSoundSource(file)
+        Dim newSource As IWaveSource = CSCoreAudioProvider.GetSoundSource(file)
         ' The output is stopped before it is initialized with the new source.
         If Not output.PlaybackState = PlaybackState.Stopped Then output.Stop()
+        If Not IsNothing(audioSource) Then audioSource.Dispose()
+        audioSource = newSource
         output.Initialize(audioSource)
         ' The length is taken once per load and used for seeking and for the position display.
         audioLength = audioSource.GetLength().TotalSeconds
