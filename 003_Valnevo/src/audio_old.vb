@@ -46,7 +46,7 @@ Public Class audio_old
         Dim split As String() = strPath.Split(".")
         ' The extension is the text after the last dot. For example, C:\show\track.mp3 becomes
         ' C:\show\track.wfm.
-        Dim wfmPath As String = strPath.Replace(split(split.Count - 1), "wfm")
+        Dim wfmPath As String = System.IO.Path.ChangeExtension(strPath, "wfm")
         If My.Computer.FileSystem.FileExists(wfmPath) Then
             waveformBytes = My.Computer.FileSystem.ReadAllBytes(wfmPath)
         Else
@@ -115,6 +115,11 @@ Public Class audio_old
             End If
         Next
 
+        If x = devices.Length Then
+            isInvalid = True
+            releaseGraph(pControl, pFileSource, pAVI, pNulRend, pGraph)
+            Return
+        End If
         WaveformDevice = devices(x)
 
         hr = pGraph.AddSourceFilterForMoniker(WaveformDevice.Mon, Nothing, WaveformDevice.Name, pAmpAc)
@@ -154,36 +159,45 @@ Public Class audio_old
         state = 0
         ' FilterState 0 is Stopped. Wait until the graph has left it before polling for
         ' completion.
-        While state = 0
+        While state = 0 And hr >= 0
             hr = pControl.GetState(100, state)
         End While
+        If hr < 0 Then
+            isInvalid = True
+            releaseGraph(pControl, pFileSource, pAmpAc, pAVI, pNulRend, pGraph)
+            Return
+        End If
 
         Dim z As Long = -1
         hr = pSampGrabber.SetBufferSamples(True)
-        ' The only way out is EventCode.Complete, so the constructor blocks until the whole file
-        ' has been processed.
+        ' The loop ends on EventCode.Complete or when the graph aborts, so the constructor blocks
+        ' until the whole file has been processed or decoding fails.
         While True
             System.Threading.Thread.Sleep(10)
             hr = pEvent.WaitForCompletion(10, evCode)
             If evCode = EventCode.Complete Then
+                releaseGraph(pControl, pFileSource, pAmpAc, pAVI, pNulRend, pGraph)
                 sampleGrabCB.Close()
-                waveformBytes = My.Computer.FileSystem.ReadAllBytes(path.Split(".")(0) + ".wfm")
+                waveformBytes = My.Computer.FileSystem.ReadAllBytes(System.IO.Path.ChangeExtension(path, "wfm"))
+                Exit While
+            ElseIf evCode = EventCode.ErrorAbort OrElse evCode = EventCode.UserAbort OrElse (hr < 0 AndAlso hr <> &H80004004) Then
+                isInvalid = True
+                releaseGraph(pControl, pFileSource, pAmpAc, pAVI, pNulRend, pGraph)
                 Exit While
             End If
         End While
     End Sub
     ''' <summary>
-    ''' The cache key is only the start, stop and in point. Calling with a new width or height but
-    ''' the same range returns the previous bitmap.
+    ''' The cache key is the start, stop and in point together with the bitmap width and height.
     ''' </summary>
     Public Function getWaveform(ByVal width As Integer, ByVal height As Integer, ByVal startPoint As Double, ByVal stopPoint As Double) As Bitmap
-        If lastWaveStart = startPoint And lastWaveEnd = stopPoint And lastInPoint = inPoint Then Return waveform
-        lastWaveStart = startPoint
-        lastWaveEnd = stopPoint
-        lastInPoint = inPoint
         If width < 1 Then
             Return Nothing
         End If
+        If waveform IsNot Nothing AndAlso waveform.Width = width AndAlso waveform.Height = height AndAlso lastWaveStart = startPoint AndAlso lastWaveEnd = stopPoint AndAlso lastInPoint = inPoint Then Return waveform
+        lastWaveStart = startPoint
+        lastWaveEnd = stopPoint
+        lastInPoint = inPoint
 
 
         waveform = New Bitmap(width, height)
@@ -226,8 +240,15 @@ Public Class audio_old
                 log.logError(ex.Message, ex.StackTrace)
             End Try
         Next
+        g.Dispose()
         Return waveform
     End Function
+    Private Sub releaseGraph(ByVal control As IMediaControl, ByVal ParamArray objs() As Object)
+        control.Stop()
+        For Each o As Object In objs
+            If o IsNot Nothing AndAlso Marshal.IsComObject(o) Then Marshal.FinalReleaseComObject(o)
+        Next
+    End Sub
     Public Sub setPath(ByVal strPath As String)
         path = strPath ' Sets the path of the source audio file
     End Sub
@@ -274,6 +295,7 @@ Public Class audio_old
 
         Catch ex As Exception
             log.logError(ex.Message, ex.StackTrace)
+            isInvalid = True
         End Try
     End Sub
     ''' <summary>

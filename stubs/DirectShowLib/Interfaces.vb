@@ -19,6 +19,8 @@ Namespace DirectShowLib
 
     Public Enum EventCode
         Complete = 1
+        UserAbort = 2
+        ErrorAbort = 3
     End Enum
 
     Public NotInheritable Class DsResults
