@@ -13,11 +13,11 @@ Public Class autoUpdater
             WReq = CType(WebRequest.Create("http://updates.example/distribution/"), HttpWebRequest)
             Dim ParmTXT As String = ""
             For Each Item As String In Parameters
-                ParmTXT &= "<parameters>" & Item & "</parameters>" & vbCrLf
+                ParmTXT &= "<parameters>" & System.Security.SecurityElement.Escape(Item) & "</parameters>" & vbCrLf
             Next
 
             'Create POST body
-            Dim PostData As String = String.Format("method={0}", "<method>" & vbCrLf & "<name>" & MethodName & "</name>" & vbCrLf & ParmTXT & "</method>")
+            Dim PostData As String = String.Format("method={0}", Uri.EscapeDataString("<method>" & vbCrLf & "<name>" & MethodName & "</name>" & vbCrLf & ParmTXT & "</method>"))
 
             'This is important, else we will transfer GET type request
             WReq.Method = "POST"
@@ -31,7 +31,7 @@ Public Class autoUpdater
 
             'Get the stream object containing the request data and create a 
             'xml writer connected to that stream
-            Dim myRequestStream As Stream = WReq.GetRequestStream
+            Using myRequestStream As Stream = WReq.GetRequestStream
             Dim myStreamWriter As New XmlTextWriter(myRequestStream, System.Text.Encoding.UTF8)
 
             Dim ByteArray As Byte() = Encoding.ASCII.GetBytes(PostData)
@@ -40,6 +40,7 @@ Public Class autoUpdater
             myRequestStream.Write(ByteArray, 0, ByteArray.Length)
             'Terminate the stream
             myRequestStream.Close()
+            End Using
 
             'Make WRESP object as response to WREQ request
             WResp = CType(WReq.GetResponse, HttpWebResponse)
@@ -69,9 +70,8 @@ Public Class autoUpdater
         End If
     End Function
     Private Shared Function ErrorCheck(ByVal ReturnVal As String) As Boolean
-        ' Or evaluates both sides, so a reply shorter than six characters throws
-        ' ArgumentOutOfRangeException.
-        If ReturnVal.Substring(0, 6) = "ERROR:" Or ReturnVal.Substring(0, 1) <> "<" Then
+        ' A reply that does not start with "<", including an empty one, counts as an error.
+        If ReturnVal.StartsWith("ERROR:", StringComparison.Ordinal) Or Not ReturnVal.StartsWith("<", StringComparison.Ordinal) Then
             Return True
         Else
             Return False
