@@ -267,7 +267,7 @@ Public Class remainderNode
     Public Overrides Sub process()
 
         ' A zero Value A outputs 0 without taking the remainder.
-        If inputs(0).getValue = 0 Then
+        If inputs(0).getValue = 0 Or inputs(1).getValue = 0 Then
             outputs(0).setValue(0, valueType.valDouble)
         Else
             outputs(0).setValue(inputs(0).getValue Mod inputs(1).getValue, valueType.valDouble)
@@ -299,7 +299,7 @@ Public Class powerNode
 
     Public Overrides Sub process()
 
-        outputs(0).setValue(inputs(0).getValue ^ inputs(1).getValue, valueType.valInt16)
+        outputs(0).setValue(inputs(0).getValue ^ inputs(1).getValue, valueType.valDouble)
 
     End Sub
 
@@ -382,7 +382,7 @@ Public Class absoluteValueNode
 
     Public Overrides Sub process()
 
-        outputs(0).setValue(Math.Abs(inputs(0).getValue), valueType.valInt16)
+        outputs(0).setValue(Math.Abs(inputs(0).getValue), valueType.valDouble)
 
 
     End Sub
@@ -452,7 +452,7 @@ Public Class listSelectionNode
 
             ' With pins Index, 1, 2, 3 and pin 3 unconnected, Count is 4. An index of 2
             ' outputs pin "2". An index of 3 or more leaves the output unchanged.
-            If index < inputs.Count - 1 Then outputs(0).setValue(inputs(index).getValue, inputs(index).pinFormat)
+            If index >= 0 AndAlso index < inputs.Count - 1 Then outputs(0).setValue(inputs(index).getValue, inputs(index).pinFormat)
         End If
     End Sub
 
