@@ -79,7 +79,7 @@ Partial Class beatsDialog
         '
         'numBeats
         '
-        Me.numBeats.Increment = New Decimal(New Integer() {5, 0, 0, 65536})
+        Me.numBeats.Increment = New Decimal(New Integer() {1, 0, 0, 0})
         Me.numBeats.Location = New System.Drawing.Point(141, 62)
         Me.numBeats.Maximum = New Decimal(New Integer() {32, 0, 0, 0})
         Me.numBeats.Minimum = New Decimal(New Integer() {1, 0, 0, 0})
