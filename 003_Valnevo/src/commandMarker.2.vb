@@ -65,8 +65,8 @@ Public MustInherit Class commandMarker
         output.AppendLine("<markerData>")
         For Each var As container.nameValuePair In getState()
             output.AppendLine("<markerVariable>")
-            output.AppendLine("<markerVarName>" & var.name & "</markerVarName>")
-            output.AppendLine("<markerVarValue>" & var.value & "</markerVarValue>")
+            output.AppendLine("<markerVarName>" & System.Security.SecurityElement.Escape(CStr(var.name)) & "</markerVarName>")
+            output.AppendLine("<markerVarValue>" & System.Security.SecurityElement.Escape(CStr(var.value)) & "</markerVarValue>")
             output.AppendLine("</markerVariable>")
         Next
         output.AppendLine("</markerData>")
