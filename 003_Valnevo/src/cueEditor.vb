@@ -136,7 +136,7 @@ Partial Public Class cueEditor
         ' Delete removes every selected key from all attributes of all groups in the active list:
         ' tracking data or cue data, depending on the cue's mode. It then writes the list back,
         ' saves, and empties the selection.
-        If e.KeyCode = Keys.Delete Then
+        If e.KeyCode = Keys.Delete AndAlso Not IsNothing(selectedCue) Then
             Dim currentList As List(Of groupData)
             If selectedCue.getTracking Then
                 currentList = selectedCue.getTrackingData
@@ -266,7 +266,7 @@ Partial Public Class cueEditor
         For Each c In groupViews
             If c.bounds.Contains(clickLoc) Then
                 If Not IsNothing(c.palettes) Then
-                    For i = 0 To c.palettes.Count - 1
+                    For i = c.palettes.Count - 1 To 0 Step -1
                         selectedCue.removePaletteByIndex(c.id, i)
                     Next
                 End If
@@ -524,7 +524,9 @@ Partial Public Class cueEditor
         'Draw Group Stuff Here
         addRoundedRectangle(New Rectangle(g.bounds.X - 8, g.bounds.Y - 4, g.bounds.Width + 10, g.bounds.Height + 8), gr, Valnevo.PanelDim, Pens.Transparent, "")
 
-        gr.DrawString(g.Name, New Font("Arial", 10), Valnevo.LightText, g.bounds.X + 2, g.bounds.Y + 1)
+        Using nameFont As New Font("Arial", 10)
+            gr.DrawString(g.Name, nameFont, Valnevo.LightText, g.bounds.X + 2, g.bounds.Y + 1)
+        End Using
 
         If g.expanded = True Then
             'Draw the Group Icon and Label
@@ -546,8 +548,10 @@ Partial Public Class cueEditor
             If Not IsNothing(g.palettes) Then
                 For cnt As Integer = 0 To g.palettes.Count - 1
                     gr.FillRectangle(ContentLight, g.palettes(cnt).bounds)
-                    gr.FillRectangle(New SolidBrush(ColorFromInt(getPaletteIndex(g.palettes(cnt).id), 16)), New Rectangle(g.palettes(cnt).bounds.X + 2, g.palettes(cnt).bounds.Y + 2, g.palettes(cnt).bounds.Height - 4, g.palettes(cnt).bounds.Height - 4))
-                    gr.DrawString(g.palettes(cnt).name & " Palette", New Font("Arial", 9), LightText, g.palettes(cnt).bounds, labelFormat)
+                    Using palBrush As New SolidBrush(ColorFromInt(getPaletteIndex(g.palettes(cnt).id), 16)), palFont As New Font("Arial", 9)
+                        gr.FillRectangle(palBrush, New Rectangle(g.palettes(cnt).bounds.X + 2, g.palettes(cnt).bounds.Y + 2, g.palettes(cnt).bounds.Height - 4, g.palettes(cnt).bounds.Height - 4))
+                        gr.DrawString(g.palettes(cnt).name & " Palette", palFont, LightText, g.palettes(cnt).bounds, labelFormat)
+                    End Using
                     If g.palettes(cnt).bounds.Contains(mousepos) Then
                         setToolTip(getFilenameFromPath("Palette """ & g.palettes(cnt).name, False) & """ applied to this group.", mousepos, False)
                     End If
@@ -561,7 +565,9 @@ Partial Public Class cueEditor
                     gr.FillRectangle(ContentMid, g.tracks(i).bounds)
                 Else
                     gr.FillRectangle(ContentMid, g.tracks(i).bounds)
-                    gr.FillRectangle(New SolidBrush(ColorFromInt(getPaletteIndex(g.tracks(i).palette), 16, 0.8)), New Rectangle(g.tracks(i).bounds.X + 2, g.tracks(i).bounds.Y + 2, g.tracks(i).bounds.Height - 4, g.tracks(i).bounds.Height - 4))
+                    Using trackBrush As New SolidBrush(ColorFromInt(getPaletteIndex(g.tracks(i).palette), 16, 0.8))
+                        gr.FillRectangle(trackBrush, New Rectangle(g.tracks(i).bounds.X + 2, g.tracks(i).bounds.Y + 2, g.tracks(i).bounds.Height - 4, g.tracks(i).bounds.Height - 4))
+                    End Using
                 End If
 
                 attributeLabelFormat.FormatFlags = StringFormatFlags.NoWrap
@@ -570,7 +576,9 @@ Partial Public Class cueEditor
                 ' The track name must be non-empty. Substring(0, 1) throws on an empty name.
                 Dim firstChar As String = g.tracks(i).name.Substring(0, 1)
                 Dim restOfString As String = g.tracks(i).name.Substring(1, g.tracks(i).name.Length - 1)
-                gr.DrawString(firstChar.ToUpper & restOfString, New Font("Arial", 9), LightText, g.tracks(i).labelBounds, attributeLabelFormat)
+                Using trackFont As New Font("Arial", 9)
+                    gr.DrawString(firstChar.ToUpper & restOfString, trackFont, LightText, g.tracks(i).labelBounds, attributeLabelFormat)
+                End Using
                 If g.tracks(i).bounds.Contains(mousepos) Then
                     If g.tracks(i).palette = Guid.Empty Then
                         setToolTip(firstChar.ToUpper & restOfString & " attribute.", mousepos, False)
@@ -614,14 +622,18 @@ Partial Public Class cueEditor
                 'Draw the time cursor
                 If timeHandler.time >= cueStart And timeHandler.time <= cueStart + cueLength Then
                     Dim ratio As Double = g.tracks(i).bounds.Width / cueLength
-                    gr.DrawLine(New Pen(ControlSelect), New Point(g.tracks(i).bounds.X + CInt((timeHandler.time - cueStart) * ratio), g.tracks(i).bounds.Y), New Point(g.tracks(i).bounds.X + CInt((timeHandler.time - cueStart) * ratio), g.tracks(i).bounds.Bottom))
+                    Using cursorPen As New Pen(ControlSelect)
+                        gr.DrawLine(cursorPen, New Point(g.tracks(i).bounds.X + CInt((timeHandler.time - cueStart) * ratio), g.tracks(i).bounds.Y), New Point(g.tracks(i).bounds.X + CInt((timeHandler.time - cueStart) * ratio), g.tracks(i).bounds.Bottom))
+                    End Using
                 End If
             Next
             If showCueData Then
                 labelFormat.FormatFlags = StringFormatFlags.NoWrap
                 Dim r As New Rectangle(Me.PointToClient(Cursor.Position), New Size(80, 20))
-                gr.FillRectangle(New SolidBrush(Color.FromArgb(180, Color.DimGray)), r)
-                gr.DrawString(output, New Font("Arial", 10), LightText, r, labelFormat)
+                Using dataBrush As New SolidBrush(Color.FromArgb(180, Color.DimGray)), dataFont As New Font("Arial", 10)
+                    gr.FillRectangle(dataBrush, r)
+                    gr.DrawString(output, dataFont, LightText, r, labelFormat)
+                End Using
             End If
         End If
     End Sub
