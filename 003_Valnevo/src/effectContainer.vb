@@ -55,6 +55,7 @@ Public Class effectContainer
     ''' </summary>
     Public Sub moveEffectDown(effectId As Guid)
         Dim index As Integer
+        SyncLock syncObject
         For i = 0 To effectList.Count - 1
             If effectList(i).id = effectId Then
                 index = i
@@ -66,6 +67,7 @@ Public Class effectContainer
             effectList.RemoveAt(index)
             effectList.Insert(index + 1, ef)
         End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -73,6 +75,7 @@ Public Class effectContainer
     ''' </summary>
     Public Sub moveEffectUp(effectId As Guid)
         Dim index As Integer
+        SyncLock syncObject
         For i = 0 To effectList.Count - 1
             If effectList(i).id = effectId Then
                 index = i
@@ -84,6 +87,7 @@ Public Class effectContainer
             effectList.RemoveAt(index)
             effectList.Insert(index - 1, ef)
         End If
+        End SyncLock
     End Sub
 
     Public Sub addEffect(ByVal affectedGroups As List(Of Group), ByVal path As String, ByVal name As String)
@@ -231,7 +235,10 @@ Public Class effectContainer
                     ef.failedEffect = True
                 End If
             Else
-                Dim lines() As String = My.Computer.FileSystem.ReadAllText(Common.App_Data & "effects\" & e.name).Split(ControlChars.Cr)
+                Dim lines() As String = New String() {}
+                If My.Computer.FileSystem.FileExists(Common.App_Data & "effects\" & e.name) Then
+                    lines = My.Computer.FileSystem.ReadAllText(Common.App_Data & "effects\" & e.name).Split(ControlChars.Cr)
+                End If
                 Dim bStepEffect As Boolean = False
                 ' Same first-tag rule as in addEffect: only the first line containing "<" is
                 ' checked for "<stepEffect>".
@@ -316,11 +323,13 @@ Public Class effectContainer
     End Function
 
     Public Function getEffectData(ByVal id As Guid) As EffectData
+        SyncLock syncObject
         For i = 0 To effectList.Count - 1
             If effectList(i).id = id Then
                 Return effectList(i).getEffectSettings
             End If
         Next
+        End SyncLock
         Return Nothing
     End Function
 
@@ -363,6 +372,7 @@ Public Class effectContainer
         SyncLock syncObject
             For i = 0 To effectList.Count - 1
                 If effectList(i).id = id Then
+                    effectList(i).endEffect()
                     effectList.RemoveAt(i)
                     RaiseEvent EffectsListChanged()
                     Exit For
@@ -992,6 +1002,7 @@ Public Class effectContainer
     ''' </summary>
     Public Sub setFadeAmount(fade As Double)
         SyncLock syncObject
+            fadeAmount = fade
             For i = effectList.Count - 1 To 0 Step -1
                 If effectList(i).fromCue Then
                     effectList(i).fade = fade 'effect will redo checks on progress internally
