@@ -8,6 +8,7 @@ Public Class effectFolderDialog
     Public effectName As String
 
     Private Sub OK_Button_Click(ByVal sender As Object, ByVal e As EventArgs) Handles OK_Button.Click
+        If selectedNode Is Nothing Then Return
         effectPath = selectedNode.Tag.ToString
         effectName = selectedNode.Text
         DialogResult = Windows.Forms.DialogResult.OK
