@@ -36,7 +36,7 @@ Public Class effectInputNode
         Next
 
         If p.connectedPins.Count > 0 Then
-            Dim iForm As New effectInputDialog()
+            Using iForm As New effectInputDialog()
             If addNewOutput Then
                 If iForm.ShowDialog() = DialogResult.OK Then
                     Dim inputName As String = common.RemoveIllegalXMLCharacters(iForm.inputName)
@@ -66,6 +66,7 @@ Public Class effectInputNode
                     p.Name = inputName
                 End If
             End If
+            End Using
         End If
     End Sub
 
@@ -76,6 +77,7 @@ Public Class effectInputNode
         ' the four fixed pins plus one placeholder.
         Do Until Me.outputs(Me.outputs.Count - 2).connectedPins.Count > 0 Or Me.outputs.Count = 5
             Me.outputs.RemoveAt(Me.outputs.Count - 1)
+            If Me.controls.Count > Me.outputs.Count - 5 Then Me.controls.RemoveAt(Me.controls.Count - 1)
             If Me.outputs.Count = 5 Then Exit Do
         Loop
 
