@@ -209,6 +209,8 @@ Public Class effectNodeContainer
                                 nodes.Add(New closestColorNode)
                             Case "List Selection"
                                 nodes.Add(New listSelectionNode)
+                            Case Else
+                                Return
                         End Select
                         'load node data
                         nodes(nodes.Count - 1).Load(inXML, paste)
