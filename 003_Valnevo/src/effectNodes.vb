@@ -212,17 +212,20 @@ Partial Public Class effectNodes
             ' This skips the empty piece after the trailing ";" and any fragment of five
             ' characters or fewer.
             If nodeStrings(i).Length > 5 Then
+                Dim count As Integer = Nodes.nodes.Count
                 Nodes.loadNode(nodeStrings(i), True)
+                ' A piece of an unknown node type adds no node and is skipped.
+                If Nodes.nodes.Count = count Then Continue For
                 ' loadNode appends, so the last item in the list is the node just loaded.
                 Dim tmp As node = Nodes.nodes(Nodes.nodes.Count - 1)
                 If Not (TypeOf tmp Is effectInputNode Or TypeOf tmp Is effectOutputNode) Then ' cant paste input/output framework
                     newNodes.Add(tmp)
                     tmp.isSelected = True
                 Else
-                    ' An input or output node is removed at once, and the rest of the paste stops.
-                    ' Nodes loaded before it stay in the graph.
+                    ' An input or output node is removed at once, and the paste goes on with the
+                    ' next node.
                     Nodes.removeNode(tmp)
-                    Exit Sub
+                    Continue For
                 End If
             End If
         Next
