@@ -16,11 +16,13 @@ Public Class effectOutputNode
 
     Public Overrides Sub connected(p As nodePin)
         MyBase.connected(p)
-        ' Each connection names its pin from the user's input and adds a new placeholder pin last.
+        ' Each connection names its pin from the user's input; connecting the last pin adds a new placeholder pin last.
         Dim attrName As String = common.RemoveIllegalXMLCharacters(InputBox("Output Attribute Name"))
         p.Name = attrName
-        Me.addInput("Add Attribute", True)
-        Me.inputs(Me.inputs.Count - 1).pinFormat = nodePin.valueType.valInt16
+        If p Is Me.inputs(Me.inputs.Count - 1) Then
+            Me.addInput("Add Attribute", True)
+            Me.inputs(Me.inputs.Count - 1).pinFormat = nodePin.valueType.valInt16
+        End If
     End Sub
 
     Public Overrides Sub disconnected(p As nodePin)
