@@ -190,7 +190,7 @@ Partial Public Class fileIO
 
     Public Sub BundleShow(ByVal bundleName As String)
         If bundleName = "" Then Exit Sub
-        If My.Computer.FileSystem.FileExists(projectPath) Then
+        If bundleName = projectPath AndAlso My.Computer.FileSystem.FileExists(projectPath) Then
             If My.Computer.FileSystem.FileExists(projectPath & 1) Then My.Computer.FileSystem.DeleteFile(projectPath & 1)
             My.Computer.FileSystem.RenameFile(projectPath, projectPath.Split("\"c)(projectPath.Split("\"c).Length - 1) & 1)
         End If
@@ -221,7 +221,9 @@ Partial Public Class fileIO
         clearCuelists()
         Using zip As ZipFile = ZipFile.Read(projectPath)
             Dim e As ZipEntry
+            Dim showRoot As String = Path.GetFullPath(common.App_Data() & "show\")
             For Each e In zip
+                If Not Path.GetFullPath(Path.Combine(showRoot, e.FileName)).StartsWith(showRoot, StringComparison.OrdinalIgnoreCase) Then Continue For
                 e.Extract(common.App_Data() & "show\", ExtractExistingFileAction.OverwriteSilently)
             Next
         End Using
@@ -502,7 +504,7 @@ Partial Public Class fileIO
                     s.AppendLine("<keyTime>" & k.keyTime.ToString & "</keyTime>")
                     For Each v As EffectUI.uiElement In k.controls
                         s.AppendLine("<keySettings>")
-                        s.AppendLine("<keySettingName>" & v.Name & "</keySettingName>")
+                        s.AppendLine("<keySettingName>" & Security.SecurityElement.Escape(v.Name) & "</keySettingName>")
                         s.AppendLine("<keySettingValue>" & v.Value.ToString & "</keySettingValue>")
                         s.AppendLine("</keySettings>")
                     Next
