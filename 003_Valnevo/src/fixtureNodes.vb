@@ -365,7 +365,7 @@ Public Class attributeNode
 
         categories.Clear()
 
-        For x = 0 To outputs.Count - 1
+        For x = 0 To outputs.Count - 2
             Dim found As Boolean = False
             For y = 0 To AttributeRegistry.DefaultAttributeCategories.Count - 1
                 If outputs(x).Name = AttributeRegistry.DefaultAttributeCategories(y).Attribute Then
@@ -493,9 +493,9 @@ Public Class defaultsNode
             bInit = False
         End If
 
-        ' The array has one slot per input, but the loop fills all but the last. The final
-        ' entry keeps a Nothing name and a value of 0.
-        Dim values(inputs.Count - 1) As NameValue
+        ' The array has one slot per input except the trailing unconnected one, which the
+        ' loop also leaves out.
+        Dim values(inputs.Count - 2) As NameValue
         Dim tempStruct As NameValue
 
         For x = 0 To inputs.Count - 2
