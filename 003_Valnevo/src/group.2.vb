@@ -742,8 +742,8 @@ Public Class group
     ''' the target records tracking data.
     ''' </summary>
     Public Sub setAttributesByID(ByVal attribs As AttributeList, ByVal findId As Guid, Optional ByVal track As Boolean = False)
-        Dim grp As group = findByID(findId)
         SyncLock syncObject
+            Dim grp As group = findByID(findId)
 
             If Not IsNothing(grp) Then
                 For i As Integer = 0 To attribs.getAttributeCount - 1
@@ -1524,12 +1524,12 @@ Public Class group
                 instrumentProfile.bDisposing = True
                 outputDMX()
             End If
-            instrumentProfile = value
-
-            instrumentProfile.bDisposing = False
             clearOverrides()
             clearTracking()
             clearAttributes()
+            instrumentProfile = value
+
+            instrumentProfile.bDisposing = False
             Attributes = New AttributeList(instrumentProfile.typeList)
             trackingData = New AttributeList(instrumentProfile.typeList)
             shadowData = New AttributeList(instrumentProfile.typeList)
@@ -1635,7 +1635,9 @@ Public Class group
 
     Public Sub insertChild(ByVal name As String, ByVal index As Integer)
         SyncLock syncObject
-            groups.Insert(index, New group(name, Effects))
+            Dim grp As New group(name, Effects)
+            grp.Parent = Me
+            groups.Insert(index, grp)
         End SyncLock
 
     End Sub
