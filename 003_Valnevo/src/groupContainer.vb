@@ -227,8 +227,8 @@ Public Class groupContainer
             End If
         End SyncLock
 
-        ' Off-screen containers set drawMe to False and their children are not rebuilt this pass,
-        ' so the children keep their previous layout.
+        ' Off-screen containers set drawMe to False and still rebuild their children, so the
+        ' children update their own flags and layout.
         If screenBounds.IntersectsWith(r) Or screenBounds.Contains(r) Then
             SyncLock syncObject
                 drawMe = True
@@ -241,6 +241,7 @@ Public Class groupContainer
                 ' Anything with children, or without a profile, is drawn as a group box even if it
                 ' has a profile.
                 If children.Count > 0 Or Not isFixture Then
+                    If trackPen IsNot Nothing Then trackPen.Dispose()
                     If Not ignored Then
                         trackPen = New Pen(hold, 4)
                     Else
@@ -271,13 +272,18 @@ Public Class groupContainer
                     ' 32768 is about 0.5, so red 200 becomes 100.
                     Dim b As Double = intensity / 65535
                     baseColor = col
+                    If IntensityBrush IsNot Nothing Then IntensityBrush.Dispose()
                     IntensityBrush = New SolidBrush(Color.FromArgb(b * baseColor.R, b * baseColor.G, b * baseColor.B))
                     If failed Then
+                        If fixtureBrush IsNot Nothing Then fixtureBrush.Dispose()
                         fixtureBrush = New SolidBrush(Color.Red)
                     Else
                         ' fixtureBrush is only replaced when the circle is wider than 8 px, which
                         ' matches the width at which Draw fills with it.
-                        If rI.Width > 8 Then fixtureBrush = New SolidBrush(baseColor)
+                        If rI.Width > 8 Then
+                            If fixtureBrush IsNot Nothing Then fixtureBrush.Dispose()
+                            fixtureBrush = New SolidBrush(baseColor)
+                        End If
                     End If
                     ' The beam dot is half the fixture's size, and pan or tilt moves it across the
                     ' other half. Example: r width 40, pan 65535 gives an offset of 20, so a 20 px
@@ -301,6 +307,9 @@ Public Class groupContainer
             isBuilt = True
         Else
             drawMe = False
+            For Each child In children
+                child.BuildDraw(zoom, center, screenBounds)
+            Next
         End If
 
     End Sub
@@ -318,7 +327,6 @@ Public Class groupContainer
 
             SyncLock syncObject
                 Dim sf As New StringFormat
-                sf = New StringFormat
                 Dim m As Single
                 ' With anti-aliasing the selection outline pulses between 1 and 4 px. Ticks are
                 ' 100 ns, so Ticks/5000000 advances 1 per half second; otherwise it stays at 3 px.
@@ -331,7 +339,9 @@ Public Class groupContainer
                 If Not isFixture Then
                     uiElements.addRoundedRectangle(rI, g, groupBrush, trackPen, "", Nothing, Nothing)
                     If selected Then
-                        uiElements.addRoundedRectangle(New Rectangle(rI.X - 3, rI.Y - 3, rI.Width + 6, rI.Height + 6), g, Brushes.Transparent, New Pen(uiElements.ControlSelect, m), "", Nothing, Nothing)
+                        Using selPen As New Pen(uiElements.ControlSelect, m)
+                            uiElements.addRoundedRectangle(New Rectangle(rI.X - 3, rI.Y - 3, rI.Width + 6, rI.Height + 6), g, Brushes.Transparent, selPen, "", Nothing, Nothing)
+                        End Using
                     End If
                     sf.LineAlignment = StringAlignment.Near
                     sf.Alignment = StringAlignment.Center
@@ -339,7 +349,10 @@ Public Class groupContainer
                     ' The label is measured at 9 and shrunk to fit the width. Only a size above 8
                     ' is drawn, so a shrunken label shows only if it rounds back to 9.
                     Dim fSize As Integer = r.Height * 0.028
-                    Dim ba As SizeF = g.MeasureString(Me.Group.getName(), New Font("Arial", 9))
+                    Dim ba As SizeF
+                    Using measureFont As New Font("Arial", 9)
+                        ba = g.MeasureString(Me.Group.getName(), measureFont)
+                    End Using
                     If ba.Width < r.Width Then
                         fSize = 9
                     Else
@@ -349,7 +362,9 @@ Public Class groupContainer
                     End If
                     If fSize > 8 Then
                         uiElements.addRoundedRectangle(New Rectangle(CInt((r.Width * 0.5) + r.X) - CInt(ba.Width * 0.5), (rI.Y) - CInt(fSize * 0.5), ba.Width, ba.Height), g, dark, Pens.Black, "", Nothing, Nothing)
-                        g.DrawString(Me.Group.getName(), New Font("Arial", fSize, FontStyle.Regular, GraphicsUnit.Pixel), uiElements.LightText, New Rectangle(rI.X, (rI.Y) - CInt(fSize * 0.5), rI.Width, rI.Height), sf)
+                        Using labelFont As New Font("Arial", fSize, FontStyle.Regular, GraphicsUnit.Pixel)
+                            g.DrawString(Me.Group.getName(), labelFont, uiElements.LightText, New Rectangle(rI.X, (rI.Y) - CInt(fSize * 0.5), rI.Width, rI.Height), sf)
+                        End Using
                     End If
                 Else
 
@@ -360,7 +375,9 @@ Public Class groupContainer
                             g.FillEllipse(IntensityBrush, New Rectangle(rI.X + 2, rI.Y + 2, rI.Width - 4, rI.Height - 4))
                         End If
                         If Me.Group.isHold() Then
-                            g.DrawEllipse(New Pen(Color.Pink, 3), New Rectangle(rI.X - 1, rI.Y - 1, rI.Width + 2, rI.Height + 2))
+                            Using holdPen As New Pen(Color.Pink, 3)
+                                g.DrawEllipse(holdPen, New Rectangle(rI.X - 1, rI.Y - 1, rI.Width + 2, rI.Height + 2))
+                            End Using
                         End If
                         If rI.Width > 8 Then
                             g.DrawEllipse(Pens.Black, rI)
@@ -368,6 +385,7 @@ Public Class groupContainer
                         If Not Me.Group.isIgnored() Then
                             Dim pn As New Pen(hold, 2)
                             g.DrawEllipse(pn, New Rectangle(rI.X - 1, rI.Y - 1, rI.Width + 2, rI.Height + 2))
+                            pn.Dispose()
                         End If
                     Else
                         g.FillEllipse(Brushes.DimGray, rI)
@@ -375,9 +393,13 @@ Public Class groupContainer
                     End If
                     If selected Then
                         If Me.Group.isHold() Then
-                            g.DrawEllipse(New Pen(Color.Crimson, m), New Rectangle(rI.X - 3, rI.Y - 3, rI.Width + 6, rI.Height + 6))
+                            Using selPen As New Pen(Color.Crimson, m)
+                                g.DrawEllipse(selPen, New Rectangle(rI.X - 3, rI.Y - 3, rI.Width + 6, rI.Height + 6))
+                            End Using
                         Else
-                            g.DrawEllipse(New Pen(uiElements.ControlSelect, m), New Rectangle(rI.X - 3, rI.Y - 3, rI.Width + 6, rI.Height + 6))
+                            Using selPen As New Pen(uiElements.ControlSelect, m)
+                                g.DrawEllipse(selPen, New Rectangle(rI.X - 3, rI.Y - 3, rI.Width + 6, rI.Height + 6))
+                            End Using
                         End If
                     End If
 
@@ -397,7 +419,10 @@ Public Class groupContainer
                     ' The same fit rule applies at size 8 below the fixture: the label is drawn
                     ' only when it stays above 7.
                     Dim fSize As Integer = (r.Height * 0.028) * zoom
-                    Dim ba As SizeF = g.MeasureString(Me.Group.getName(), New Font("Arial", 8))
+                    Dim ba As SizeF
+                    Using measureFont As New Font("Arial", 8)
+                        ba = g.MeasureString(Me.Group.getName(), measureFont)
+                    End Using
                     If ba.Width < r.Width Then
                         fSize = 8
                     Else
@@ -407,7 +432,9 @@ Public Class groupContainer
                     End If
                     If fSize > 7 Then
                         Dim rOut As New Rectangle(rI.X, rI.Bottom, rI.Width, fSize)
-                        g.DrawString(Me.Group.getName(), New Font("Arial", fSize, FontStyle.Regular, GraphicsUnit.Pixel), uiElements.LightText, rOut, sf)
+                        Using labelFont As New Font("Arial", fSize, FontStyle.Regular, GraphicsUnit.Pixel)
+                            g.DrawString(Me.Group.getName(), labelFont, uiElements.LightText, rOut, sf)
+                        End Using
                     End If
                 End If
                 If edit Then
@@ -420,7 +447,9 @@ Public Class groupContainer
                                 rk.X = r.X + (r.Width / grid.Columns) * j
                                 rk.Y = r.Y + (r.Height / grid.Rows) * i
                                 rk.Size = getGridFieldSize()
-                                g.FillRectangle(New SolidBrush(Color.FromArgb(100, 255, 255, 255)), rk)
+                                Using freeBrush As New SolidBrush(Color.FromArgb(100, 255, 255, 255))
+                                    g.FillRectangle(freeBrush, rk)
+                                End Using
                             End If
                         Next
                     Next
@@ -436,6 +465,7 @@ Public Class groupContainer
                     Next
                     DrawHandles(g, r)
                 End If
+                sf.Dispose()
             End SyncLock
             For Each child In children
                 child.Draw(g, zoom, center, screenBounds)
@@ -952,7 +982,7 @@ Public Class groupContainer
         If Parent Is Nothing Then
             Dim displayNvp As New Container.nameValuePair
             displayNvp.name = "DisplayBounds"
-            displayNvp.value = Me.Bounds.X.ToString & "," & Me.Bounds.Y.ToString & "," & Me.Bounds.Width.ToString & "," & Me.Bounds.Height.ToString & "," & edit.ToString
+            displayNvp.value = Me.Bounds.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Me.Bounds.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Me.Bounds.Width.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Me.Bounds.Height.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & edit.ToString
             lst.Add(displayNvp)
         End If
         Dim nvp As New Container.nameValuePair
@@ -977,7 +1007,7 @@ Public Class groupContainer
             If nvp.name = "DisplayBounds" Then
                 If Parent Is Nothing Then
                     Dim pt As String() = nvp.value.Split(",")
-                    Me.Bounds = New RectangleF(pt(0), pt(1), pt(2), pt(3))
+                    Me.Bounds = New RectangleF(Single.Parse(pt(0), System.Globalization.CultureInfo.InvariantCulture), Single.Parse(pt(1), System.Globalization.CultureInfo.InvariantCulture), Single.Parse(pt(2), System.Globalization.CultureInfo.InvariantCulture), Single.Parse(pt(3), System.Globalization.CultureInfo.InvariantCulture))
                     If pt.Length > 4 Then
                         Me.edit = CBool(pt(4))
                     Else
