@@ -76,7 +76,7 @@ Public Class groupWrapper
 
                 ' The result is "universe,address". For example, universe 1 and address 17 give
                 ' "1,17".
-                If index < addresses.Count Then
+                If index >= 0 AndAlso index < addresses.Count Then
                     Return addresses(index).Universe.ToString + "," + addresses(index).Address.ToString
                 Else
                     Return "-1"
