@@ -334,7 +334,7 @@ Partial Public Class groupsPanel
                                 groups.Add(g)
                             End If
                         ElseIf paramater = "Profile" Then
-                            If g.getProfile.Name = Me.adjustmentGroup.container.Group.getProfile.Name Then
+                            If g.getProfile IsNot Nothing AndAlso g.getProfile.Name = Me.adjustmentGroup.container.Group.getProfile.Name Then
                                 groups.Add(g)
                             End If
                         End If
@@ -352,7 +352,7 @@ Partial Public Class groupsPanel
                                     selected.Add(g.getID)
                                 End If
                             ElseIf filter = "Profile" Then
-                                If g.getProfile.Name = Me.adjustmentGroup.container.Group.getProfile.Name Then
+                                If g.getProfile IsNot Nothing AndAlso g.getProfile.Name = Me.adjustmentGroup.container.Group.getProfile.Name Then
                                     selected.Add(g.getID)
                                 End If
                             End If
@@ -371,7 +371,7 @@ Partial Public Class groupsPanel
     End Sub
 
     Private Sub selectBy(sender As Object, e As EventArgs)
-        If (Not Me.adjustmentGroup.container.Group.getProfile Is Nothing) Then
+        If Me.adjustmentGroup.container IsNot Nothing AndAlso Me.adjustmentGroup.container.Group IsNot Nothing AndAlso Me.adjustmentGroup.container.Group.getProfile IsNot Nothing Then
 
             If (Not Me.multiSelect) Then
                 Me.selected.Clear()
@@ -391,7 +391,7 @@ Partial Public Class groupsPanel
                         selected.Add(g.getID)
                     End If
                 ElseIf mItem.Text = "Profile" Then
-                    If g.getProfile.Name = Me.adjustmentGroup.container.Group.getProfile.Name Then
+                    If g.getProfile IsNot Nothing AndAlso g.getProfile.Name = Me.adjustmentGroup.container.Group.getProfile.Name Then
                         selected.Add(g.getID)
                     End If
                 End If
@@ -841,10 +841,10 @@ Partial Public Class groupsPanel
     End Sub
 
     Private Sub homeDispay()
-        ' Fits the axis whose size differs less from the panel, with a 10 percent margin. For a
-        ' panel of 800x600 and bounds of 1000x500 the differences are 200 and 100, so zoom = 600 /
-        ' 500 * 0.9 = 1.08.
-        If Math.Abs(Me.Width - Me.groupContainers.Bounds.Width) < Math.Abs(Me.Height - Me.groupContainers.Bounds.Height) Then
+        ' Fits the axis with the smaller panel-to-content ratio, with a 10 percent margin. For a
+        ' panel of 800x600 and bounds of 1000x500 the ratios are 0.8 and 1.2, so zoom = 800 /
+        ' 1000 * 0.9 = 0.72.
+        If Me.Width / Me.groupContainers.Bounds.Width < Me.Height / Me.groupContainers.Bounds.Height Then
             Me.zoom = Me.Width / Me.groupContainers.Bounds.Width * 0.9F
         Else
             Me.zoom = Me.Height / Me.groupContainers.Bounds.Height * 0.9F
@@ -1057,9 +1057,15 @@ Partial Public Class groupsPanel
 
         ElseIf Me.selectionMode = selectModes.pan Then
 
-            Me.Cursor = New Cursor(My.Resources.MoveCursor.Handle)
+            If Me.panCursor Is Nothing Then
+                Me.panCursor = New Cursor(New Cursor(My.Resources.MoveCursor.Handle).CopyHandle())
+            End If
+            Me.Cursor = Me.panCursor
         ElseIf Me.selectionMode = selectModes.zoom Then
-            Me.Cursor = New Cursor(My.Resources.ZoomCursor.Handle)
+            If Me.zoomCursor Is Nothing Then
+                Me.zoomCursor = New Cursor(New Cursor(My.Resources.ZoomCursor.Handle).CopyHandle())
+            End If
+            Me.Cursor = Me.zoomCursor
         Else
             Me.Cursor = Cursors.Default
         End If
@@ -1322,21 +1328,27 @@ Partial Public Class groupsPanel
 
             ' A 25 px info strip across the bottom, with text inset 20 px from the left.
             Dim bounds As New Rectangle(0, Me.Height - infoBarHeight, Me.Width, infoBarHeight)
-            e.Graphics.FillRectangle(New SolidBrush(Color.FromArgb(160, Color.Black)), bounds)
+            Using infoBrush As New SolidBrush(Color.FromArgb(160, Color.Black))
+                e.Graphics.FillRectangle(infoBrush, bounds)
+            End Using
 
             Dim sf As New StringFormat()
             sf.LineAlignment = StringAlignment.Center
             sf.Alignment = StringAlignment.Near
             bounds.X += 20 : bounds.Width -= 20
 
-            e.Graphics.DrawString(Me.infoString, New Font("Arial", 10), uiElements.LightText, bounds, sf)
+            Using infoFont As New Font("Arial", 10)
+                e.Graphics.DrawString(Me.infoString, infoFont, uiElements.LightText, bounds, sf)
+            End Using
+            sf.Dispose()
 
             Dim fillBrush As New SolidBrush(Color.FromArgb(170, Color.Black))
-            ' The toolbar height follows the last button's bottom plus the 7 px margin. With the
-            ' default layout that is 203 + 7 = 210.
-            Me.toolbar.Height = Me.buttons(Me.buttons.Count - 1).bounds.Bottom + 7
+            ' The toolbar height runs from its top to the last button's bottom plus the 7 px
+            ' margin. With the default layout that is 203 + 7 - 15 = 195.
+            Me.toolbar.Height = Me.buttons(Me.buttons.Count - 1).bounds.Bottom + 7 - Me.toolbar.Y
             uiElements.addRoundedRectangle(Me.toolbar, e.Graphics, fillBrush, Pens.Transparent)
             uiElements.addRoundedRectangle(Me.moveBar, e.Graphics, fillBrush, Pens.Transparent)
+            fillBrush.Dispose()
 
             For n = 0 To Me.buttons.Count - 1
                 uiElements.addEmbeddedImage(Me.buttons(n).name, Me.buttons(n).bounds, e.Graphics)
@@ -1372,6 +1384,7 @@ Partial Public Class groupsPanel
             pen.DashPattern = New Single() {5, 5}
 
             e.Graphics.DrawRectangle(pen, borderRectangle.X, borderRectangle.Y, borderRectangle.Width, borderRectangle.Height)
+            pen.Dispose()
         End If
         If Me.showManager.EvaluationMode And Me.showManager.OutputShutoff Then
             Dim w = 150
@@ -1501,6 +1514,8 @@ Partial Public Class groupsPanel
     Private borderDragging As Boolean = False
     Private borderStart As PointF
     Private bZoom As Boolean
+    Private panCursor As Cursor
+    Private zoomCursor As Cursor
     Private sw As New Stopwatch
     Private timeList As New List(Of Long)
 
