@@ -31,8 +31,8 @@ Public Class midiShowControlMarker
         ' Nothing is sent while MIDI output is disabled in the settings.
         If showManager.settings.midiOutEnabled Then
             Try
-                Dim cmdParam1$ = "", cmdParam2$ = "", cmdParam3$ = ""
                 For Each msg As MidiShowControl.MSC.MSC_Message In messages
+                    Dim cmdParam1$ = "", cmdParam2$ = "", cmdParam3$ = ""
                     With msg
                         If Not IsNothing(.parameters) Then
                             If .parameters.Count > 0 Then
@@ -153,18 +153,24 @@ Public Class midiShowControlMarker
 
                 Case "device_cmd" & i
                     tmpMsg.deviceID = CInt(nvp.value)
+                Case "device_cmd" & (i + 1)
+                    i += 1
+                    tmpMsg = messages(i)
+                    tmpMsg.parameters = New List(Of String)
+                    tmpMsg.deviceID = CInt(nvp.value)
                 Case "format_cmd" & i
                     tmpMsg.commandFormat = nvp.value
                 Case "type_cmd" & i
                     tmpMsg.commandType = nvp.value
+                    messages(i) = tmpMsg
                 Case "param1_cmd" & i
                     tmpMsg.parameters.Add(nvp.value)
                 Case "param2_cmd" & i
                     tmpMsg.parameters.Add(nvp.value)
                 Case "param3_cmd" & i
                     tmpMsg.parameters.Add(nvp.value)
-                    ' The message is stored back, and the index advanced, only on param3_cmd, the
-                    ' last key written for each message.
+                    ' The message is stored back on type_cmd and param3_cmd; the index advances on
+                    ' param3_cmd or on the next message's device key.
                     messages(i) = tmpMsg
                     i += 1
                     If messages.Count > i Then
@@ -178,12 +184,12 @@ Public Class midiShowControlMarker
 
 
     ''' <summary>
-    ''' Fractional seconds are floored, and hours wrap at 24 because TimeSpan.Hours is the hour
-    ''' component only. For example, 90061.7 gives "01:01:01".
+    ''' Fractional seconds are floored, and hours count on past 24. For example, 90061.7 gives
+    ''' "25:01:01".
     ''' </summary>
     Private Function secondsToHMS(ByVal seconds As Double) As String
         Dim ts As New TimeSpan(TimeSpan.TicksPerSecond * Math.Floor(seconds))
-        Return ts.Hours.ToString("00") + ":" + ts.Minutes.ToString("00") + ":" + ts.Seconds.ToString("00")
+        Return CLng(Math.Floor(ts.TotalHours)).ToString("00") + ":" + ts.Minutes.ToString("00") + ":" + ts.Seconds.ToString("00")
     End Function
 
 End Class
