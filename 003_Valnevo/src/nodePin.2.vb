@@ -130,7 +130,7 @@ Public Class nodePin
             If Not pin Is Me And pin.direction <> Me.direction And pin.parent IsNot Me.parent Then
 
                 ' If we're an input, ensure that there's only one connection
-                If Me.direction = pinDirection.input Then
+                If Me.direction = pinDirection.input And Not Me.connectedPins.Contains(pin) Then
                     For i As Integer = Me.connectedPins.Count - 1 To 0 Step -1
                         Me.connectedPins(i).disconnect(Me)
                     Next
@@ -190,10 +190,14 @@ Public Class nodePin
                 b = New SolidBrush(Color.Gray)
         End Select
 
-        If Me.debuggingPin Then b = New SolidBrush(Color.LimeGreen)
+        If Me.debuggingPin Then
+            b.Dispose()
+            b = New SolidBrush(Color.LimeGreen)
+        End If
 
         gr.DrawEllipse(Pens.Black, Me.bounds)
         gr.FillEllipse(b, Me.bounds)
+        b.Dispose()
 
         Dim sf As New StringFormat()
         sf.LineAlignment = StringAlignment.Center
@@ -204,7 +208,9 @@ Public Class nodePin
             sf.Alignment = StringAlignment.Far
         End If
 
-        gr.DrawString(Me.Name, New Font("Arial", 8 * zoom), Brushes.Black, Me.labelBounds, sf)
+        Using nameFont As New Font("Arial", 8 * zoom)
+            gr.DrawString(Me.Name, nameFont, Brushes.Black, Me.labelBounds, sf)
+        End Using
 
         Dim valBounds As RectangleF = Me.labelBounds
         valBounds.Width = valBounds.Width * 0.75
@@ -217,20 +223,29 @@ Public Class nodePin
                 sf.Alignment = StringAlignment.Center
                 ' Colour pins show a swatch of the stored ARGB value instead of a number.
                 If Me.pinFormat = valueType.valColor Then
-                    gr.FillRectangle(New SolidBrush(Color.FromArgb(Me.value)), valBounds)
+                    Using swatch As New SolidBrush(Color.FromArgb(Me.value))
+                        gr.FillRectangle(swatch, valBounds)
+                    End Using
                 Else
-                    gr.DrawString(Math.Round(Me.value, 2).ToString(), New Font("Arial", 7 * zoom), Brushes.Black, valBounds, sf)
+                    Using valFont As New Font("Arial", 7 * zoom)
+                        gr.DrawString(Math.Round(Me.value, 2).ToString(), valFont, Brushes.Black, valBounds, sf)
+                    End Using
                 End If
             Else
                 valBounds.X = valBounds.X + valBounds.Width
                 sf.Alignment = StringAlignment.Center
                 If Me.pinFormat = valueType.valColor Then
-                    gr.FillRectangle(New SolidBrush(Color.FromArgb(Me.value)), valBounds)
+                    Using swatch As New SolidBrush(Color.FromArgb(Me.value))
+                        gr.FillRectangle(swatch, valBounds)
+                    End Using
                 Else
-                    gr.DrawString(Math.Round(Me.value, 2).ToString(), New Font("Arial", 7 * zoom), Brushes.Black, valBounds, sf)
+                    Using valFont As New Font("Arial", 7 * zoom)
+                        gr.DrawString(Math.Round(Me.value, 2).ToString(), valFont, Brushes.Black, valBounds, sf)
+                    End Using
                 End If
             End If
         End If
+        sf.Dispose()
     End Sub
 
     Public Function getCenter() As PointF
