@@ -63,7 +63,7 @@ Public Class output
             Select Case sa(0).ToLower
                 Case "cc"
                     If sa.Count = 2 Then
-                        If Not IsNumeric(sa(1)) Then
+                        If Not IsNumeric(sa(1)) OrElse CInt(sa(1)) < 1 OrElse CInt(sa(1)) > 512 Then
                             Return -1
                         End If
                         ' User numbers are 1-based. A lone number is an address in the first
@@ -72,7 +72,7 @@ Public Class output
                     End If
 
                     If sa.Count = 3 Then
-                        If (Not IsNumeric(sa(1))) Or (Not IsNumeric(sa(2))) Then
+                        If (Not IsNumeric(sa(1))) Or (Not IsNumeric(sa(2))) OrElse CInt(sa(2)) < 1 OrElse CInt(sa(2)) > 512 Then
                             Return -1
                         End If
                         ' With two numbers the universe comes first. For example, "cc 2 10" gives
@@ -82,14 +82,14 @@ Public Class output
                     Return 0
                 Case "rel"
                     If sa.Count = 2 Then
-                        If Not IsNumeric(sa(1)) Then
+                        If Not IsNumeric(sa(1)) OrElse CInt(sa(1)) < 1 OrElse CInt(sa(1)) > 512 Then
                             Return -1
                         End If
                         ChannelCheck(CInt(sa(1)) - 1, 0, False)
                     End If
 
                     If sa.Count = 3 Then
-                        If (Not IsNumeric(sa(1))) Or (Not IsNumeric(sa(2))) Then
+                        If (Not IsNumeric(sa(1))) Or (Not IsNumeric(sa(2))) OrElse CInt(sa(2)) < 1 OrElse CInt(sa(2)) > 512 Then
                             Return -1
                         End If
                         ChannelCheck(CInt(sa(2)) - 1, CInt(sa(1)) - 1, False)
@@ -217,6 +217,9 @@ Public Class output
             ' The overlay state follows the most recent call, so any release turns it off even if
             ' other flags remain set.
             bChannelCheck = bOn
+            If universe <> channelCheckUniverse Then
+                Array.Clear(channelCheckVals, 0, channelCheckVals.Length)
+            End If
             channelCheckUniverse = universe
             ' The address must be 0 to 511, otherwise the array index throws.
             channelCheckVals(address) = bOn
@@ -225,7 +228,7 @@ Public Class output
 
     Public Function getChannelCheck(ByVal address As Integer, ByVal universe As Integer) As Boolean
         SyncLock syncObject
-            Return channelCheckVals(address)
+            Return universe = channelCheckUniverse AndAlso channelCheckVals(address)
         End SyncLock
     End Function
 
