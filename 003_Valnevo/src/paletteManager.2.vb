@@ -171,10 +171,10 @@ Public Class paletteManager
         p.Name = name
         Dim groupID As System.Guid = g.getID
         
-        ' When trackingOnly is False, no items are added at any level, but the tree is still
-        ' walked.
+        ' When trackingOnly is False, every attribute allowed by restrictAttributes is added at
+        ' each level, and the Pan and Tilt pairing is skipped.
+        Dim alist As AttributeList = g.getOverrideData
         If (trackingOnly) Then
-            Dim alist As AttributeList = g.getOverrideData
             Dim PanAttr As AttributeData = alist.getAttribute(AttributeRegistry.getIndex("Pan"))
             Dim TiltAttr As AttributeData = alist.getAttribute(AttributeRegistry.getIndex("Tilt"))
             ' Pan and Tilt are kept as a pair. If only one is tracked and the restriction allows
@@ -190,14 +190,14 @@ Public Class paletteManager
                 PanAttr.setValue(g.getOutputValue(AttributeRegistry.getIndex("Pan")), -1)
                 PanAttr.track = True
             End If
-            For j As Integer = 0 To alist.getAttributeCount - 1
-                ' An attribute becomes an item only if it is tracked in the group's override data
-                ' and also tracked in restrictAttributes.
-                If (alist.getAttributeByIndex(j).track And restrictAttributes.getAttribute(alist.getAttributeByIndex(j).type).track) Then
-                    p.addItem(groupID, name, alist.getAttributeByIndex(j).value, alist.getAttributeByIndex(j).type)
-                End If
-            Next
         End If
+        For j As Integer = 0 To alist.getAttributeCount - 1
+            ' An attribute becomes an item only if it is tracked in restrictAttributes and, when
+            ' trackingOnly is True, also tracked in the group's override data.
+            If ((Not trackingOnly Or alist.getAttributeByIndex(j).track) And restrictAttributes.getAttribute(alist.getAttributeByIndex(j).type).track) Then
+                p.addItem(groupID, name, alist.getAttributeByIndex(j).value, alist.getAttributeByIndex(j).type)
+            End If
+        Next
 
         For i As Integer = 0 To g.getChildCount - 1
             createPaletteRecursive(name, g.getChild(i), trackingOnly, p, restrictAttributes)
