@@ -74,6 +74,7 @@ Public Class palettePanel
     ''' </summary>
     Public Overrides Sub setState(state As System.Collections.Generic.List(Of nameValuePair))
         groupList.Clear()
+        selectedGroup = Nothing
 
         For Each p In state
             If p.name = "Group" Then
@@ -186,9 +187,9 @@ Public Class palettePanel
             Dim Dialog As New attributeDialog(attrList)
             If Dialog.ShowDialog() = DialogResult.OK Then
                 showManager.palettes.createPalette(newName.Value, Guid.NewGuid, True, Dialog.Attributes)
-                ' Falls back to the first group, so groupList must not be empty here.
-                ' clearPalettes always leaves one group.
+                ' Falls back to the first group, adding one first if groupList is empty.
                 If IsNothing(selectedGroup) Then
+                    If groupList.Count = 0 Then groupList.Add(New paletteGroup("Palettes"))
                     selectedGroup = groupList(0)
                 End If
                 Dim newButton As New paletteButton(selectedGroup)
@@ -380,12 +381,14 @@ Public Class palettePanel
             If g.dragging Then
                 ' For example, with Width = 300, spacing = 5 and buttonWidth = 60: (300 - 10) / 65
                 ' = 4.46, which floors to 4 columns.
-                Dim columns As Int32 = Math.Floor((Width - spacing * 2) / (buttonWidth + spacing))
+                Dim columns As Int32 = Math.Max(1, Math.Floor((Width - spacing * 2) / (buttonWidth + spacing)))
                 Dim rows As Int32 = Math.Ceiling(g.palettes.Count / columns)
                 ' The top 14 px are left for the group name above the rounded box.
                 Dim groupRect As New Rectangle(g.bounds.X, g.bounds.Y + 14, g.bounds.Width, g.bounds.Height - 14)
-                uiElements.addRoundedRectangle(groupRect, gr, uiElements.PanelDim, New Pen(uiElements.ControlSelect, 3), "", Nothing)
-                gr.DrawString(g.name, New Font("Arial", 8), uiElements.LightText, g.bounds.Location)
+                Using groupPen As New Pen(uiElements.ControlSelect, 3), nameFont As New Font("Arial", 8)
+                    uiElements.addRoundedRectangle(groupRect, gr, uiElements.PanelDim, groupPen, "", Nothing)
+                    gr.DrawString(g.name, nameFont, uiElements.LightText, g.bounds.Location)
+                End Using
                 ' Half of the leftover width centres the grid. With bounds.Width = 301 and 4
                 ' columns: 301 - (4 * 65 + 5) = 36, so xOffset = 18.
                 Dim xOffset As Int32 = g.bounds.Width - (columns * (buttonWidth + spacing) + spacing)
@@ -409,7 +412,9 @@ Public Class palettePanel
         Dim sf As StringFormat
         Dim groupRect As New Rectangle(g.bounds.X - 4, g.bounds.Y - 4, g.bounds.Width + 8, g.bounds.Height + 8)
         uiElements.addRoundedRectangle(groupRect, gr, uiElements.PanelMid, Pens.Transparent, "", Nothing)
-        gr.DrawString(g.Name, New Font("Arial", 9, FontStyle.Bold), uiElements.LightText, g.bounds.X + 2, g.bounds.Y + 2)
+        Using nameFont As New Font("Arial", 9, FontStyle.Bold)
+            gr.DrawString(g.Name, nameFont, uiElements.LightText, g.bounds.X + 2, g.bounds.Y + 2)
+        End Using
         If g.expanded Then
             sf = New StringFormat
             sf.Alignment = StringAlignment.Center
@@ -417,6 +422,7 @@ Public Class palettePanel
             For i = 0 To g.tracks.Count - 1
                 uiElements.addFader(g.tracks(i).name, g.tracks(i).fadeBounds, uiElements.PanelDim, g.tracks(i).value, gr, uiElements.ValueMode.Value_None)
             Next
+            sf.Dispose()
         End If
     End Sub
     ''' <summary>
