@@ -299,6 +299,7 @@ Public Class profile
                 typeList = Attributes.getTypeList
                 inAttributes = New effectAttributes(typeList)
                 defaults = New effectAttributes(typeList)
+                pyScope.SetVariable("defaults", defaults)
 
                 ' Set defaults for common attributes.
                 defaults.getAttribute(AttributeRegistry.getIndex("Intensity")).value = 0
@@ -359,6 +360,7 @@ Public Class profile
 
     Public Sub New(ByVal out As output, ByVal ProfileNodes As profileNodeContainer)
         Me.ProfileNodes = ProfileNodes
+        dmxOut = out
         Try
             ProfileNodes.setAttributes(Attributes)
 
@@ -410,6 +412,7 @@ Public Class profile
             Console.WriteLine(e.Message)
             Console.WriteLine(x(0))
             profileFailed = True
+            Throw
         End Try
     End Sub
 
