@@ -59,7 +59,8 @@ Public Class profileNodeContainer
                 Loop
             Catch ex As Exception
                 ' A read error stops parsing, but nodes already loaded are kept and still
-                ' connected below.
+                ' connected below. The partial graph is not saved over the file.
+                bConverted = False
                 log.logError(ex.Message, ex.StackTrace)
             End Try
             ' Pins are linked only after every node exists, because a connection ID can name a pin
@@ -158,6 +159,9 @@ Public Class profileNodeContainer
                                 nodes.Add(New closestColorNode)
                             Case "List Selection"
                                 nodes.Add(New listSelectionNode)
+                            Case Else
+                                log.logError("Unknown node type: " & v, "")
+                                Exit Sub
                         End Select
                         nodes(nodes.Count - 1).Load(inXML, paste)
                         ' Stops at the first nodeType so elements inside the node are not read as
@@ -302,6 +306,8 @@ Public Class profileNodeContainer
         ' node.
         n.disconnectAll()
         nodes.Remove(n)
+        If n Is Me.defaultsNode Then Me.defaultsNode = Nothing
+        If n Is Me.inputNode Then Me.inputNode = Nothing
     End Sub
 
     Public Sub addNode(ByVal n As node)
@@ -320,7 +326,7 @@ Public Class profileNodeContainer
     ''' Non-source nodes are not called here, and inputNode must be set.
     ''' </summary>
     Public Sub execute()
-        inputNode.process()
+        If inputNode IsNot Nothing Then inputNode.process()
         For i = 0 To nodes.Count - 1
             If nodes(i) IsNot Me.inputNode Then
                 If nodes(i).isSource Then
