@@ -143,6 +143,7 @@ Public Class profileNodes
         Clipboard.SetData("LFProfileNodes", stringB.ToString())
     End Sub
     Private Sub PasteNodes()
+        If Not Clipboard.ContainsData("LFProfileNodes") Then Exit Sub
         Dim records() As String = CStr(Clipboard.GetData("LFProfileNodes")).Split(New Char() {";"c})
         Dim newNodes As New List(Of node)
         ' Existing nodes are deselected so that only the pasted nodes end up selected.
@@ -153,7 +154,10 @@ Public Class profileNodes
             ' Short records are skipped. This includes the empty record that follows the trailing
             ' ";".
             If records(i).Length > 5 Then
+                Dim count As Integer = Nodes.nodes.Count
                 Nodes.loadNode((records(i)), True)
+                ' A record of an unknown node type adds no node and is skipped.
+                If Nodes.nodes.Count = count Then Continue For
                 ' Treats the last node in the list as the one just loaded, so this depends on
                 ' loadNode appending to the end.
                 Dim newNodeToPaste As node = Nodes.nodes(Nodes.nodes.Count - 1)
