@@ -243,8 +243,8 @@ Public Class scriptingAPI
     'Calls onFrameChange on all enabled handlers
     Public Sub onFrameChange(ByVal time As Double)
         For Each a In onFrameChangeAddons
-            ' The time is written into the call text with CStr.
-            a.callMethod("onFrameChange(" + CStr(time) + ")")
+            ' The time is written into the call text with the invariant culture.
+            a.callMethod("onFrameChange(" + time.ToString(System.Globalization.CultureInfo.InvariantCulture) + ")")
         Next
     End Sub
 
