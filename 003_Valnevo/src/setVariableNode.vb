@@ -29,7 +29,7 @@ Public Class setVariableNode
 
     Public Overrides Sub modify(ByVal loc As PointF)
         If bounds.Contains(loc) Then
-            Dim nameDialog As New textDialog(varName, "Input Name")
+            Using nameDialog As New textDialog(varName, "Input Name")
             Dim D As DialogResult = nameDialog.ShowDialog()
             If D = Windows.Forms.DialogResult.OK Then
                 ' The name goes into the saved profile XML, so characters that are not legal in
@@ -45,6 +45,7 @@ Public Class setVariableNode
                 End If
                 Var = getVariable(varName)
             End If
+            End Using
         End If
     End Sub
 
