@@ -195,6 +195,8 @@ Public Class settingsDialog
                 cmbDMX.SelectedIndex = sele.UniverseType
 
                 chkArtnet.Checked = sele.useArtnet
+                numUniverse.Enabled = sele.useArtnet
+                lblArtnetUniverse.Enabled = sele.useArtnet
 
                 Dim uni As Integer = sele.universeNum
 
@@ -204,6 +206,8 @@ Public Class settingsDialog
                 numUniverse.Value = uni
 
                 chkESPNet.Checked = sele.useESPnet
+                numESPUniverse.Enabled = sele.useESPnet
+                lblESPnetUniverse.Enabled = sele.useESPnet
 
                 Dim uniE As Integer = sele.ESPNetUniverse
                 If uniE < 1 Then uniE = 1
@@ -216,7 +220,7 @@ Public Class settingsDialog
         ' The editing handlers skip the write-back while the list has focus. At that time the
         ' controls are being filled from the selected universe, and writing them back would feed
         ' the loaded values straight in again and rebuild the list during the selection.
-        If Not lvUniverses.Focused Then
+        If Not lvUniverses.Focused AndAlso values.getUniverseCount > 0 Then
             Dim univ As systemSettings.UniverseData
 
             Dim ds As List(Of systemSettings.UniverseData) = values.getUniverses()
@@ -237,7 +241,7 @@ Public Class settingsDialog
     End Sub
 
     Private Sub cmbDMX_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbDMX.SelectedIndexChanged
-        If Not lvUniverses.Focused Then
+        If Not lvUniverses.Focused AndAlso values.getUniverseCount > 0 Then
             Dim univ As systemSettings.UniverseData
 
             Dim ds As List(Of systemSettings.UniverseData) = values.getUniverses()
@@ -275,6 +279,7 @@ Public Class settingsDialog
 
     Private Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDelete.Click
         Dim ds As List(Of systemSettings.UniverseData) = values.getUniverses()
+        If ds.Count = 0 Then Exit Sub
         ds.RemoveAt(index)
 
         values.setUniverses(ds)
@@ -371,7 +376,7 @@ Public Class settingsDialog
     End Sub
 
     Private Sub chkESPNet_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkESPNet.CheckedChanged
-        If Not lvUniverses.Focused Then
+        If Not lvUniverses.Focused AndAlso values.getUniverseCount > 0 Then
             Dim univ As systemSettings.UniverseData
 
             Dim ds As List(Of systemSettings.UniverseData) = values.getUniverses()
