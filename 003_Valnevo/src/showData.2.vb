@@ -18,6 +18,7 @@ Public Class showData
     Public WithEvents transport As New transportControls(Me)
     Public groupManager As New groupManagement(Me)
     Private cuelistData As New List(Of cueDataContainer)
+    Public Effects As New effectContainer(Me)
     Public groups As New group("Full Rig", Effects)
     Public settings As New systemSettings(True)
     Public transitions As New transition(Me)
@@ -30,7 +31,6 @@ Public Class showData
     ''' Relies on settings being created first; field initializers run in declaration order.
     ''' </summary>
     Public AudioIn As New AudioInput(settings.AudioInputPort, settings.audioInput)
-    Public Effects As New effectContainer(Me)
     Public haltThreads As Boolean = False 'Used to stop background threads when exiting the application
     Private selGroups As New List(Of group) 'the selected groups
     Public isInitializing As Boolean = True 'whether the show is loading
@@ -259,7 +259,7 @@ Public Class showData
         selectedGroups.Clear()
         selectedCues.Clear()
 
-        Dim cueFiles = My.Computer.FileSystem.GetFiles(common.App_Data() & "show\cues\")
+        Dim cueFiles = My.Computer.FileSystem.GetFiles(common.App_Data() & "show\cues\", Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
         SyncLock cueSyncObject
             If cueFiles.Count > 0 Then
                 For i = 0 To cueFiles.Count - 1
@@ -288,6 +288,7 @@ Public Class showData
             Dim f As New Form
             f.TopMost = True
             MessageBox.Show(f, "This show was out of date and has been updated to work with Valnevo " + s + ". These changes have not yet been saved to the original *.show file.")
+            f.Dispose()
             files.ShowUpdated = False
         End If
     End Sub
