@@ -185,9 +185,9 @@ Public Class showList
         ' look for new files
         For i As Integer = 0 To files.Count - 1
 
-            ' The name is the file name up to its first dot, so "Intro.v2.xml" becomes "Intro".
+            ' The name is the file name without its extension, so "Intro.v2.xml" becomes "Intro.v2".
             Dim sList As String = files(i).Split("\")(files(i).Split("\").Length - 1)
-            sList = sList.Split(".")(0)
+            sList = System.IO.Path.GetFileNameWithoutExtension(sList)
             Dim bFound As Boolean = False
 
             For j As Integer = 0 To cuelists.Count - 1
@@ -346,9 +346,10 @@ Public Class showList
 
             End If
 
-            ' With no cue lists, nothing is drawn and the base paint is skipped.
+            ' With no cue lists, only the background is cleared and the base paint still runs.
             If cuelists.Count = 0 Then
-                Exit Sub
+                e.Graphics.Clear(PanelLight.Color)
+                Exit Try
             End If
 
             ' Scrolling is needed only when the last item extends below the panel.
@@ -422,6 +423,9 @@ Public Class showList
             ' Painted last so rows scrolled upward are hidden behind the 34-pixel strip holding
             ' the buttons.
             e.Graphics.FillRectangle(PanelLight, New Rectangle(0, 0, Width, 34))
+
+            fnt.Dispose()
+            sFormat.Dispose()
 
 
         Catch ex As Exception
