@@ -12,6 +12,6 @@ Public Class squareRootNode
 
     Public Overrides Sub process()
         ' Negative input gives NaN from Math.Sqrt, and zero gives zero.
-        outputs(0).setValue(System.Math.Sqrt(inputs(0).getValue), nodePin.valueType.valInt16, False)
+        outputs(0).setValue(System.Math.Sqrt(inputs(0).getValue), nodePin.valueType.valDouble, False)
     End Sub
 End Class
