@@ -122,7 +122,7 @@ Public Class stepEffectCore
         Else
             Select Case mode
                 Case stepModes.Once
-                    If Not playedOnce Then
+                    If Not playedOnce Or steps.Count <> masterSteps.Count Then
                         If steps.Count <> masterSteps.Count Then
                             steps.Clear()
                             For Each item In masterSteps
@@ -136,7 +136,7 @@ Public Class stepEffectCore
                             nextIndex = index
                             ' Pins time to the start of the last step and latches playedOnce. With
                             ' lengths 2,3,1 that is 5. Later calls hold the last step until mode
-                            ' or EditMode is set.
+                            ' or EditMode is set or a step is added or removed.
                             time = getDuration(index - 1)
                             playedOnce = True
                         End If
@@ -194,6 +194,12 @@ Public Class stepEffectCore
                             time = 0
                         End If
                     Else
+                        If steps.Count <> masterSteps.Count Then
+                            steps.Clear()
+                            For Each item In masterSteps
+                                steps.Add(item)
+                            Next
+                        End If
                         index = 0
                         nextIndex = 0
                     End If
@@ -228,6 +234,12 @@ Public Class stepEffectCore
                             time = 0
                         End If
                     Else
+                        If steps.Count <> masterSteps.Count Then
+                            steps.Clear()
+                            For Each item In masterSteps
+                                steps.Add(item)
+                            Next
+                        End If
                         index = 0
                         nextIndex = 0
                     End If
