@@ -211,8 +211,12 @@ Public Class stepList
                 If vScrollBar.enabled Then
                     bounds.Y -= vScrollBar.scrollPos
                 End If
-                uiElements.addRoundedRectangle(bounds, e.Graphics, New SolidBrush(Color.FromArgb(200, 200, 200)), Pens.Black, au(dragIndex).name, uiElements.DarkText)
+                Using dragBrush As New SolidBrush(Color.FromArgb(200, 200, 200))
+                    uiElements.addRoundedRectangle(bounds, e.Graphics, dragBrush, Pens.Black, au(dragIndex).name, uiElements.DarkText)
+                End Using
             End If
+            strFormat.Dispose()
+            f.Dispose()
 
         Catch ex As Exception
             ' Paint errors are logged rather than rethrown.
