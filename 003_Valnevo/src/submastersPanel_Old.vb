@@ -290,6 +290,7 @@ Public Class submasterContainer
     Public pSubmaster As Submaster
     Public fader As FaderControl
     Private sf As StringFormat
+    Private Shared labelFont As New Font("Arial", 7)
     Public Sub New()
         sf = New StringFormat
         sf.Alignment = StringAlignment.Center
@@ -299,9 +300,9 @@ Public Class submasterContainer
     Public Sub draw(gr As Graphics)
         Try
             If pSubmaster.getGroupCount = 0 Then
-                gr.DrawString("Unassigned", New Font("Arial", 7), uiElements.ContentLight, textBounds, sf)
+                gr.DrawString("Unassigned", labelFont, uiElements.ContentLight, textBounds, sf)
             Else
-                gr.DrawString(pSubmaster.name, New Font("Arial", 7), uiElements.LightText, textBounds, sf)
+                gr.DrawString(pSubmaster.name, labelFont, uiElements.LightText, textBounds, sf)
             End If
         Catch ex As Exception
             ' A failure drawing one label is logged, so the loop in Paint still draws the
