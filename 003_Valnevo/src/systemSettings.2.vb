@@ -629,7 +629,8 @@ Public Class systemSettings
             If My.Computer.FileSystem.FileExists(App_Data() & "addons\settings.xml") Then
                 Try
                     'Load our xml into memory and parse it
-                    Dim doc As New Xml.XmlTextReader(App_Data() & "addons\settings.xml")
+                    Dim addonsXml As String = My.Computer.FileSystem.ReadAllText(App_Data() & "addons\settings.xml")
+                    Dim doc As New Xml.XmlTextReader(New IO.StringReader(addonsXml))
                     doc.XmlResolver = Nothing
                     doc.WhitespaceHandling = Xml.WhitespaceHandling.None
                     'declare vars
