@@ -35,7 +35,7 @@ Public Class transition
                 ' The loop bound was fixed at the start, so this guards against indices beyond the
                 ' shrinking count.
                 If count > 0 And b < count Then
-                    If DateTime.Now.Ticks > queue(b).outTime Then
+                    If DateTime.Now.Ticks >= queue(b).outTime Then
                         If IsNothing(queue(b).grp) = False Then
                             queue(b).grp.clearOverrideTrack(queue(b).attribute, queue(b).fromAttribute)
                         End If
