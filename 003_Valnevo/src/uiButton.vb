@@ -43,11 +43,18 @@ Public Class uiButton
                 textBrush = uiElements.DarkText
             End If
             ' The 2-pixel outline is drawn before the fill, so only its outer half stays visible.
-            gr.DrawPath(New Pen(uiElements.ContentDark, 2), path)
+            Using outlinePen As New Pen(uiElements.ContentDark, 2)
+                gr.DrawPath(outlinePen, path)
+            End Using
             gr.FillPath(brush, path)
+            If brush IsNot uiElements.ContentLight AndAlso brush IsNot uiElements.ControlSelect Then brush.Dispose()
             gr.DrawPath(uiElements.Shadow, path)
 
-            gr.DrawString(Me.Name, New Font("Arial", 8), textBrush, Me.Bounds, fStringFormat)
+            Using textFont As New Font("Arial", 8)
+                gr.DrawString(Me.Name, textFont, textBrush, Me.Bounds, fStringFormat)
+            End Using
+            fStringFormat.Dispose()
+            path.Dispose()
         Else
             If buttonDown Then
                 addEmbeddedImage(buttonDownResource, Bounds, gr)
@@ -58,8 +65,10 @@ Public Class uiButton
     End Sub
     Public Sub AutoSize()
         Dim offset As Integer = 10
-        Dim gr As Graphics = Parent.CreateGraphics()
-        Dim size = gr.MeasureString(Name, New Font("Arial", 8))
+        Dim size As SizeF
+        Using gr As Graphics = Parent.CreateGraphics(), measureFont As New Font("Arial", 8)
+            size = gr.MeasureString(Name, measureFont)
+        End Using
 
         ' Example: text measuring 40 x 13 gives a 50 x 23 button; X and Y are kept.
         Bounds = New Rectangle(Bounds.X, Bounds.Y, CInt(size.Width) + offset, CInt(size.Height) + offset)
@@ -88,8 +97,11 @@ Public Class uiButton
         Const file = "Valnevo."
         ' The name is prefixed with "Valnevo." and must match an embedded resource name
         ' exactly, or no stream is returned and creating the Bitmap fails.
-        Dim MyStream As Stream =
+        Using MyStream As Stream =
           assembly.GetManifestResourceStream(file & name)
-        gr.DrawImage(New Bitmap(MyStream), bounds)
+            Using image As New Bitmap(MyStream)
+                gr.DrawImage(image, bounds)
+            End Using
+        End Using
     End Sub
 End Class
