@@ -58,7 +58,11 @@ Public Class uiDoubleToggle
 
             gr.FillPath(backBrush, path)
             gr.DrawPath(uiElements.Shadow, path)
-            gr.DrawString(Name, New Font("Arial", 8), fontBrush, Bounds, s)
+            Using f As New Font("Arial", 8)
+                gr.DrawString(Name, f, fontBrush, Bounds, s)
+            End Using
+            s.Dispose()
+            path.Dispose()
         Else
             ' In the image style, only exactly 1 shows the down image, and every other value shows
             ' the up image.
@@ -106,8 +110,12 @@ Public Class uiDoubleToggle
         ' The name gets the root namespace prefix, so it must match the embedded resource name
         ' exactly.
         myStream = myAssembly.GetManifestResourceStream("Valnevo." + name)
-        myBitmap = New Bitmap(myStream)
-        gr.DrawImage(myBitmap, bounds)
+        Using myStream
+            myBitmap = New Bitmap(myStream)
+            Using myBitmap
+                gr.DrawImage(myBitmap, bounds)
+            End Using
+        End Using
 
     End Sub
 
