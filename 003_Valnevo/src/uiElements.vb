@@ -81,10 +81,14 @@ Public Class uiFader
         ' Background and value fill are drawn before this mask, and the outline after it, so
         ' the corners stay rounded.
         gr.FillPath(BorderBrush, p)
-        gr.DrawPath(New Pen(ContentDark, 1), b_roundSquare)
+        Using borderPen As New Pen(ContentDark, 1)
+            gr.DrawPath(borderPen, b_roundSquare)
+        End Using
 
         If Highlight Then
-            gr.DrawPath(New Pen(HoldNormal, 2), b_roundSquare)
+            Using highlightPen As New Pen(HoldNormal, 2)
+                gr.DrawPath(highlightPen, b_roundSquare)
+            End Using
         End If
 
         ' Value_None on the fader means it follows the shared currentValueMode.
@@ -114,12 +118,17 @@ Public Class uiFader
             If typedNum <> "" Then
                 valueStr = typedNum
             End If
-            If Not mouseHover Then
-                gr.DrawString(Name & " " & valueStr, New Font("Arial", 8), LightText, Bounds, sf)
-            Else
-                gr.DrawString(Name & " " & valueStr, New Font("Arial", 8), LightText, Bounds, sf)
-            End If
+            Using valueFont As New Font("Arial", 8)
+                If Not mouseHover Then
+                    gr.DrawString(Name & " " & valueStr, valueFont, LightText, Bounds, sf)
+                Else
+                    gr.DrawString(Name & " " & valueStr, valueFont, LightText, Bounds, sf)
+                End If
+            End Using
         End If
+        sf.Dispose()
+        p.Dispose()
+        b_roundSquare.Dispose()
     End Sub
     Private Sub uiFader_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         If Bounds.Contains(e.Location) And e.Button = Windows.Forms.MouseButtons.Left Then
@@ -232,8 +241,10 @@ Public Class uiFader
         End If
         If e.KeyCode = Keys.Home Then
             Value = 0
+            ApplyValue()
         ElseIf e.KeyCode = Keys.End Then
             Value = 1
+            ApplyValue()
         End If
         If e.KeyCode = Keys.Enter Then
             typedToValue()
@@ -364,7 +375,10 @@ Public Class uiKeyframe
     Public Sub addEmbeddedImage(ByVal name As String, ByVal bounds As Rectangle, ByVal gr As Graphics)
         Dim myAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         ' Manifest resource names are prefixed with the "Valnevo." namespace.
-        Dim myStream As IO.Stream = myAssembly.GetManifestResourceStream("Valnevo." & name)
-        gr.DrawImage(New Bitmap(myStream), bounds)
+        Using myStream As IO.Stream = myAssembly.GetManifestResourceStream("Valnevo." & name)
+            Using bmp As New Bitmap(myStream)
+                gr.DrawImage(bmp, bounds)
+            End Using
+        End Using
     End Sub
 End Class
