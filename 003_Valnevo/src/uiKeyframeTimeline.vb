@@ -51,7 +51,7 @@ Public Class uiKeyframeTimeline
     Public Sub SetKeyframes(keyframeObjects As List(Of effectKeyframe))
         If Not IsNothing(keyframeObjects) Then
             'Update all keyframes in keyframeObjects
-            If Not isEqual(keyframeObjects, Me.KeyframeObjects) Then 'Catch special case: where duplicate keyframes causes keyframeObjects to be identical to parameter
+            If Not isEqual(keyframeObjects, Me.KeyframeObjects) Or Keyframes.Count <> Me.KeyframeObjects.Count Then 'Catch special case: where duplicate keyframes causes keyframeObjects to be identical to parameter
                 ' Walking backwards keeps RemoveAt from shifting entries that have not been
                 ' checked yet.
                 For i = Me.KeyframeObjects.Count - 1 To 0 Step -1
@@ -79,6 +79,7 @@ Public Class uiKeyframeTimeline
                     Next
                     If ct = False Then 'Add new entry if not present
                         reselect = k.id
+                        SelectedKeyframe = k
                         Me.KeyframeObjects.Add(k.Clone)
                     End If
                 Next
@@ -141,6 +142,9 @@ Public Class uiKeyframeTimeline
             End If
             If KeyframeObjects(i).id = baseKey.id AndAlso baseKey.keyTime <> KeyframeObjects(i).keyTime Then
                 KeyframeObjects(i).keyTime = baseKey.keyTime
+                For Each k In Keyframes
+                    If k.keyObject.id = baseKey.id Then k.keyObject.keyTime = baseKey.keyTime
+                Next
                 KeyframeObjects(i).controls.Clear()
                 For Each c In baseKey.controls
                     KeyframeObjects(i).controls.Add(c)
@@ -216,9 +220,11 @@ Public Class uiKeyframeTimeline
         gr.FillRectangle(uiElements.PanelDim, Bounds)
 
         'Draw fade regions
-        gr.FillRectangle(uiElements.ContentDark, New Rectangle(X, Y, Me.timeToPixels(FadeIn), Height))
-        ' The fade-out width is measured back from the right edge.
-        gr.FillRectangle(uiElements.ContentDark, New Rectangle(Bounds.Right - Me.timeToPixels(FadeOut), Y, Me.timeToPixels(FadeOut), Height))
+        If Duration > 0 Then
+            gr.FillRectangle(uiElements.ContentDark, New Rectangle(X, Y, Me.timeToPixels(FadeIn), Height))
+            ' The fade-out width is measured back from the right edge.
+            gr.FillRectangle(uiElements.ContentDark, New Rectangle(Bounds.Right - Me.timeToPixels(FadeOut), Y, Me.timeToPixels(FadeOut), Height))
+        End If
 
         gr.FillRectangle(uiElements.ContentDark, New Rectangle(X, Y, Width, CInt(Height * topMarginFactor)))
 
@@ -227,7 +233,7 @@ Public Class uiKeyframeTimeline
 
         'Draw current time
         If Duration > 0 Then
-            Dim posHoriz As Integer = Me.timeToPixels(Time)
+            Dim posHoriz As Integer = X + Me.timeToPixels(Time)
             gr.DrawLine(Pens.White, New Point(posHoriz, Bounds.Y), New Point(posHoriz, Bounds.Bottom))
         End If
     End Sub
