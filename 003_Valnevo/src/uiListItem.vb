@@ -58,6 +58,10 @@ Public Class uiListItem
 
         gr.FillPath(cont, b)
         gr.DrawPath(uiElements.Shadow, b)
-        gr.DrawString(Name, New Font("Arial", 8), tcol, CType(Bounds, RectangleF), sf)
+        Using f As New Font("Arial", 8)
+            gr.DrawString(Name, f, tcol, CType(Bounds, RectangleF), sf)
+        End Using
+        sf.Dispose()
+        b.Dispose()
     End Sub
 End Class
