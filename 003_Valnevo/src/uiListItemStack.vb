@@ -138,8 +138,8 @@ Public Class uiListItemStack(Of objectType)
                     buttons.Item(i).Name = objectList(i).ToString()
                     buttons.Item(i).Width = Bounds.Width - padding * 2
                     buttons.Item(i).Height = itemHeight
-                    If buttons.Item(i).Bounds.Width + start.X > Bounds.Width Then
-                        start = New Point(padding, start.Y + buttons.Item(i).Bounds.Height + padding)
+                    If buttons.Item(i).Bounds.Width + start.X > Bounds.Right Then
+                        start = New Point(Bounds.X + padding, start.Y + buttons.Item(i).Bounds.Height + padding)
                     End If
                     buttons.Item(i).Location = start
                     start.X += buttons.Item(i).Bounds.Width
@@ -240,7 +240,10 @@ Public Class uiListItemStack(Of objectType)
         Dim pagestring As String = (pageNumber + 1).ToString & "/" & pageCount.ToString
 
         gr.DrawString(pagestring, uiElements.standardFont, uiElements.LightText, pageIndicatorBounds, sf)
-        gr.DrawRectangle(New System.Drawing.Pen(uiElements.ContentDark, 1), Bounds)
+        sf.Dispose()
+        Using borderPen As New System.Drawing.Pen(uiElements.ContentDark, 1)
+            gr.DrawRectangle(borderPen, Bounds)
+        End Using
 
         MyBase.draw(gr)
     End Sub
