@@ -46,9 +46,13 @@ Partial Public Class uiNumericUpDown
         ' The border is stroked before the fill, so only its outer half stays visible. The focused
         ' width of 3 stands out more than the unfocused 2.
         If Focused Then
-            gr.DrawPath(New Pen(uiElements.ControlSelect, 3), path)
+            Using focusPen As New Pen(uiElements.ControlSelect, 3)
+                gr.DrawPath(focusPen, path)
+            End Using
         Else
-            gr.DrawPath(New Pen(Brushes.DimGray, 2), path)
+            Using borderPen As New Pen(Brushes.DimGray, 2)
+                gr.DrawPath(borderPen, path)
+            End Using
         End If
 
         gr.FillPath(Brushes.Gray, path)
@@ -79,6 +83,8 @@ Partial Public Class uiNumericUpDown
         End If
 
         gr.DrawString(Name, fnt, Brushes.Black, Bounds, sf)
+
+        path.Dispose()
 
     End Sub
 
@@ -158,10 +164,11 @@ Partial Public Class uiNumericUpDown
             ' caret.
             If Asc(e.KeyChar) = 8 Then
 
-                If startChar > 0 Then
+                If startChar > 0 Or startChar <> endChar Then
                     If startChar = endChar Then
-                        setValue(Name.Remove(startChar - 1, 1))
-                        startChar -= 1
+                        If setValue(Name.Remove(startChar - 1, 1)) = 1 Then
+                            startChar -= 1
+                        End If
                     Else
                         deleteRange()
                     End If
@@ -224,7 +231,7 @@ Partial Public Class uiNumericUpDown
                 End If
             ElseIf e.KeyCode = Keys.Right Then
                 '****Main Function****
-                If startChar < Name.Length Then
+                If cursorPos < Name.Length Then
                     If Not e.Shift Then
                         cursorPos += 1
                         startChar = cursorPos
