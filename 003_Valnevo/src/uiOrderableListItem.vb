@@ -116,8 +116,9 @@ Public Class uiOrderableListItem
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
         ' Embedded resources are looked up by a name prefixed with "Valnevo.", so callers pass
         ' only the file part.
-        Dim imageStream As System.IO.Stream = asm.GetManifestResourceStream("Valnevo." & name)
-        gr.DrawImage(New Bitmap(imageStream), bounds)
+        Using imageStream As System.IO.Stream = asm.GetManifestResourceStream("Valnevo." & name), bmp As New Bitmap(imageStream)
+            gr.DrawImage(bmp, bounds)
+        End Using
 
     End Sub
 
