@@ -94,9 +94,13 @@ Public Class uiScrub
         gr.FillRectangle(BackgroundBrush, Bounds)
         If Enabled Then gr.FillRectangle(fillBrush, rc)
         gr.FillPath(BorderBrush, gpBorder)
-        gr.DrawPath(New Pen(ContentDark, 1), gpFill)
+        Using borderPen As New Pen(ContentDark, 1)
+            gr.DrawPath(borderPen, gpFill)
+        End Using
         If Highlight Then
-            gr.DrawPath(New Pen(HoldNormal, 2), gpFill)
+            Using highlightPen As New Pen(HoldNormal, 2)
+                gr.DrawPath(highlightPen, gpFill)
+            End Using
         End If
 
         Dim _valueMode As ValueMode
@@ -126,12 +130,17 @@ Public Class uiScrub
             If typedNum <> "" Then
                 valueText = typedNum
             End If
-            If mouseHover Then
-                gr.DrawString(Name & " " & valueText, New Font("Arial", 8), LightText, Bounds, sf)
-            Else
-                gr.DrawString(Name & " " & valueText, New Font("Arial", 8), LightText, Bounds, sf)
-            End If
+            Using textFont As New Font("Arial", 8)
+                If mouseHover Then
+                    gr.DrawString(Name & " " & valueText, textFont, LightText, Bounds, sf)
+                Else
+                    gr.DrawString(Name & " " & valueText, textFont, LightText, Bounds, sf)
+                End If
+            End Using
         End If
+        gpBorder.Dispose()
+        gpFill.Dispose()
+        sf.Dispose()
     End Sub
 
     Private Sub uiFader_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
