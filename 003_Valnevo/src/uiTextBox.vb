@@ -38,9 +38,13 @@ Partial Public Class uiTextBox
         gp.AddLine(Bounds.X, Bounds.Y + Bounds.Height - CornerSize, Bounds.X, CInt(Bounds.Y + (CornerSize / 2)))
 
         If Focused Then
-            gr.DrawPath(New Pen(uiElements.ControlSelect, 3), gp)
+            Using p As New Pen(uiElements.ControlSelect, 3)
+                gr.DrawPath(p, gp)
+            End Using
         Else
-            gr.DrawPath(New Pen(Brushes.DimGray, 2), gp)
+            Using p As New Pen(Brushes.DimGray, 2)
+                gr.DrawPath(p, gp)
+            End Using
         End If
         ' The fill goes over the inner half of the outline stroke, so the 3px focus outline looks
         ' thicker than the 2px one.
@@ -64,6 +68,7 @@ Partial Public Class uiTextBox
         End If
 
         gr.DrawString(Name, fnt, Brushes.Black, Bounds, sf)
+        gp.Dispose()
     End Sub
 
     Private editing As Boolean
@@ -130,10 +135,9 @@ Partial Public Class uiTextBox
             ' Character code 8 is Backspace. It deletes one character left of the caret, or the
             ' whole selection if there is one.
             If Asc(e.KeyChar) = 8 Then
-                If startChar > 0 Then
+                If startChar > 0 Or startChar <> endChar Then
                     If startChar = endChar Then
-                        setValue(Name.Remove(startChar - 1, 1))
-                        startChar -= 1
+                        If setValue(Name.Remove(startChar - 1, 1)) = 1 Then startChar -= 1
                     Else
                         deleteRange()
                     End If
@@ -169,7 +173,7 @@ Partial Public Class uiTextBox
             ControlPressed = e.Control
 
             If e.KeyCode = Keys.Left Then
-                If startChar > 0 Then
+                If cursorPos > 0 Then
                     If Not e.Shift Then
                         cursorPos -= 1
                         startChar = cursorPos
@@ -189,7 +193,7 @@ Partial Public Class uiTextBox
                     End If
                 End If
             ElseIf e.KeyCode = Keys.Right Then
-                If startChar < Name.Length Then
+                If cursorPos < Name.Length Then
                     If Not e.Shift Then
                         cursorPos += 1
                         startChar = cursorPos
@@ -216,6 +220,7 @@ Partial Public Class uiTextBox
                     Else
                         deleteRange()
                     End If
+                    cursorPos = startChar
 
                     RaiseEvent TextChanged(Name)
                 End If
@@ -228,17 +233,18 @@ Partial Public Class uiTextBox
                     Clipboard.SetText(Name.Substring(startChar, endChar - startChar))
                 End If
                 deleteRange()
+                cursorPos = startChar
 
                 RaiseEvent TextChanged(Name)
             ElseIf e.KeyCode = Keys.V And e.Modifiers = Keys.Control Then
                 If Not endChar = startChar Then
                     deleteRange()
                 End If
-                setValue(Name.Insert(startChar, Clipboard.GetText))
-
-                ' The caret advances by the length of the clipboard text, e.g. pasting "12" at 3
-                ' puts it at 5.
-                startChar += Clipboard.GetText.Length
+                If setValue(Name.Insert(startChar, Clipboard.GetText)) = 1 Then
+                    ' The caret advances by the length of the clipboard text, e.g. pasting "12" at 3
+                    ' puts it at 5.
+                    startChar += Clipboard.GetText.Length
+                End If
                 endChar = startChar
                 cursorPos = startChar
 
