@@ -75,7 +75,11 @@ Public Class uiToggle
             gr.DrawPath(uiElements.Shadow, gp)
 
 
-            gr.DrawString(Name, New Font("Arial", 8), fgBrush, Bounds, sf)
+            Using labelFont As New Font("Arial", 8)
+                gr.DrawString(Name, labelFont, fgBrush, Bounds, sf)
+            End Using
+            sf.Dispose()
+            gp.Dispose()
 
         Else
             If Value Then
@@ -118,8 +122,11 @@ Public Class uiToggle
         Dim assemblyResources As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
         ' Resource names carry the Valnevo prefix. A missing resource gives no stream, and the
         ' Bitmap constructor then throws. The image is decoded again on every draw.
-        Dim imageStream As IO.Stream = assemblyResources.GetManifestResourceStream("Valnevo." & name)
-        gr.DrawImage(New System.Drawing.Bitmap(imageStream), bounds)
+        Using imageStream As IO.Stream = assemblyResources.GetManifestResourceStream("Valnevo." & name)
+            Using img As New System.Drawing.Bitmap(imageStream)
+                gr.DrawImage(img, bounds)
+            End Using
+        End Using
     End Sub
 
 End Class
