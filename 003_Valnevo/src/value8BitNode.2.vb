@@ -20,8 +20,8 @@ Public Class value8BitNode
             Dim D As DialogResult = f.ShowDialog()
             If D = Windows.Forms.DialogResult.OK Then
                 If IsNumeric(f.Value) Then
-                    ' CInt rounds midpoints to even, so an entry of "2.5" becomes 2.
-                    Value = CInt(f.Value)
+                    ' Math.Round rounds midpoints to even, so an entry of "2.5" becomes 2.
+                    Value = Math.Round(CDbl(f.Value))
                     ' Clamped to the byte range: 300 becomes 255 and -4 becomes 0.
                     If Value < 0 Then Value = 0
                     If Value > 255 Then Value = 255
