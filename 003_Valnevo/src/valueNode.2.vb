@@ -22,7 +22,7 @@ Public Class valueNode
                     Value = CDbl(f.Value)
                     ' Whole numbers from 0 to 65535 typed without a point are tagged valInt16.
                     ' Entries such as "-3", "70000" or "5.0" stay valDouble.
-                    If Value > -1 And Value < UInt16.MaxValue + 1 And Not f.Value.Contains(".") Then
+                    If Value > -1 And Value < UInt16.MaxValue + 1 And Value = Math.Floor(Value) And Not f.Value.Contains(".") Then
                         Me.outputFormat = nodePin.valueType.valInt16
                     Else
                         Me.outputFormat = nodePin.valueType.valDouble
