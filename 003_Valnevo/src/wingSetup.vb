@@ -42,7 +42,7 @@ Public Class wingSetup
         For i = 0 To LCDSlots.Count - 1
             If (LCDSlots(i).bounds.Contains(e.Location)) Then
                 element = LCDSlots(i)
-                element.command = InputBox("Enter command", "", element.command)
+                element.command = editCommand(element.command)
                 ' Write the edited copy back.
                 LCDSlots(i) = element
                 Exit Sub
@@ -52,7 +52,7 @@ Public Class wingSetup
         For i = 0 To Encoders.Count - 1
             If (Encoders(i).bounds.Contains(e.Location)) Then
                 element = Encoders(i)
-                element.command = InputBox("Enter command", "", element.command)
+                element.command = editCommand(element.command)
                 Encoders(i) = element
                 Exit Sub
             End If
@@ -61,7 +61,7 @@ Public Class wingSetup
         For i = 0 To Buttons.Count - 1
             If (Buttons(i).bounds.Contains(e.Location)) Then
                 element = Buttons(i)
-                element.command = InputBox("Enter command", "", element.command)
+                element.command = editCommand(element.command)
                 Buttons(i) = element
                 Exit Sub
             End If
@@ -69,7 +69,7 @@ Public Class wingSetup
 
         If (bigButton.bounds.Contains(e.Location)) Then
             element = bigButton
-            element.command = InputBox("Enter command", "", element.command)
+            element.command = editCommand(element.command)
             bigButton = element
             Exit Sub
         End If
@@ -77,9 +77,19 @@ Public Class wingSetup
 
     End Sub
 
+    ''' <summary>
+    ''' Cancel keeps the command; OK with an empty box clears it.
+    ''' </summary>
+    Private Function editCommand(ByVal command As String) As String
+        Using dlg As New textDialog(command, "Enter command")
+            dlg.ShowDialog()
+            Return dlg.Value
+        End Using
+    End Function
+
     Private Sub wingSetup_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-        e.Graphics.FillRectangle(uiElements.PanelDim, Me.Bounds)
+        e.Graphics.FillRectangle(uiElements.PanelDim, Me.ClientRectangle)
 
         ' buildUI runs on every paint, before any of the element lists below are read.
         buildUI()
