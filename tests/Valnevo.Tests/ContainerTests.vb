@@ -81,4 +81,15 @@ Public Class ContainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AMinusAloneTypedIntoAScrubIsDropped()
+        Using panel As New Panel
+            Dim scrub As New ScrubControl(panel, New BindingPath("Container Tests " & Guid.NewGuid.ToString)) With {.valueMode = uiElements.ValueMode.Value_Percent, .mouseHover = True}
+            scrub.setValueSilently(0.5)
+            scrub.Control_KeyUp(panel, New KeyEventArgs(Keys.Subtract))
+            scrub.Control_KeyUp(panel, New KeyEventArgs(Keys.Enter))
+            Assert.Equal(0.5, scrub.Value)
+        End Using
+    End Sub
+
 End Class
