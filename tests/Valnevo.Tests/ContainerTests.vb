@@ -92,4 +92,16 @@ Public Class ContainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EachAddValueWithinTheGateIntervalCounts()
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        Using panel As New Panel
+            Dim control As New DoubleValueControl(panel, New BindingPath("Container Tests " & Guid.NewGuid.ToString))
+            For i = 1 To 3
+                control.AddValue = 0.1
+            Next
+            WaitFor(Function() Math.Abs(control.Value - 0.3) < 0.000001, 1000)
+        End Using
+    End Sub
+
 End Class
