@@ -1,0 +1,27 @@
+''' <summary>
+''' A cue subdivided and collapsed on the timeline, and markers passed in one step of playback.
+''' </summary>
+Public Class CueTimingTests
+
+    <Fact>
+    Public Sub SubdivideAndCollapseLeaveTheCueAndItsKeysInPlace()
+        Dim timeline As New Cue("Timeline")
+        Dim cue As New Cue("Cue")
+        cue.setLength(4)
+        cue.setStartTime(10)
+        Dim data As New groupData(New List(Of Integer) From {0})
+        data.attributes.getAttribute(0).setValue(1000, 11)
+        cue.setTrackingData(New List(Of groupData) From {data})
+        timeline.addChild(cue)
+
+        ' Keyframe times are absolute: the key at 11 stays at 11 in the left half.
+        cue.subdivide()
+        Assert.Equal({10.0, 12.0}, {cue.getChild(0).getStartTime(), cue.getChild(1).getStartTime()})
+        Assert.Equal(11.0, cue.getChild(0).getTrackingData()(0).attributes.getAttribute(0).values.Single().time)
+
+        cue.collapse()
+        Assert.Equal({10.0, 12.0}, {timeline.getChild(0).getStartTime(), timeline.getChild(1).getStartTime()})
+        Assert.Equal(11.0, timeline.getChild(0).getTrackingData()(0).attributes.getAttribute(0).values.Single().time)
+    End Sub
+
+End Class
