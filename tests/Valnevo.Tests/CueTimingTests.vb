@@ -24,4 +24,19 @@ Public Class CueTimingTests
         Assert.Equal(11.0, timeline.getChild(0).getTrackingData()(0).attributes.getAttribute(0).values.Single().time)
     End Sub
 
+    <Fact>
+    Public Sub EveryMarkerPassedInOneStepFires()
+        NewAppData()
+        Dim show As ShowData = NewShow()
+        Dim fired As New List(Of Double)
+        For Each at In {1.1, 1.2}
+            Dim marker As New GotoTimeMarker(at, show)
+            AddHandler marker.TimeChanged, Sub(t, scrubbing) fired.Add(at)
+            show.markers.Add(marker)
+        Next
+        TimeHandler.time = 1
+        show.transport.setPosition(1.25, True)
+        Assert.Equal({1.1, 1.2}, fired)
+    End Sub
+
 End Class
