@@ -37,4 +37,32 @@ Public Class PaletteUpdateTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub APaletteAddedAfterTheLastGroupWasDeletedGetsAButton()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim show As ShowData = console.showManager
+            AddDimmer(show).setOverrideValue(AttributeRegistry.getIndex("Intensity"), 40000)
+            Dim palettes As PalettesPanel = console.panels.OfType(Of PalettesPanel).Single()
+            ' Delete Group on the only group, as its title bar's menu does.
+            Dim groups As List(Of paletteGroup) = CType(GetType(PalettesPanel).GetField("groupList", members).GetValue(palettes), List(Of paletteGroup))
+            GetType(PalettesPanel).GetField("selectedGroup", members).SetValue(palettes, groups.Single())
+            AnswerWith("Yes")
+            GetType(PalettesPanel).GetMethod("deletePaletteGroup", members).Invoke(palettes, {Nothing, EventArgs.Empty})
+            Assert.Empty(groups)
+
+            Answer(Of TextDialog)(Sub(d)
+                                      d.TextBox1.Text = "Warm"
+                                      d.OK_Button.PerformClick()
+                                  End Sub)
+            Answer(Of attributeDialog)(Sub(d) d.OK_Button.PerformClick())
+            GetType(PalettesPanel).GetMethod("addPalette", members).Invoke(palettes, {Nothing, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+            Dim warm As paletteButton = CType(GetType(PalettesPanel).GetField("buttons", members).GetValue(palettes), List(Of paletteButton)).Single()
+            Assert.Equal("Warm", show.palettes.getPaletteName(warm.pPalette))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
 End Class
