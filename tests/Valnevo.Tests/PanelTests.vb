@@ -104,4 +104,26 @@ Public Class PanelTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AChannelCheckEndsWhenTheButtonIsReleasedOffItsChannel()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim show As ShowData = console.showManager
+            Dim view As DMXViewPanel = console.panels.OfType(Of DMXViewPanel).Single()
+            ' Painting lays out the channel cells.
+            Using b As New Bitmap(view.Width, view.Height)
+                view.DrawToBitmap(b, view.ClientRectangle)
+            End Using
+            Dim cell As Rectangle = DirectCast(GetType(DMXViewPanel).GetField("channelBounds", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(view), Rectangle())(0)
+            GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(view, {New MouseEventArgs(MouseButtons.Left, 1, cell.X + cell.Width \ 2, cell.Y + cell.Height \ 2, 0)})
+            Assert.True(show.outputData.getChannelCheck(0, 0))
+            ' Released over the header, off every channel.
+            GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(view, {New MouseEventArgs(MouseButtons.Left, 1, cell.X + cell.Width \ 2, 2, 0)})
+            Assert.False(show.outputData.getChannelCheck(0, 0))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
 End Class
