@@ -353,4 +353,23 @@ Public Class EventTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SelectByProfileGoesPastAGroupWithoutAProfile()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim first As Group = AddDimmer(console, "Dimmer 1", 0)
+            Dim second As Group = AddDimmer(console, "Dimmer 2", 1)
+            console.showManager.groups.addChild("Empty")
+            Dim tree As groupsPanel = PanelOf(Of groupsPanel)(console)
+            tree.setSelection(New List(Of Group) From {first})
+
+            ' Select By > Profile.
+            Field(Of ContextMenu)(tree, "contextSelect").MenuItems(4).MenuItems(2).PerformClick()
+            Assert.Contains(second.getID, Field(Of List(Of Guid))(tree, "selected"))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
 End Class
