@@ -26,6 +26,12 @@ Public Class ContainerTests
         Public Sub Wheel(e As MouseEventArgs)
             OnMouseWheel(e)
         End Sub
+        Public Sub Key(keyData As Keys)
+            OnKeyDown(New KeyEventArgs(keyData))
+        End Sub
+        Public Sub Type(c As Char)
+            OnKeyPress(New KeyPressEventArgs(c))
+        End Sub
     End Class
 
     Private Shared Function At(x As Integer, y As Integer, Optional delta As Integer = 0) As MouseEventArgs
@@ -101,6 +107,26 @@ Public Class ContainerTests
                 control.AddValue = 0.1
             Next
             WaitFor(Function() Math.Abs(control.Value - 0.3) < 0.000001, 1000)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextTypedAfterTheFirstClickGoesAtTheEndAndASelectionStopsThere()
+        Using panel As New Panel With {.Size = New Size(200, 100)}
+            Dim box As New TextBoxControl(panel, New BindingPath("Container Tests " & Guid.NewGuid.ToString)) With {.Bounds = New Rectangle(0, 0, 100, 20), .Name = "12"}
+            panel.uiControls.Add(box)
+
+            panel.Move(At(50, 10))
+            panel.Press(At(50, 10))
+            panel.Type("3"c)
+            Assert.Equal("123", box.Name)
+
+            ' Shift+Right past the last character selects no further, so Delete takes only "3".
+            panel.Key(Keys.Left)
+            panel.Key(Keys.Right Or Keys.Shift)
+            panel.Key(Keys.Right Or Keys.Shift)
+            panel.Key(Keys.Delete)
+            Assert.Equal("12", box.Name)
         End Using
     End Sub
 
