@@ -683,8 +683,8 @@ Public Class Group
     ''' not record them as tracked.
     ''' </summary>
     Public Sub setAttributesByID(attribs As AttributeList, findId As Guid, Optional track As Boolean = False)
-        Dim res As Group = findByID(findId)
         SyncLock syncObject
+            Dim res As Group = findByID(findId)
             If Not IsNothing(res) Then
                 For x = 0 To attribs.getAttributeCount - 1
                     If attribs.getAttributeByIndex(x).track Then
@@ -1352,12 +1352,12 @@ Public Class Group
                 outputDMX()
             End If
 
-            instrumentProfile = value
-            instrumentProfile.bDisposing = False
-
             clearOverrides()
             clearTracking()
             clearAttributes()
+
+            instrumentProfile = value
+            instrumentProfile.bDisposing = False
 
             Attributes = New AttributeList(instrumentProfile.typeList)
             trackingData = New AttributeList(instrumentProfile.typeList)
@@ -1448,7 +1448,9 @@ Public Class Group
 
     Public Sub insertChild(ByVal name As String, ByVal index As Integer)
         SyncLock syncObject
-            groups.Insert(index, New Group(name, Effects))
+            Dim grp As New Group(name, Effects)
+            grp.Parent = Me
+            groups.Insert(index, grp)
         End SyncLock
     End Sub
 
