@@ -292,6 +292,7 @@ Public Class Profile
 
                     inAttributes = New effectAttributes(typeList)
                     defaults = New effectAttributes(typeList)
+                    pyScope.SetVariable("defaults", defaults)
 
                     ' Fixed defaults: intensity off, colour at full white, and pan and tilt
                     ' centred. 32767 is half of 65535, rounded down.
@@ -349,6 +350,7 @@ Public Class Profile
     ''' <param name="ProfileNodes">Profile Nodes List</param>
     Public Sub New(ByVal out As Output, ByVal ProfileNodes As ProfileNodeContainer)
         Me.ProfileNodes = ProfileNodes
+        dmxOut = out
 
         Try
             ProfileNodes.setAttributes(Attributes)
