@@ -86,8 +86,8 @@ Public MustInherit Class CommandMarker
 
         For Each data As Container.nameValuePair In getState()
             output.AppendLine("<markerVariable>")
-            output.AppendLine("<markerVarName>" & data.name & "</markerVarName>")
-            output.AppendLine("<markerVarValue>" & data.value & "</markerVarValue>")
+            output.AppendLine("<markerVarName>" & System.Security.SecurityElement.Escape(data.name) & "</markerVarName>")
+            output.AppendLine("<markerVarValue>" & System.Security.SecurityElement.Escape(data.value) & "</markerVarValue>")
             output.AppendLine("</markerVariable>")
         Next
         output.AppendLine("</markerData>")
