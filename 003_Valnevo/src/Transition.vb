@@ -35,7 +35,7 @@ Public Class Transition
 
                         ' When a transition expires, it clears the group's override track and
                         ' writes the final target to the parent group, not to grp.
-                        If DateTime.Now.Ticks > queue(n).outTime Then
+                        If DateTime.Now.Ticks >= queue(n).outTime Then
                             If Not IsNothing(queue(n).grp) Then
                                 queue(n).grp.clearOverrideTrack(queue(n).attribute, queue(n).fromAttribute)
                             End If
