@@ -211,7 +211,7 @@ Partial Public Class uiNumericUpDown
             ControlPressed = e.Control
             If e.KeyCode = Keys.Left Then
                 '****Main Function****
-                If startChar > 0 Then
+                If cursorPos > 0 Then
                     If Not e.Shift Then
                         cursorPos -= 1
                         startChar = cursorPos
@@ -262,6 +262,7 @@ Partial Public Class uiNumericUpDown
                     Else
                         deleteRange()
                     End If
+                    cursorPos = startChar
 
                     RaiseEvent TextChanged(Name)
                 End If
@@ -283,6 +284,7 @@ Partial Public Class uiNumericUpDown
                 ' With an empty selection, this removes zero characters and leaves the text as it
                 ' was.
                 deleteRange()
+                cursorPos = startChar
 
                 RaiseEvent TextChanged(Name)
 
