@@ -33,4 +33,19 @@ Public Class ShowFilesTests
         Assert.Equal({dimmer.getID().ToString, "30000"}, {item.GroupID.ToString, item.value.ToString})
     End Sub
 
+    <Fact>
+    Public Sub AMarkerLabelWithAmpersandAndAngleBracketComesBack()
+        NewAppData()
+        Dim show As ShowData = NewShow()
+        show.cues.path = "labels.xml"
+        Dim marker As New LabelMarker(2, show)
+        marker.setState(New List(Of Container.nameValuePair) From {New Container.nameValuePair With {.name = "label", .value = "Act 1 & <Intro>"}})
+        show.markers.Add(marker)
+        show.files.saveCues("Label")
+
+        show.files.LoadCues("labels.xml")
+        Assert.NotSame(marker, show.markers.Single())
+        Assert.Equal("Act 1 & <Intro>", show.markers.Single().getLabel())
+    End Sub
+
 End Class
