@@ -29,7 +29,7 @@ Public Class ValueNode
 
                     ' Whole numbers from 0 to 65535 typed without a decimal point go out as 16
                     ' bit. Anything else, such as 2.5 or 70000, goes out as double.
-                    If Value > -1 And Value < 65536 And Not t.Value.Contains(".") Then
+                    If Value > -1 And Value < 65536 And Value = Math.Floor(Value) And Not t.Value.Contains(".") Then
                         outputFormat = NodePin.ValueType.valInt16
                     Else
                         outputFormat = NodePin.ValueType.valDouble
