@@ -23,7 +23,7 @@ Public Class ListSelectionNode
             Dim index As Integer = inputs(0).getValue
             ' The last input is always the empty slot left open for the next connection, so an
             ' index at or past it leaves the output at its previous value.
-            If index < (inputs.Count - 1) Then
+            If index >= 0 AndAlso index < (inputs.Count - 1) Then
                 ' Passing the chosen input's own format lets the dynamic output take on whatever
                 ' type that item carries.
                 outputs(0).setValue(inputs(index).getValue, inputs(index).pinFormat)
