@@ -34,4 +34,24 @@ Public Class SettingsDialogTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' With its only universe deleted, the dialog takes the universe options and a second Delete
+    ''' without throwing, and the list stays empty.
+    ''' </summary>
+    <Fact>
+    Public Sub UniverseOptionsWithNoUniverseLeft()
+        NewAppData()
+        Using d As New settingsDialog(New SystemSettings(True))
+            d.Show()
+            Application.DoEvents()
+            d.btnDelete.PerformClick()
+            d.chkArtnet.Focus()
+            d.chkArtnet.Checked = True
+            d.chkESPNet.Checked = True
+            d.cmbDMX.SelectedIndex = 1
+            d.btnDelete.PerformClick()
+            Assert.Equal(0, d.values.getUniverseCount())
+        End Using
+    End Sub
+
 End Class
