@@ -1,5 +1,6 @@
 ''' <summary>
-''' The settings dialog's universes, edited as a user edits them from the Settings menu.
+''' The settings dialog's universes, edited as a user edits them from the Settings menu, and the
+''' settings file that holds them.
 ''' </summary>
 Public Class SettingsDialogTests
 
@@ -52,6 +53,22 @@ Public Class SettingsDialogTests
             d.btnDelete.PerformClick()
             Assert.Equal(0, d.values.getUniverseCount())
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A binding device whose name holds "&amp;" comes back from settings.xml, and so do the
+    ''' settings written after it.
+    ''' </summary>
+    <Fact>
+    Public Sub ABindingDeviceNameWithAnAmpersandIsSavedAndLoaded()
+        NewAppData()
+        Dim settings As New SystemSettings(True)
+        settings.midiBindingIn.Add("Keys & Pads")
+        settings.CueLength = 7
+        settings.Save()
+        Dim loaded As New SystemSettings(True)
+        Assert.Equal({"Keys & Pads"}, loaded.midiBindingIn)
+        Assert.Equal(7.0, loaded.CueLength)
     End Sub
 
 End Class
