@@ -33,6 +33,6 @@ Public Class PauseMarker
 
     Private Function secondsToHMS(seconds As Double) As String
         Dim t As TimeSpan = New TimeSpan(CLng(10000000 * Math.Floor(seconds)))
-        Return t.Hours.ToString("00") + ":" + t.Minutes.ToString("00") + ":" + t.Seconds.ToString("00")
+        Return CLng(Math.Floor(t.TotalHours)).ToString("00") + ":" + t.Minutes.ToString("00") + ":" + t.Seconds.ToString("00")
     End Function
 End Class

@@ -2064,11 +2064,10 @@ Partial Public Class TimelinePanel
             Return measure.ToString & ":" & beat.ToString
         Else
             ' Otherwise time is scaled by 120 / BPM: unchanged at 120, doubled at 60.
-            ' TimeSpan.Hours wraps at 24, so days are dropped. 3725.5 at 120 bpm shows
-            ' 01:02:05.50.
+            ' Hours count on past 24. 3725.5 at 120 bpm shows 01:02:05.50.
             seconds *= (120 / showManager.cues.BPM)
             Dim timeSpan As New TimeSpan(10 ^ 7 * Math.Floor(seconds))
-            Return timeSpan.Hours.ToString("00") & ":" & timeSpan.Minutes.ToString("00") & ":" & RoundDown(timeSpan.Seconds + (seconds - Math.Truncate(seconds)), 2).ToString("00.00")
+            Return CLng(Math.Floor(timeSpan.TotalHours)).ToString("00") & ":" & timeSpan.Minutes.ToString("00") & ":" & RoundDown(timeSpan.Seconds + (seconds - Math.Truncate(seconds)), 2).ToString("00.00")
         End If
     End Function
 

@@ -66,8 +66,8 @@ Public Class gotoTimeMarker
         MyBase.DrawUpdate()
     End Sub
     Private Function secondsToHMS(ByVal seconds As Double) As String
-        ' Fractional seconds are dropped and hours wrap at 24. For example, 3725.9 gives 01:02:05.
+        ' Fractional seconds are dropped and hours count on past 24. For example, 3725.9 gives 01:02:05.
         Dim ts As New TimeSpan(Math.Floor(seconds) * 10000000)
-        Return ts.Hours.ToString("00") & ":" & ts.Minutes.ToString("00") & ":" & ts.Seconds.ToString("00")
+        Return CLng(Math.Floor(ts.TotalHours)).ToString("00") & ":" & ts.Minutes.ToString("00") & ":" & ts.Seconds.ToString("00")
     End Function
 End Class

@@ -34,7 +34,7 @@ Public Class pauseMarker
 
     Private Function secondsToHMS(ByVal seconds As Double) As String
         Dim ts As New TimeSpan(TimeSpan.TicksPerSecond * Math.Floor(seconds))
-        Return ts.Hours.ToString("00") + ":" + ts.Minutes.ToString("00") + ":" + ts.Seconds.ToString("00")
+        Return CLng(Math.Floor(ts.TotalHours)).ToString("00") + ":" + ts.Minutes.ToString("00") + ":" + ts.Seconds.ToString("00")
     End Function
 
 End Class
