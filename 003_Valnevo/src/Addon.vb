@@ -180,8 +180,8 @@ Public Class Addon
     Private Sub CompileSourceAndExecute(ByVal code As String)
         Try
             Dim newCodeDomSource As ScriptSource = pyEngine.CreateScriptSourceFromString(code, SourceCodeKind.AutoDetect)
-            compiled = newCodeDomSource.Compile
-            compiled.Execute(pyScope)
+            Dim localCompiled As CompiledCode = newCodeDomSource.Compile
+            localCompiled.Execute(pyScope)
         Catch ex As System.Exception
             Dim traces As DynamicStackFrame() = IronPython.Runtime.Operations.PythonOps.GetDynamicStackFrames(ex)
             Console.WriteLine(ex.Message)
@@ -217,7 +217,7 @@ Public Class Addon
         Dim info As New addonInfo
         Try
             If My.Computer.FileSystem.FileExists(Me.addonDirectory & "\addonInfo.xml") Then
-                Dim reader As New Xml.XmlTextReader(Me.addonDirectory & "\addonInfo.xml")
+                Using reader As New Xml.XmlTextReader(Me.addonDirectory & "\addonInfo.xml")
                 ' With no resolver set, external resources referenced by the XML are not fetched.
                 reader.XmlResolver = Nothing
                 reader.WhitespaceHandling = Xml.WhitespaceHandling.None
@@ -242,6 +242,7 @@ Public Class Addon
                         End If
                     End If
                 End While
+                End Using
             Else
                 'there's no information for us to find, so just return nothing
                 Return Nothing
