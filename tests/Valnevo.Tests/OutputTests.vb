@@ -32,6 +32,16 @@ Public Class OutputTests
     End Function
 
     <Fact>
+    Public Sub AChannelCheckPastTheLastChannelIsRefused()
+        NewAppData()
+        Dim show As ShowData = NewShow()
+        Assert.Equal(1, show.outputData.getUniverseCount())
+        Assert.Equal(0, show.outputData.ExecuteCommand("cc 512"))
+        Assert.Equal(-1, show.outputData.ExecuteCommand("cc 513"))
+        Assert.Equal(-1, show.outputData.ExecuteCommand("cc 2:1"))
+    End Sub
+
+    <Fact>
     Public Sub APatchedDimmersLevelGoesOutOverArtNetAndESPNet()
         NewAppData()
         ' The default show already points both at 127.0.0.1.
