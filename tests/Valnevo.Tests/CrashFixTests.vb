@@ -1,5 +1,5 @@
 ''' <summary>
-''' Four things a user does that once ended the console under Mono: each is done as the console does
+''' Five things a user does that once ended the console under Mono: each is done as the console does
 ''' it, and the job gets done.
 ''' </summary>
 Public Class CrashFixTests
@@ -54,6 +54,15 @@ Public Class CrashFixTests
             BindingRegistry.bindingSources.Remove(source)
             Environment.SetEnvironmentVariable("MIDI_LOOPBACK_PORTS", Nothing)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub AudioInputSetUpAgainWhileOn()
+        NewAppData(False)
+        Dim input As New AudioInput("Line In", True)
+        input.reinitialize("Line In", True)
+        input.reinitialize("Line In", False)
+        Assert.Equal(0, input.audioLevel)
     End Sub
 
     <Fact>
