@@ -115,6 +115,19 @@ Public Class StepEffectCore
     Private nextIndex As Integer
 
     ''' <summary>
+    ''' Copies masterSteps into the playback list when their counts differ. Only the counts are
+    ''' compared: an edit that keeps the count leaves the playback list as it is.
+    ''' </summary>
+    Private Sub copyMasterSteps()
+        If steps.Count <> masterSteps.Count Then
+            steps.Clear()
+            For Each stp In masterSteps
+                steps.Add(stp)
+            Next
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Progress is scaled by the current playback duration, so 0.5 of a 9 second list gives time
     ''' 4.5.
     ''' </summary>
@@ -124,28 +137,14 @@ Public Class StepEffectCore
         Me.time = progress * duration
         Me.influence = influence
         If EditMode Then
-            ' Only the counts are compared. An edit that keeps the count leaves the playback list
-            ' as it is.
-            If steps.Count = masterSteps.Count Then
-            Else
-                steps.Clear()
-                For Each stp In masterSteps
-                    steps.Add(stp)
-                Next
-            End If
+            copyMasterSteps()
             index = getStepIndex(time)
         Else
 
             Select Case mode
                 Case stepModes.Once
                     If Me.playedOnce = False Then
-                        If steps.Count = masterSteps.Count Then
-                        Else
-                            steps.Clear()
-                            For Each stp In masterSteps
-                                steps.Add(stp)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = getStepIndex(time)
                         If index < steps.Count - 1 Then
                             nextIndex = index + 1
@@ -155,24 +154,13 @@ Public Class StepEffectCore
                             playedOnce = True
                         End If
                     Else
-                        If steps.Count <> masterSteps.Count Then
-                            steps.Clear()
-                            For Each stp In masterSteps
-                                steps.Add(stp)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = steps.Count - 1
                         nextIndex = index
                     End If
 
                 Case stepModes.Repeat
-                    If steps.Count = masterSteps.Count Then
-                    Else
-                        steps.Clear()
-                        For Each stp In masterSteps
-                            steps.Add(stp)
-                        Next
-                    End If
+                    copyMasterSteps()
                     index = getStepIndex(time)
                     If index < steps.Count - 1 Then
                         nextIndex = index + 1
@@ -215,12 +203,7 @@ Public Class StepEffectCore
                             time = 0
                         End If
                     Else
-                        If steps.Count <> masterSteps.Count Then
-                            steps.Clear()
-                            For Each stp In masterSteps
-                                steps.Add(stp)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = 0
                         nextIndex = 0
                     End If
@@ -256,12 +239,7 @@ Public Class StepEffectCore
                             time = 0
                         End If
                     Else
-                        If steps.Count <> masterSteps.Count Then
-                            steps.Clear()
-                            For Each stp In masterSteps
-                                steps.Add(stp)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = 0
                         nextIndex = 0
                     End If

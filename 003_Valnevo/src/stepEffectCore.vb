@@ -102,6 +102,18 @@ Public Class stepEffectCore
     End Function
 
     ''' <summary>
+    ''' Copies masterSteps into the play order when their counts differ.
+    ''' </summary>
+    Private Sub copyMasterSteps()
+        If steps.Count <> masterSteps.Count Then
+            steps.Clear()
+            For Each item In masterSteps
+                steps.Add(item)
+            Next
+        End If
+    End Sub
+
+    ''' <summary>
     ''' progress is a fraction of the play order: 0.5 with a 4 s total gives time 2.
     ''' </summary>
     Public Sub setInputValues(ByVal progress As Double, ByVal influence As Double, Optional absolute As Boolean = False)
@@ -112,23 +124,13 @@ Public Class stepEffectCore
 
         ' Edit mode plays masterSteps in order without fading, so nextIndex is not updated.
         If EditMode Then
-            If steps.Count <> masterSteps.Count Then
-                steps.Clear()
-                For Each item In masterSteps
-                    steps.Add(item)
-                Next
-            End If
+            copyMasterSteps()
             index = getStepIndex(time)
         Else
             Select Case mode
                 Case stepModes.Once
                     If Not playedOnce Or steps.Count <> masterSteps.Count Then
-                        If steps.Count <> masterSteps.Count Then
-                            steps.Clear()
-                            For Each item In masterSteps
-                                steps.Add(item)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = getStepIndex(time)
                         If index < steps.Count - 1 Then
                             nextIndex = index + 1
@@ -145,12 +147,7 @@ Public Class stepEffectCore
                         nextIndex = index
                     End If
                 Case stepModes.Repeat
-                    If steps.Count <> masterSteps.Count Then
-                        steps.Clear()
-                        For Each item In masterSteps
-                            steps.Add(item)
-                        Next
-                    End If
+                    copyMasterSteps()
                     index = getStepIndex(time)
                     If index < steps.Count - 1 Then
                         nextIndex = index + 1
@@ -194,12 +191,7 @@ Public Class stepEffectCore
                             time = 0
                         End If
                     Else
-                        If steps.Count <> masterSteps.Count Then
-                            steps.Clear()
-                            For Each item In masterSteps
-                                steps.Add(item)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = 0
                         nextIndex = 0
                     End If
@@ -234,12 +226,7 @@ Public Class stepEffectCore
                             time = 0
                         End If
                     Else
-                        If steps.Count <> masterSteps.Count Then
-                            steps.Clear()
-                            For Each item In masterSteps
-                                steps.Add(item)
-                            Next
-                        End If
+                        copyMasterSteps()
                         index = 0
                         nextIndex = 0
                     End If
