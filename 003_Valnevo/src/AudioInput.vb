@@ -74,21 +74,12 @@ Public Class AudioInput
         If Not IsNothing(mc) Then
             mc.Stop()
         End If
-        If Not IsNothing(audioSource) Then
-            If System.Runtime.InteropServices.Marshal.IsComObject(audioSource) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(audioSource)
-            audioSource = Nothing
-        End If
-        If Not IsNothing(sampleGrab) Then
-            If System.Runtime.InteropServices.Marshal.IsComObject(sampleGrab) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(sampleGrab)
-            sampleGrab = Nothing
-        End If
-        If Not IsNothing(nullRender) Then
-            If System.Runtime.InteropServices.Marshal.IsComObject(nullRender) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(nullRender)
-            nullRender = Nothing
-        End If
-        If Not IsNothing(pGraph) Then
-            If System.Runtime.InteropServices.Marshal.IsComObject(pGraph) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pGraph)
-        End If
+        For Each o As Object In {audioSource, sampleGrab, nullRender, pGraph}
+            If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+        Next
+        audioSource = Nothing
+        sampleGrab = Nothing
+        nullRender = Nothing
         iSampleGrab = Nothing
         mediaEvent = Nothing
         pGraph = Nothing
