@@ -154,8 +154,8 @@ Public Class ButtonControl : Inherits BaseControl
     Public Sub AutoSize()
         Dim padding As Integer = 10
         Dim textBounds As SizeF
-        Using measureGraphics As Graphics = Parent.CreateGraphics, measureFont As New Font("Arial", 8)
-            textBounds = measureGraphics.MeasureString(Name, measureFont)
+        Using measureGraphics As Graphics = Parent.CreateGraphics
+            textBounds = measureGraphics.MeasureString(Name, uiElements.standardFont)
         End Using
         ' Adds 10 px to each measured dimension, so 40x13 text gives a 50x23 button.
         Bounds = New Rectangle(Bounds.X, Bounds.Y, CInt(textBounds.Width) + padding, CInt(textBounds.Height) + padding)

@@ -213,7 +213,6 @@ Public Class DMXViewPanel
             Dim rowCount As Integer = 0
             Dim alignText As New StringFormat
             Dim numeral As New StringFormat
-            Dim labelFont As New Font("Arial", 8I)
             alignText.Alignment = StringAlignment.Center
             numeral.Alignment = StringAlignment.Center
             alignText.LineAlignment = StringAlignment.Near
@@ -266,10 +265,10 @@ Public Class DMXViewPanel
                             If checking Then
                                 buttonText = "CC"
                             End If
-                            e.Graphics.DrawString(I + 1, labelFont, main, channelBounds(I), alignText)
-                            e.Graphics.DrawString(buttonText, labelFont, font, channelBounds(I), numeral)
+                            e.Graphics.DrawString(I + 1, uiElements.standardFont, main, channelBounds(I), alignText)
+                            e.Graphics.DrawString(buttonText, uiElements.standardFont, font, channelBounds(I), numeral)
                         Else
-                            e.Graphics.DrawString(I + 1, labelFont, main, channelBounds(I), alignText)
+                            e.Graphics.DrawString(I + 1, uiElements.standardFont, main, channelBounds(I), alignText)
 
                         End If
                         main.Dispose()
@@ -289,7 +288,6 @@ Public Class DMXViewPanel
                     vScrollBar.enabled = False
                 End If
             End If
-            labelFont.Dispose()
             MyBase.container_Paint(sender, e)
             stopPaintTimer()
         Catch ex As Exception

@@ -168,13 +168,9 @@ End Sub
             End If
 
             If Orientation = Windows.Forms.Orientation.Horizontal Then
-                Using valueFont As New Font("Arial", 8)
-                    gr.DrawString(Name & " " & valText, valueFont, uiElements.LightText, Bounds, sfmt)
-                End Using
+                gr.DrawString(Name & " " & valText, uiElements.standardFont, uiElements.LightText, Bounds, sfmt)
             Else
-                Using valueFont As New Font("Arial", 8)
-                    gr.DrawString(valText, valueFont, uiElements.LightText, Bounds, sfmt)
-                End Using
+                gr.DrawString(valText, uiElements.standardFont, uiElements.LightText, Bounds, sfmt)
                 ' In vertical mode the value is centred and the name is drawn along the bottom
                 ' edge.
                 sfmt.LineAlignment = StringAlignment.Far

@@ -64,9 +64,7 @@ Public Class ListItemControl : Inherits BaseControl
         gr.FillPath(brush, path)
         gr.DrawPath(uiElements.Shadow, path)
 
-        Using f As New Font("Arial", 8)
-            gr.DrawString(Name, f, fore, Me.Bounds, mt)
-        End Using
+        gr.DrawString(Name, uiElements.standardFont, fore, Me.Bounds, mt)
         mt.Dispose()
         path.Dispose()
 

@@ -138,15 +138,14 @@ Public Class NodePin
             'First measure the actual value in the pin
             Dim tmpBmp As New Bitmap(300, 300)
             Dim g As Graphics = Graphics.FromImage(tmpBmp)
-            Dim measureFont As New Font("Arial", 8)
-            Dim nameSize As SizeF = g.MeasureString(Name, measureFont)
+            Dim nameSize As SizeF = g.MeasureString(Name, uiElements.standardFont)
             Dim valueSize As SizeF
             'Now check to see if the pin value is color data, in that case we won't measure the value string or the size it would take up, but will instead
             'store a value equal to a small icon in its place
             If pinFormat = ValueType.valColor Then
                 valueSize = New SizeF(32, 32)
             Else
-                valueSize = g.MeasureString(Math.Round(value, 2).ToString, measureFont)
+                valueSize = g.MeasureString(Math.Round(value, 2).ToString, uiElements.standardFont)
             End If
 
             'Take the size of the measured name or value based on which is larger
@@ -161,7 +160,6 @@ Public Class NodePin
             End If
             tmpBmp.Dispose()
             g.Dispose()
-            measureFont.Dispose()
 
         End If
     End Sub

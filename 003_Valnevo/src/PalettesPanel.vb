@@ -647,9 +647,7 @@ Public Class PalettesPanel
             Else
                 uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelLight, Pens.Transparent, "", Nothing, Nothing)
             End If
-            Using groupFont As New Font("Arial", 8)
-                gr.DrawString(group.name, groupFont, uiElements.LightText, group.bounds.Location)
-            End Using
+            gr.DrawString(group.name, uiElements.standardFont, uiElements.LightText, group.bounds.Location)
             ' Half the leftover width centres the button grid. With a width of 390 and 4 columns,
             ' (390 - 345) * 0.5 = 22.5, which is stored as 22.
             Dim offSet As Integer = group.bounds.Width - (buttonsPerRow * (buttonWidth + spacing) + spacing)
@@ -707,9 +705,9 @@ Public Class PalettesPanel
                     buttonsPerRow = 1
                 End If
                 Dim nbRows As Integer = Math.Ceiling(group.palettes.Count / buttonsPerRow)
-                Using selectPen As New Pen(uiElements.ControlSelect, 3), groupFont As New Font("Arial", 8)
+                Using selectPen As New Pen(uiElements.ControlSelect, 3)
                     uiElements.addRoundedRectangle(New Rectangle(group.bounds.X, group.bounds.Y + 14, group.bounds.Width, group.bounds.Height - 14), gr, uiElements.PanelDim, selectPen, "", Nothing, Nothing)
-                    gr.DrawString(group.name, groupFont, uiElements.LightText, group.bounds.Location)
+                    gr.DrawString(group.name, uiElements.standardFont, uiElements.LightText, group.bounds.Location)
                 End Using
                 Dim offSet As Integer = group.bounds.Width - (buttonsPerRow * (buttonWidth + spacing) + spacing)
                 offSet = offSet * 0.5

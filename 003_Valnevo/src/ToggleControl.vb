@@ -69,9 +69,7 @@ Public Class ToggleControl
 
             gr.FillPath(fill, path)
             gr.DrawPath(uiElements.Shadow, path)
-            Using textFont As New Font("Arial", 8)
-                gr.DrawString(MyBase.Name, textFont, textBrush, MyBase.Bounds, sf)
-            End Using
+            gr.DrawString(MyBase.Name, uiElements.standardFont, textBrush, MyBase.Bounds, sf)
             path.Dispose()
             sf.Dispose()
         Else

@@ -419,10 +419,7 @@ Public Class groupContainer
                     ' The same fit rule applies at size 8 below the fixture: the label is drawn
                     ' only when it stays above 7.
                     Dim fSize As Integer = (r.Height * 0.028) * zoom
-                    Dim ba As SizeF
-                    Using measureFont As New Font("Arial", 8)
-                        ba = g.MeasureString(Me.Group.getName(), measureFont)
-                    End Using
+                    Dim ba As SizeF = g.MeasureString(Me.Group.getName(), uiElements.standardFont)
                     If ba.Width < r.Width Then
                         fSize = 8
                     Else

@@ -385,9 +385,9 @@ Public Class palettePanel
                 Dim rows As Int32 = Math.Ceiling(g.palettes.Count / columns)
                 ' The top 14 px are left for the group name above the rounded box.
                 Dim groupRect As New Rectangle(g.bounds.X, g.bounds.Y + 14, g.bounds.Width, g.bounds.Height - 14)
-                Using groupPen As New Pen(uiElements.ControlSelect, 3), nameFont As New Font("Arial", 8)
+                Using groupPen As New Pen(uiElements.ControlSelect, 3)
                     uiElements.addRoundedRectangle(groupRect, gr, uiElements.PanelDim, groupPen, "", Nothing)
-                    gr.DrawString(g.name, nameFont, uiElements.LightText, g.bounds.Location)
+                    gr.DrawString(g.name, uiElements.standardFont, uiElements.LightText, g.bounds.Location)
                 End Using
                 ' Half of the leftover width centres the grid. With bounds.Width = 301 and 4
                 ' columns: 301 - (4 * 65 + 5) = 36, so xOffset = 18.

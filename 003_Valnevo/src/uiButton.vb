@@ -50,9 +50,7 @@ Public Class uiButton
             If brush IsNot uiElements.ContentLight AndAlso brush IsNot uiElements.ControlSelect Then brush.Dispose()
             gr.DrawPath(uiElements.Shadow, path)
 
-            Using textFont As New Font("Arial", 8)
-                gr.DrawString(Me.Name, textFont, textBrush, Me.Bounds, fStringFormat)
-            End Using
+            gr.DrawString(Me.Name, uiElements.standardFont, textBrush, Me.Bounds, fStringFormat)
             fStringFormat.Dispose()
             path.Dispose()
         Else
@@ -66,8 +64,8 @@ Public Class uiButton
     Public Sub AutoSize()
         Dim offset As Integer = 10
         Dim size As SizeF
-        Using gr As Graphics = Parent.CreateGraphics(), measureFont As New Font("Arial", 8)
-            size = gr.MeasureString(Name, measureFont)
+        Using gr As Graphics = Parent.CreateGraphics()
+            size = gr.MeasureString(Name, uiElements.standardFont)
         End Using
 
         ' Example: text measuring 40 x 13 gives a 50 x 23 button; X and Y are kept.

@@ -58,9 +58,7 @@ Public Class uiDoubleToggle
 
             gr.FillPath(backBrush, path)
             gr.DrawPath(uiElements.Shadow, path)
-            Using f As New Font("Arial", 8)
-                gr.DrawString(Name, f, fontBrush, Bounds, s)
-            End Using
+            gr.DrawString(Name, uiElements.standardFont, fontBrush, Bounds, s)
             s.Dispose()
             path.Dispose()
         Else

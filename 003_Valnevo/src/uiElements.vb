@@ -118,13 +118,11 @@ Public Class uiFader
             If typedNum <> "" Then
                 valueStr = typedNum
             End If
-            Using valueFont As New Font("Arial", 8)
-                If Not mouseHover Then
-                    gr.DrawString(Name & " " & valueStr, valueFont, LightText, Bounds, sf)
-                Else
-                    gr.DrawString(Name & " " & valueStr, valueFont, LightText, Bounds, sf)
-                End If
-            End Using
+            If Not mouseHover Then
+                gr.DrawString(Name & " " & valueStr, uiElements.standardFont, LightText, Bounds, sf)
+            Else
+                gr.DrawString(Name & " " & valueStr, uiElements.standardFont, LightText, Bounds, sf)
+            End If
         End If
         sf.Dispose()
         p.Dispose()

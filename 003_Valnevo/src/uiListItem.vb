@@ -58,9 +58,7 @@ Public Class uiListItem
 
         gr.FillPath(cont, b)
         gr.DrawPath(uiElements.Shadow, b)
-        Using f As New Font("Arial", 8)
-            gr.DrawString(Name, f, tcol, CType(Bounds, RectangleF), sf)
-        End Using
+        gr.DrawString(Name, uiElements.standardFont, tcol, CType(Bounds, RectangleF), sf)
         sf.Dispose()
         b.Dispose()
     End Sub

@@ -130,13 +130,11 @@ Public Class uiScrub
             If typedNum <> "" Then
                 valueText = typedNum
             End If
-            Using textFont As New Font("Arial", 8)
-                If mouseHover Then
-                    gr.DrawString(Name & " " & valueText, textFont, LightText, Bounds, sf)
-                Else
-                    gr.DrawString(Name & " " & valueText, textFont, LightText, Bounds, sf)
-                End If
-            End Using
+            If mouseHover Then
+                gr.DrawString(Name & " " & valueText, uiElements.standardFont, LightText, Bounds, sf)
+            Else
+                gr.DrawString(Name & " " & valueText, uiElements.standardFont, LightText, Bounds, sf)
+            End If
         End If
         gpBorder.Dispose()
         gpFill.Dispose()

@@ -75,9 +75,7 @@ Public Class uiToggle
             gr.DrawPath(uiElements.Shadow, gp)
 
 
-            Using labelFont As New Font("Arial", 8)
-                gr.DrawString(Name, labelFont, fgBrush, Bounds, sf)
-            End Using
+            gr.DrawString(Name, uiElements.standardFont, fgBrush, Bounds, sf)
             sf.Dispose()
             gp.Dispose()
 
