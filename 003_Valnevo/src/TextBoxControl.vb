@@ -229,10 +229,6 @@ Public Class TextBoxControl
                 If startChar <> endChar Then
                     Me.deleteRange()
                 End If
-                ' A startChar of -1 is clamped to index 0 before insertion.
-                If startChar = -1 Then
-                    startChar = 0
-                End If
                 ' The caret only advances when setValue accepts the new text; rejected input
                 ' leaves Name unchanged.
                 If Me.setValue(Me.Name.Insert(startChar, e.KeyChar)) = 1 Then
@@ -322,9 +318,6 @@ Public Class TextBoxControl
                 End If
                 ' Advances by the pasted length only if the result passes validation, e.g. pasting
                 ' "12" at 3 moves the caret to 5.
-                If startChar = -1 Then
-                    startChar = 0
-                End If
                 If Me.setValue(Me.Name.Insert(startChar, Clipboard.GetText)) = 1 Then
                     startChar += Clipboard.GetText.Length
                 End If
