@@ -139,11 +139,11 @@ Partial Public Class uiNumericUpDown
 
         buttonDown = False
 
-        ' On the first release, the caret goes to Math.Max(Name.Length - 1, 0), e.g. 2 for "123"
-        ' and 0 for "".
+        ' On the first release, the caret goes after the last character, e.g. 3 for "123" and 0
+        ' for "".
         If Not editing Then
             editing = True
-            startChar = Math.Max(Name.Length - 1, 0)
+            startChar = Name.Length
             endChar = startChar
             cursorPos = startChar
         End If
