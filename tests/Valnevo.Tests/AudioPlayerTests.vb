@@ -86,23 +86,9 @@ Public Class AudioPlayerTests
             Assert.True(player.ShownPast(sought) > sought)
             player.Click("stopAudioButton")
             Dim stopped As Double = player.Shown()
+            Assert.Equal(0.0, stopped, 3)
             Threading.Thread.Sleep(300)
             Assert.Equal(stopped, player.Shown(), 3)
-        End Using
-        IO.File.Delete(wav)
-    End Sub
-
-    <Fact>
-    Public Sub StopGoesBackToTheStart()
-        NewAppData(False)
-        Dim wav As String = WriteWav(10)
-        Using player As New Player With {.Size = New Size(400, 60)}
-            Dim effect As DragDropEffects
-            player.Drop(wav, effect)
-            player.Click("playAudioButton")
-            Assert.True(player.ShownPast(0.02) > 0.02)
-            player.Click("stopAudioButton")
-            Assert.Equal(0.0, player.Shown(), 3)
         End Using
         IO.File.Delete(wav)
     End Sub

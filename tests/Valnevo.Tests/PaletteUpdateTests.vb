@@ -16,14 +16,8 @@ Public Class PaletteUpdateTests
             Dim intensity As Integer = AttributeRegistry.getIndex("Intensity")
             Dim dimmer As Group = AddDimmer(show)
             dimmer.setOverrideValue(intensity, 40000)
-            ' Add Palette, named and with the tracked intensity kept.
             Dim palettes As PalettesPanel = console.panels.OfType(Of PalettesPanel).Single()
-            Answer(Of TextDialog)(Sub(d)
-                                      d.TextBox1.Text = "Warm"
-                                      d.OK_Button.PerformClick()
-                                  End Sub)
-            Answer(Of attributeDialog)(Sub(d) d.OK_Button.PerformClick())
-            GetType(PalettesPanel).GetMethod("addPalette", members).Invoke(palettes, {Nothing, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+            AddPalette(palettes, "Warm")
 
             ' Update Palette from the menu of the palette's button, with the fixture at 10000.
             dimmer.setOverrideValue(intensity, 10000)
@@ -52,17 +46,24 @@ Public Class PaletteUpdateTests
             GetType(PalettesPanel).GetMethod("deletePaletteGroup", members).Invoke(palettes, {Nothing, EventArgs.Empty})
             Assert.Empty(groups)
 
-            Answer(Of TextDialog)(Sub(d)
-                                      d.TextBox1.Text = "Warm"
-                                      d.OK_Button.PerformClick()
-                                  End Sub)
-            Answer(Of attributeDialog)(Sub(d) d.OK_Button.PerformClick())
-            GetType(PalettesPanel).GetMethod("addPalette", members).Invoke(palettes, {Nothing, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+            AddPalette(palettes, "Warm")
             Dim warm As paletteButton = CType(GetType(PalettesPanel).GetField("buttons", members).GetValue(palettes), List(Of paletteButton)).Single()
             Assert.Equal("Warm", show.palettes.getPaletteName(warm.pPalette))
         Finally
             CloseConsole(console)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Add Palette, named and with the tracked attributes kept.
+    ''' </summary>
+    Private Sub AddPalette(palettes As PalettesPanel, name As String)
+        Answer(Of TextDialog)(Sub(d)
+                                  d.TextBox1.Text = name
+                                  d.OK_Button.PerformClick()
+                              End Sub)
+        Answer(Of attributeDialog)(Sub(d) d.OK_Button.PerformClick())
+        GetType(PalettesPanel).GetMethod("addPalette", members).Invoke(palettes, {Nothing, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
     End Sub
 
 End Class
