@@ -93,8 +93,8 @@ Public Class PositionerPanel : Inherits Container
     End Sub
     Private Sub positioner_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         If e.Button = Windows.Forms.MouseButtons.Left Then
-            ' Ctrl is only read in MouseMove, so this uses the state left by the last drag and
-            ' just anchors the fine-drag origin.
+            ' With Ctrl held the press only anchors the fine-drag origin.
+            fine = My.Computer.Keyboard.CtrlKeyDown
             If fine Then
                 finePoint = e.Location
             Else
@@ -171,8 +171,10 @@ Public Class PositionerPanel : Inherits Container
                 If e.X > Me.Width * border And e.X < Me.Width * (1 - border) Then
                     If fine Then
                         ' In fine mode the offset from the anchor is doubled and added to the
-                        ' current value instead of mapping the cursor position directly.
-                        selectedPoint.X += (e.X - finePoint.X) * 2
+                        ' current value instead of mapping the cursor position directly; the
+                        ' anchor then moves to the cursor.
+                        selectedPoint.X = Math.Max(0, Math.Min(65535, selectedPoint.X + (e.X - finePoint.X) * 2))
+                        finePoint.X = e.X
                     Else
                         selectedPoint.X = removeBorder(e.X, Orientation.Horizontal) / xPP
                         finePoint.X = e.X
@@ -190,7 +192,8 @@ Public Class PositionerPanel : Inherits Container
             If Not borderDragX Then
                 If e.Y > Me.Height * border And e.Y < Me.Height * (1 - border) Then
                     If fine Then
-                        selectedPoint.Y += (e.Y - finePoint.Y) * 2
+                        selectedPoint.Y = Math.Max(0, Math.Min(65535, selectedPoint.Y + (e.Y - finePoint.Y) * 2))
+                        finePoint.Y = e.Y
                     Else
                         selectedPoint.Y = removeBorder(e.Y, Orientation.Vertical) / yPP
                         finePoint.Y = e.Y
@@ -285,7 +288,7 @@ Public Class PositionerPanel : Inherits Container
 
                     If selectedPoint.X > 65535 Then selectedPoint.X = 65535
                     If selectedPoint.X < 0 Then selectedPoint.X = 0
-                    RaiseEvent positionChanged(selectedPoint.X, selectedPoint.Y, axis.X)
+                    outputValue(axis.X)
                 Else
                     If e.Delta > 0 Then
                         selectedPoint.Y -= CInt(dist)
@@ -295,7 +298,7 @@ Public Class PositionerPanel : Inherits Container
 
                     If selectedPoint.Y > 65535 Then selectedPoint.Y = 65535
                     If selectedPoint.Y < 0 Then selectedPoint.Y = 0
-                    RaiseEvent positionChanged(selectedPoint.X, selectedPoint.Y, axis.Y)
+                    outputValue(axis.Y)
                 End If
                 ' The timer restarts on every notch, so acceleration depends on the gap since the
                 ' last notch, not on the start of scrolling.
@@ -321,9 +324,9 @@ Public Class PositionerPanel : Inherits Container
                     End If
                 End If
                 If My.Computer.Keyboard.ShiftKeyDown Then
-                    RaiseEvent positionChanged(selectedPoint.X, selectedPoint.Y, axis.X)
+                    outputValue(axis.X)
                 Else
-                    RaiseEvent positionChanged(selectedPoint.X, selectedPoint.Y, axis.Y)
+                    outputValue(axis.Y)
                 End If
                 sw.Reset()
                 sw.Start()
@@ -353,7 +356,7 @@ Public Class PositionerPanel : Inherits Container
 
                 If selectedPoint.Y > 65535 Then selectedPoint.Y = 65535
                 If selectedPoint.Y < 0 Then selectedPoint.Y = 0
-                RaiseEvent positionChanged(selectedPoint.X, selectedPoint.Y, axis.Y)
+                outputValue(axis.Y)
                 sw.Restart()
             Else
                 If e.Delta > 0 Then
@@ -362,7 +365,7 @@ Public Class PositionerPanel : Inherits Container
                     selectedPoint.Y += 1
                 End If
 
-                RaiseEvent positionChanged(selectedPoint.X, selectedPoint.Y, axis.Y)
+                outputValue(axis.Y)
                 sw.Reset()
                 sw.Start()
             End If

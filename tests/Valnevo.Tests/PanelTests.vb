@@ -1,8 +1,9 @@
 Imports System.Reflection
 
 ''' <summary>
-''' The intensity and effect settings panels as the main window makes and joins them: each driven
-''' through its own elements on the console's show in a fresh App_Data, with two dimmers selected.
+''' The intensity, positioner and effect settings panels as the main window makes and joins them:
+''' each driven through its own elements on the console's show in a fresh App_Data, with two dimmers
+''' selected.
 ''' </summary>
 Public Class PanelTests
 
@@ -121,6 +122,25 @@ Public Class PanelTests
             ' Released over the header, off every channel.
             GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(view, {New MouseEventArgs(MouseButtons.Left, 1, cell.X + cell.Width \ 2, 2, 0)})
             Assert.False(show.outputData.getChannelCheck(0, 0))
+        Finally
+            CloseConsole(console)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub APositionerWheelNotchReachesItsBinding()
+        NewAppData()
+        Dim console As MainUIForm = StartConsole()
+        Try
+            Dim positioner As PositionerPanel = console.panels.OfType(Of PositionerPanel).Single()
+            Dim binding = DirectCast(GetType(PositionerPanel).GetProperty("yBinding", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(positioner), Bindable)
+            Dim reported As New List(Of Double)
+            Dim sent As New List(Of Double)
+            AddHandler positioner.positionChanged, Sub(x, y, affected) reported.Add(y / 65535)
+            AddHandler binding.BindablePropertySet, Sub(sender, name, value) sent.Add(value)
+            GetType(Control).GetMethod("OnMouseWheel", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(positioner, {New MouseEventArgs(MouseButtons.None, 0, positioner.Width \ 2, positioner.Height \ 2, -120)})
+            Assert.Single(reported)
+            Assert.Equal(reported, sent)
         Finally
             CloseConsole(console)
         End Try
