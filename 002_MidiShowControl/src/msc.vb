@@ -457,7 +457,7 @@ Public Class MSC
             Try
                 outDevice.Reset()
                 outDevice.Close()
-                worker.CancelAsync()
+                stopMTC()
             Catch ex As Exception
                 Return -1
             End Try
@@ -560,14 +560,11 @@ Public Class MSC
         sendMessage(CType(deviceID, Short), commandFormat, commandOut)
     End Sub
 
-    ''' <summary>
-    ''' Unlike Go, Stop and Resume, the cue number here is preceded by a 00 byte.
-    ''' </summary>
     Public Sub showControl_Load(deviceID As Integer, commandFormat As Command_Formats, cueNumber As String, cueList As String, cuePath As String)
         'LOAD Command 
         Dim commandOut(0 To 0) As Short
         commandOut(0) = 5
-        commandOut = addParameters(commandOut, cueNumber, True)
+        commandOut = addParameters(commandOut, cueNumber, False)
         commandOut = addParameters(commandOut, cueList, True)
         commandOut = addParameters(commandOut, cuePath, True)
         'Send LOAD command
@@ -643,7 +640,9 @@ Public Class MSC
                             ' the whole queue is emptied, including entries added in the meantime.
                             If (status = 7) Then
                                 status = 0
-                                outgoingList.Clear()
+                                SyncLock syncObject
+                                    outgoingList.Clear()
+                                End SyncLock
                             Else
                                 status += 1
                             End If
@@ -671,7 +670,8 @@ Public Class MSC
     Dim outgoingList As New List(Of MidiShowControl.MSC.timecode)
 
     ''' <summary>
-    ''' Callers may enqueue from any thread. The lock is shared with the send step in the worker.
+    ''' Callers may enqueue from any thread. The lock is shared with the send and clear steps in the
+    ''' worker.
     ''' </summary>
     Sub SendTimecode(tc As MidiShowControl.MSC.timecode)
         SyncLock (syncObject)

@@ -34,13 +34,14 @@ Public Class MscTests
         msc.showControl_Timed_Go(1, Lighting, time, "5", "", "")
         Assert.Equal("F0-7F-01-02-01-04-61-02-03-04-00-35-F7", Take(wire))
         msc.showControl_Load(1, Lighting, "5", "1", "")
-        Assert.Equal("F0-7F-01-02-01-05-00-35-00-31-F7", Take(wire))
+        Assert.Equal("F0-7F-01-02-01-05-35-00-31-F7", Take(wire))
         msc.showControl_Set(1, Lighting, 7, 100)
         Assert.Equal("F0-7F-01-02-01-06-07-00-64-00-F7", Take(wire))
         msc.showControl_Data(1, Lighting, MSC.Command_Types.cmd_Fire, "9")
         Assert.Equal("F0-7F-01-02-01-07-39-F7", Take(wire))
 
-        msc.closeOutput()
+        ' Time code was never started, and the device still closes.
+        Assert.Equal(0, msc.closeOutput())
         input.Close()
     End Sub
 
