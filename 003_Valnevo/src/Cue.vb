@@ -478,7 +478,6 @@ Public Class Cue
         ' Parent must not be Nothing, or this line throws. A cue whose parent is the root is not
         ' moved.
         If Not IsNothing(Parent.Parent) Then
-            startTime += Parent.getStartTime(True)
             Dim d As Double = Parent.getLength
             Dim newLevel As Cue = Parent
             Parent.removeChildByID(id)
@@ -1062,8 +1061,9 @@ Public Class Cue
 
     Public Sub removeChild(index As Integer)
         SyncLock syncObject
+            ' The absolute start is kept as the cue's own start once it has no parent.
+            cues(index).startTime = cues(index).getStartTime()
             cues(index).Parent = Nothing
-            cues(index).setStartTime(cues(index).getStartTime())
             cues.RemoveAt(index)
         End SyncLock
     End Sub

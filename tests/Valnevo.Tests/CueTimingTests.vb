@@ -1,5 +1,6 @@
 ''' <summary>
-''' A cue subdivided and collapsed on the timeline, and markers passed in one step of playback.
+''' A cue subdivided, collapsed and moved between levels on the timeline, and markers passed in one
+''' step of playback.
 ''' </summary>
 Public Class CueTimingTests
 
@@ -22,6 +23,26 @@ Public Class CueTimingTests
         cue.collapse()
         Assert.Equal({10.0, 12.0}, {timeline.getChild(0).getStartTime(), timeline.getChild(1).getStartTime()})
         Assert.Equal(11.0, timeline.getChild(0).getTrackingData()(0).attributes.getAttribute(0).values.Single().time)
+    End Sub
+
+    <Fact>
+    Public Sub ACueMovedIntoItsSiblingAndBackKeepsItsStart()
+        Dim timeline As New Cue("Timeline")
+        Dim cue As New Cue("Cue")
+        cue.setLength(4)
+        cue.setStartTime(10)
+        timeline.addChild(cue)
+        cue.subdivide()
+        Dim right As Cue = cue.getChild(1)
+
+        ' Dragged a row down, the right half goes into the left one, which starts where it ends.
+        right.moveToChildLevel(New List(Of Cue) From {right})
+        Assert.Same(cue.getChild(0), right.getParent())
+        Assert.Equal(12.0, right.getStartTime())
+
+        right.moveToParentLevel()
+        Assert.Same(cue, right.getParent())
+        Assert.Equal(12.0, right.getStartTime())
     End Sub
 
     <Fact>
