@@ -687,6 +687,9 @@ Partial Public Class TimelinePanel
     End Sub
 
     Private Sub selectAll(c As Cue)
+        selectedCues.Clear()
+        selectedAudio.Clear()
+        selectedMarkers.Clear()
         For i As Integer = 0 To c.getChildCount - 1
             selectedCues.Add(c.getChild(i))
         Next

@@ -145,7 +145,8 @@ Public Class EventTests
             Dim c As Cue = show.cueManager.addCue("Cue 1", 0, show.cues)
             Assert.Equal(0, dimmer.getOutputValue(Intensity))
 
-            ' Ctrl+A selects the cue and opens it in the editor.
+            ' Ctrl+A selects the cue and opens it in the editor; pressed again, it selects it once.
+            Press(timeline, "Timeline_KeyUp", timeline, New KeyEventArgs(Keys.A Or Keys.Control))
             Press(timeline, "Timeline_KeyUp", timeline, New KeyEventArgs(Keys.A Or Keys.Control))
             Assert.Equal({c}, show.selectedCues)
             Assert.Same(c, Field(Of Cue)(editor, "selectedCue"))
