@@ -274,7 +274,7 @@ Public Class Group
     Public Sub setAttributes(attribs As AttributeList)
         SyncLock syncObject
             If groups.Count = 0 Then
-                Attributes = attribs
+                Attributes = attribs.Clone()
             Else
                 For x = 0 To groups.Count - 1
                     groups(x).setAttributes(attribs)

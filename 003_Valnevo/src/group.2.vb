@@ -308,7 +308,7 @@ Public Class group
     Public Sub setAttributes(ByVal attribs As AttributeList)
         SyncLock syncObject
             If groups.Count = 0 Then
-                Attributes = attribs
+                Attributes = attribs.Clone()
             Else
 
                 For i As Integer = 0 To groups.Count - 1
