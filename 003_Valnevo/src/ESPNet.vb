@@ -274,6 +274,8 @@ Public Class ESPNet
             RecieveThread.Start()
 
         Catch ex As Exception
+            ' Nothing handles NetworkError, so a port that can't be bound is written to the log.
+            Log.logError(ex.Message, ex.StackTrace)
             RaiseEvent NetworkError(ex.ToString)
         End Try
     End Sub
